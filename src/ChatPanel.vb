@@ -17,6 +17,7 @@ Partial Public Class ChatPanel
     Private _dummyImageList As ImageList
     Private _announcements As New List(Of Announcement)
     Private _canCreateAnnouncements As Boolean = False
+    Private _supervisorService As SupervisorWebSocketClient
     Private _hasUnreadAnnouncements As Boolean = False
 
     ' Цвета в стиле Telegram
@@ -75,6 +76,10 @@ Partial Public Class ChatPanel
     ''' While the announcements screen is visible, the flag is always forced off, whatever value is
     ''' passed.
     ''' </summary>
+    Public Sub SetSupervisorService(service As SupervisorWebSocketClient)
+        _supervisorService = service
+    End Sub
+
     Public Sub SetAnnouncementsUnread(hasUnread As Boolean)
         If pnlAnnouncements IsNot Nothing AndAlso pnlAnnouncements.Visible Then
             _hasUnreadAnnouncements = False

@@ -8,10 +8,10 @@ Partial Public Class ChatService
     Public Async Function UploadRecordingAsync(uploadUrl As String, filePath As String,
                                                 callId As String, sipCallId As String,
                                                 direction As String, number As String,
-                                                startedAt As Date, durationSeconds As Integer) As Task(Of RecordingUploadResult)
+                                                startedAt As Date, durationSeconds As Integer) As Task(Of SaveTagResult)
         ' This method never throws. Every failure comes back with Success False and a readable
         ' Message.
-        Dim result As New RecordingUploadResult With {.Success = False, .Message = ""}
+        Dim result As New SaveTagResult With {.Success = False, .Message = ""}
         Try
             If Not IsLoggedIn Then
                 result.Message = "Not logged in."

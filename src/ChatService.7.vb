@@ -82,7 +82,7 @@ Partial Public Class ChatService
             ' A Nothing list is sent as an empty field_values array, and each Nothing value as an
             ' empty string.
             If fieldValues IsNot Nothing Then
-                For Each fv In fieldValues
+                For Each fv As OutboundFieldValue In fieldValues
                     payloadValues.Add(New With {.field_id = fv.FieldId, .value = If(fv.Value, "")})
                 Next
             End If

@@ -215,8 +215,6 @@ Public Class ChatWebSocketClient
         ' every 30 seconds hold idle connections open.
         _webSocket.Options.SetRequestHeader("Cookie", $"sessionid={sessionToken}")
         _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(30)
-        ' A certificate is accepted only when it has no policy errors.
-        _webSocket.Options.RemoteCertificateValidationCallback = Function(sender, certificate, chain, policyErrors) policyErrors = SslPolicyErrors.None
 
         ' Cancelling the previous token source first ends any receive loop still bound to it. That
         ' loop then takes the cancellation path and does not start a second reconnect.

@@ -91,15 +91,6 @@ Partial Public Class Form1
     ' --- UI Timers ---
 
     ' --- Nav Sizing ---
-    Private Enum MainView
-        Calls
-        Outbound
-        Contacts
-        History
-        Messages
-        Stats
-    End Enum
-
     Private _currentView As MainView = MainView.Calls
     Private _navIconSizePx As Integer = 0
     Private _expandedWidth As Integer = 0
@@ -173,6 +164,7 @@ Partial Public Class Form1
             ' the form is first seen.
             ApplySavedWindowSize()
             UpdateNavSelection()
+            TryAutoLoginChat()
         Catch ex As Exception
         End Try
     End Sub

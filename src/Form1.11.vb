@@ -54,7 +54,7 @@ Partial Public Class Form1
         pnlOnlineDot.Anchor = AnchorStyles.None
         ' Same reason as the card: the circular region must follow the dot's size.
         AddHandler pnlOnlineDot.SizeChanged, Sub()
-                                                 UpdateStatusDotRegion()
+                                                 ApplyCircularRegion(pnlOnlineDot)
                                              End Sub
         ApplyCircularRegion(pnlOnlineDot)
 
@@ -122,7 +122,7 @@ Partial Public Class Form1
             .Anchor = AnchorStyles.None
         }
         ' Operation: Keep the dot's circular region in step with its size.
-        AddHandler _accountDot.SizeChanged, Sub() UpdateAccountDotRegion()
+        AddHandler _accountDot.SizeChanged, Sub() ApplyCircularRegion(_accountDot)
         ApplyCircularRegion(_accountDot)
 
         _accountLabel = New Label() With {
@@ -167,8 +167,8 @@ Partial Public Class Form1
             .ShowImageMargin = True,
             .ShowCheckMargin = False
         }
-        ' Menu drawing is delegated to StatusMenuRenderer.
-        _statusMenu.Renderer = New StatusMenuRenderer()
+        ' Menu drawing is delegated to ModernMenuRenderer.
+        _statusMenu.Renderer = New ModernMenuRenderer()
 
         ' Operation: Build status menu entries for presence selection.
         _statusItemOnline = New ToolStripMenuItem("Онлайн")
@@ -470,7 +470,7 @@ Partial Public Class Form1
 
         AddHandler _btnBannerHangup.Click, AddressOf BannerHangup_Click
         AddHandler _btnBannerMute.Click, Sub()
-                                             ToggleMute()
+                                             ToggleMuteAsync()
                                          End Sub
         AddHandler _btnBannerHold.Click, Sub()
                                              ToggleHold()
@@ -479,7 +479,7 @@ Partial Public Class Form1
                                                    ToggleConference()
                                                End Sub
         AddHandler _btnBannerTransfer.Click, Sub()
-                                                 StartTransfer()
+                                                 InitiateTransferAsync()
                                              End Sub
 
         ' Operation: Hide the conference button.
@@ -551,7 +551,7 @@ Partial Public Class Form1
         _secondLineButton.FlatAppearance.BorderSize = 0
         ' Operation: Place a secondary call when the user clicks the 2-я линия button.
         AddHandler _secondLineButton.Click, Sub()
-                                                StartSecondLineCall()
+                                                CallSecondLineFromBanner()
                                             End Sub
         ' Operation: Place a secondary call when the user presses Enter in the 2-я линия field.
         AddHandler _secondLineInput.KeyDown, AddressOf CallSecondLineInput_KeyDown

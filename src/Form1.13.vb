@@ -18,10 +18,10 @@ Partial Public Class Form1
     Private _contactsEmptyLabel As Label
     Private _contactsAddButton As Button
     Private _contactsSearchPanel As Panel
-    Private ReadOnly _contactsNameFont As Font
-    Private ReadOnly _contactsNumberFont As Font
-    Private ReadOnly _contactsAvatarFont As Font
-    Private ReadOnly _contactsIconFont As Font
+    Private ReadOnly _contactsNameFont As New Font("Segoe UI", 10.0F, FontStyle.Bold)
+    Private ReadOnly _contactsNumberFont As New Font("Segoe UI", 9.0F)
+    Private ReadOnly _contactsAvatarFont As New Font("Segoe UI", 10.0F, FontStyle.Bold)
+    Private ReadOnly _contactsIconFont As New Font("Segoe MDL2 Assets", 11.0F)
     Private Const HistoryButtonSize As Integer = 28
 
     Private Sub UpdateCompactLayout(collapsed As Boolean)

@@ -26,12 +26,12 @@ Partial Public Class Form1
     Private _historySearchBox As TextBox
     Private _historySearchPanel As Panel
     Private _historyEmptyLabel As Label
-    Private ReadOnly _historyMetaFont As Font
-    Private ReadOnly _historyNumberFont As Font
-    Private ReadOnly _historyIconFont As Font
-    Private ReadOnly _historyDirectionFont As Font
+    Private ReadOnly _historyMetaFont As New Font("Segoe UI", 8.5F)
+    Private ReadOnly _historyNumberFont As New Font("Segoe UI", 10.0F, FontStyle.Bold)
+    Private ReadOnly _historyIconFont As New Font("Segoe MDL2 Assets", 11.0F)
+    Private ReadOnly _historyDirectionFont As New Font("Segoe MDL2 Assets", 12.0F)
 
-    Private ReadOnly _historyRecordingIndex As Dictionary(Of String, List(Of HistoryRecordingIndexItem))
+    Private ReadOnly _historyRecordingIndex As New Dictionary(Of String, List(Of RecordingInfo))
 
     Private Sub RefreshContactsList(filter As String)
         lstContacts.BeginUpdate()

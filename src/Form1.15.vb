@@ -84,10 +84,10 @@ Partial Public Class Form1
         ' The folder is chosen by the approximate start date. A call that crosses midnight is
         ' looked up under the day it started.
         Dim dateKey As String = approxStart.ToString("yyyyMMdd")
-        Dim recordings As List(Of HistoryRecordingIndexItem) = GetHistoryRecordingsForDate(dateKey)
+        Dim recordings As List(Of RecordingInfo) = GetHistoryRecordingsForDate(dateKey)
         If recordings.Count = 0 Then Return ""
 
-        Dim closest As New List(Of HistoryRecordingIndexItem)
+        Dim closest As New List(Of RecordingInfo)
         For Each item In recordings
             Dim deltaSeconds As Double = Math.Abs((item.StartedAt - approxStart).TotalSeconds)
             ' Candidates must start within 120 seconds of the approximate start.
@@ -98,7 +98,7 @@ Partial Public Class Form1
 
         ' A single candidate within the 120 second window is accepted as it is.
         If closest.Count = 1 Then
-            Return closest(0).Path
+            Return closest(0).FilePath
         End If
 
         ' With several candidates, the nearest one is used only if it is within 10 seconds.
@@ -106,7 +106,7 @@ Partial Public Class Form1
         If closest.Count > 1 Then
             Dim best = closest.OrderBy(Function(item) Math.Abs((item.StartedAt - approxStart).TotalSeconds)).FirstOrDefault()
             If best IsNot Nothing AndAlso Math.Abs((best.StartedAt - approxStart).TotalSeconds) <= 10 Then
-                Return best.Path
+                Return best.FilePath
             End If
         End If
 
@@ -118,17 +118,17 @@ Partial Public Class Form1
     ''' that was already scanned are not seen until the cache entry is removed. The cached list
     ''' itself is returned, so callers must not modify it.
     ''' </summary>
-    Private Function GetHistoryRecordingsForDate(dateKey As String) As List(Of HistoryRecordingIndexItem)
+    Private Function GetHistoryRecordingsForDate(dateKey As String) As List(Of RecordingInfo)
         If String.IsNullOrWhiteSpace(dateKey) Then
-            Return New List(Of HistoryRecordingIndexItem)
+            Return New List(Of RecordingInfo)
         End If
 
-        Dim cached As List(Of HistoryRecordingIndexItem) = Nothing
+        Dim cached As List(Of RecordingInfo) = Nothing
         If _historyRecordingIndex.TryGetValue(dateKey, cached) Then
             Return cached
         End If
 
-        Dim recordings As New List(Of HistoryRecordingIndexItem)()
+        Dim recordings As New List(Of RecordingInfo)()
         Dim folder As String = Path.Combine(AppSettings.RecordingsRoot, dateKey)
         If Directory.Exists(folder) Then
             ' Only files named call_*.flac are considered, and files whose name does not parse are
@@ -136,9 +136,9 @@ Partial Public Class Form1
             For Each filePath In Directory.GetFiles(folder, "call_*.flac")
                 Dim startTime = ParseRecordingStartTime(filePath)
                 If startTime.HasValue Then
-                    recordings.Add(New HistoryRecordingIndexItem() With {
+                    recordings.Add(New RecordingInfo() With {
                         .StartedAt = startTime.Value,
-                        .Path = filePath
+                        .FilePath = filePath
                     })
                 End If
             Next
@@ -417,7 +417,7 @@ Partial Public Class Form1
             If _dialpadCollapsed AndAlso (wasBannerVisible <> _callBannerPanel.Visible OrElse
                                           wasNumberPanelVisible <> isNumberPanelVisible OrElse
                                           wasSecondLineVisible) Then
-                UpdateCompactLayout(immediate:=True)
+                UpdateCompactLayout(True)
             End If
             Return
         End If
@@ -475,7 +475,7 @@ Partial Public Class Form1
         If _dialpadCollapsed AndAlso (wasBannerVisible <> _callBannerPanel.Visible OrElse
                                       wasNumberPanelVisible <> isNumberPanelVisible OrElse
                                       wasSecondLineVisible <> showSecondLine) Then
-            UpdateCompactLayout(immediate:=True)
+            UpdateCompactLayout(True)
         End If
     End Sub
 

@@ -35,7 +35,7 @@ Partial Public Class Form1
                 LogUploadStatus("ChatLogin: missing server/username/password")
                 ' Dialogs are posted through BeginInvoke so they open on the form's UI thread
                 ' whichever thread reaches this point.
-                BeginInvoke(New Action(Sub() ShowChatLoginDialog()))
+                BeginInvoke(New Action(Sub() ShowChatLogin()))
                 Exit Function
             End If
             _chatService.Initialize(server)
@@ -52,6 +52,10 @@ Partial Public Class Form1
 
                 AppSettings.CurrentOperatorId = _chatService.CurrentUserId
                 ApplyRecordingMode(resp.RecordingMode)
+                BeginInvoke(New Action(Sub()
+                                           _chatPanel.CurrentUserId = _chatService.CurrentUserId
+                                           _chatPanel.CanCreateAnnouncements = CanCreateAnnouncements(resp.Role)
+                                       End Sub))
                 Task.Run(Function() LoadCallDataAsync())
                 ' Re-announce presence to the newly connected server so it doesn't reset us to Offline.
                 If _isRegistered AndAlso _presenceStatus <> PresenceStatus.Offline Then
@@ -77,7 +81,7 @@ Partial Public Class Form1
                 End If
                 ' Without a SipConfig this is empty, so the check below skips the phone-line
                 ' dialog.
-                Dim sipServer As String = If(resp.SipConfig IsNot Nothing, resp.SipConfig.RegistrationServer, "")
+                Dim sipServer As String = If(resp.SipConfig IsNot Nothing, resp.SipConfig.Server, "")
                 If Not skipSipRegister AndAlso resp.SipConfig IsNot Nothing AndAlso
                    Not String.IsNullOrWhiteSpace(sipServer) AndAlso
                    Not String.IsNullOrWhiteSpace(resp.SipConfig.Username) Then
@@ -85,11 +89,11 @@ Partial Public Class Form1
                 End If
             Else
                 LogUploadStatus($"ChatLogin: failed msg='{resp.ErrorMessage}'")
-                BeginInvoke(New Action(Sub() ShowChatLoginDialog(resp.ErrorMessage)))
+                BeginInvoke(New Action(Sub() ShowChatLogin(resp.ErrorMessage)))
             End If
         Catch ex As Exception
             LogUploadStatus($"ChatLogin: exception '{ex.Message}'")
-            BeginInvoke(New Action(Sub() ShowChatLoginDialog(ex.Message)))
+            BeginInvoke(New Action(Sub() ShowChatLogin(ex.Message)))
         Finally
             ' Runs on every path, including the early exits and exceptions, so a failed or
             ' short-circuited login never blocks later attempts.
@@ -117,6 +121,8 @@ Partial Public Class Form1
             If _chatService IsNot Nothing AndAlso _chatService.IsLoggedIn Then
                 anns = Await _chatService.GetAnnouncementsAsync()
                 BeginInvoke(New Action(Sub()
+                                           _chatPanel.SetAnnouncements(anns)
+                                           If showView Then _chatPanel.ShowAnnouncements()
                                            UpdateAnnouncementsNavBadge()
                                        End Sub))
             End If
@@ -137,7 +143,7 @@ Partial Public Class Form1
     Private Async Sub OnChatContactSelected(sender As Object, contact As OmniPhone.Chat.ChatContact)
         Try
             Dim messages = Await _chatService.GetChatHistoryAsync(contact.Id)
-            BeginInvoke(New Action(Sub() _chatPanel.LoadMessages(messages)))
+            BeginInvoke(New Action(Sub() _chatPanel.SetMessages(messages)))
             ' No read receipt is sent for Id 0. If the receipt throws, the badges below are not
             ' refreshed.
             If contact.Id <> 0 Then Await _chatWebSocket.SendReadReceiptAsync(contact.Id)

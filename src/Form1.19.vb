@@ -31,7 +31,7 @@ Partial Public Class Form1
         End If
         ' Stays Nothing when no campaign is selected or the summary has no row for it, and the
         ' campaign line below then shows the no-data text.
-        Dim current = summary.Campaigns.FirstOrDefault(Function(row) _outboundCurrentCampaign IsNot Nothing AndAlso row.CampaignId = _outboundCurrentCampaign.Id)
+        Dim current = summary.Campaigns.FirstOrDefault(Function(row) _outboundCurrentCampaign IsNot Nothing AndAlso row.Id = _outboundCurrentCampaign.Id)
         If Me._outboundOperatorLabel IsNot Nothing Then
             Dim name = If(String.IsNullOrWhiteSpace(summary.OperatorName), "Оператор", summary.OperatorName)
             Dim talkToday = FormatDurationSec(summary.TalkTimeSec)

@@ -18,7 +18,7 @@ Partial Public Class Form1
                 Try
                     If _chatService IsNot Nothing AndAlso _chatService.IsLoggedIn Then
                         Task.Run(Async Function()
-                                     Await _chatService.SendMessageAsync("Incoming Call (blocked)", "reject", callerName, _sipService.MyUsername, "Call", callerName)
+                                     Await _chatService.SendCallRejectAsync(callId, callerName)
                                  End Function)
                     End If
                 Catch
@@ -80,7 +80,7 @@ Partial Public Class Form1
                     Task.Run(Async Function()
                                  Try
                                      Await Task.Delay(350)
-                                     Await _sipService.InitiateCallAsync("441", "General", _preferredOutputDevice, _preferredAudioBackend)
+                                     Await _sipService.MakeCallAsync("441")
                                  Catch
                                  End Try
                              End Function)

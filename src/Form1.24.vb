@@ -176,7 +176,7 @@ Partial Public Class Form1
             Dim updateInfo = Await _chatService.GetAppUpdateInfoAsync()
             If Not updateInfo.Success Then
                 If showResult Then
-                    BeginInvoke(AddressOf ShowUpdateCheckError)
+                    BeginInvoke(New MethodInvoker(AddressOf ShowUpdateCheckError))
                 End If
                 Return
             End If
@@ -186,7 +186,7 @@ Partial Public Class Form1
                 _updateLatestVersion = ""
                 _updateDownloadUrl = ""
                 _updateReleaseNotes = ""
-                BeginInvoke(AddressOf ShowNoUpdatesMessage)
+                BeginInvoke(New MethodInvoker(AddressOf ShowNoUpdatesMessage))
                 Return
             End If
 
@@ -199,7 +199,7 @@ Partial Public Class Form1
             _updateDownloadUrl = (If(updateInfo.DownloadUrl, "")).Trim()
             _updateReleaseNotes = (If(updateInfo.ReleaseNotes, "")).Trim()
 
-            BeginInvoke(AddressOf ShowUpdateAvailableDialog)
+            BeginInvoke(New MethodInvoker(AddressOf ShowUpdateAvailableDialog))
         Catch ex As Exception
             If showResult Then
                 BeginInvoke(Sub()

@@ -72,7 +72,7 @@ Partial Public Class Form1
                                        PlayNotificationSound()
                                    End If
                                End Sub))
-        Task.Run(Async Function() Await LoadAnnouncementsAsync(False))
+        Task.Run(Function() LoadAnnouncementsAsync(False))
     End Sub
 
     Private Sub HandleOutboundCallEnded(e As CallEventArgs)
@@ -112,7 +112,7 @@ Partial Public Class Form1
 
         ' Presence sync is retried only after a successful registration and never while Offline.
         If isRegistered AndAlso _presenceStatus <> PresenceStatus.Offline Then
-            Task.Run(Async Function() Await RetryPresenceSyncAfterRegistrationAsync())
+            Task.Run(Function() RetryPresenceSyncAfterRegistrationAsync())
         End If
     End Sub
 
@@ -135,9 +135,9 @@ Partial Public Class Form1
         If _historyService IsNot Nothing Then
             Dim info = e.Info
             Dim applyRecording As Action = Sub()
-                                               _historyService.LinkRecording(info)
+                                               _historyService.AttachRecording(info)
                                            End Sub
-            ' LinkRecording runs on the UI thread because this event may be raised on another
+            ' AttachRecording runs on the UI thread because this event may be raised on another
             ' thread.
             If InvokeRequired Then
                 BeginInvoke(applyRecording)
@@ -148,7 +148,7 @@ Partial Public Class Form1
 
         ' Pending uploads start only when the chat service is logged in.
         If _chatService IsNot Nothing AndAlso _chatService.IsLoggedIn Then
-            Task.Run(Async Function() Await RecordingUploadService.UploadPendingAsync(_chatService))
+            Task.Run(Function() RecordingUploadService.UploadPendingAsync(_chatService))
         End If
     End Sub
 

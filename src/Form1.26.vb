@@ -48,7 +48,7 @@ Partial Public Class Form1
             _sipService?.Register(_sipServer, _sipUser, _sipPassword, _sipPort, transport)
             If _chatService IsNot Nothing AndAlso Not _chatService.IsLoggedIn Then
                 ' Runs in the background, so this Catch does not see its exceptions.
-                Task.Run(Async Function() Await LoginToChatAsync(_sipServer, _sipUser, _sipPassword, True))
+                Task.Run(Function() LoginToChatAsync(_sipServer, _sipUser, _sipPassword, True))
             End If
         Catch ex As Exception
             MessageBox.Show("Ошибка подключения: " & ex.Message,

@@ -96,7 +96,7 @@ Partial Public Class Form1
         If _outboundTagsList IsNot Nothing Then
             _outboundTagsList.Items.Clear()
             _outboundTagsList.DisplayMember = "Name"
-            For Each tag In config.Tags
+            For Each tag As OutboundTag In config.Tags
                 _outboundTagsList.Items.Add(tag)
             Next
         End If

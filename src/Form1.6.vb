@@ -575,7 +575,7 @@ Partial Public Class Form1
         ' Evaluated on the raising thread right after BeginInvoke queues the UI work, so it may
         ' run before that work has happened.
         If ShouldPromptForTag(e) Then
-            Task.Run(AddressOf PromptForCallTagAsync)
+            Task.Run(Function() HandleCallTaggingAsync(e))
         End If
     End Sub
 

@@ -35,7 +35,7 @@ Partial Public Class Form1
         Try
             ' 96 DPI is the 1.0 baseline. At 144 DPI, 22 becomes 33. CInt rounds halves to even,
             ' so 26 at 120 DPI (32.5) becomes 32.
-            Return CInt(basePx * (DeviceDpi / 96.0F))
+            Return CInt(basePx * (CObj(Me).DeviceDpi / 96.0F))
         Catch
             Return basePx
         End Try

@@ -13,7 +13,7 @@ Partial Public Class Form1
     Private _notificationToast As NotificationToastForm
 
     ' Contacts properties
-    Private _contacts As BindingList(Of PhonebookContact)
+    Private _contacts As New BindingList(Of PhonebookContact)
 
     ' Chat properties
     Private _chatService As ChatService
@@ -218,10 +218,10 @@ Partial Public Class Form1
 
     Private Sub TryAutoLoginChat()
         Try
-            Dim server = SettingsHelper.GetRegistryValue("Software\\OmniPhone\\Chat", "Server", "")
-            Dim username = SettingsHelper.GetRegistryValue("Software\\OmniPhone\\Chat", "Username", "")
-            Dim remember = SettingsHelper.GetRegistryInt("Software\\OmniPhone\\Chat", "Remember", 0) <> 0
-            Dim encryptedPassword = SettingsHelper.GetRegistryValue("Software\\OmniPhone\\Chat", "Password", "")
+            Dim server = SettingsHelper.GetRegistryValue(AppSettings.ChatRegistryPath, "Server", "")
+            Dim username = SettingsHelper.GetRegistryValue(AppSettings.ChatRegistryPath, "Username", "")
+            Dim remember = SettingsHelper.GetRegistryInt(AppSettings.ChatRegistryPath, "Remember", 0) <> 0
+            Dim encryptedPassword = SettingsHelper.GetRegistryValue(AppSettings.ChatRegistryPath, "Password", "")
             ' The stored password is decrypted only when Remember is set. Otherwise it stays
             ' empty, and the check below skips auto-login entirely.
             Dim password = If(remember, SettingsHelper.DecryptPassword(encryptedPassword), "")
@@ -229,62 +229,20 @@ Partial Public Class Form1
             ' All three values must be non-empty. If one is missing, no login is attempted and
             ' nothing is shown to the user.
             If Not String.IsNullOrEmpty(server) AndAlso Not String.IsNullOrEmpty(username) AndAlso Not String.IsNullOrEmpty(password) Then
-                Task.Run(
-                    Async Function()
-                        Dim result = Await _chatService.LoginAsync(server, username, password)
-                        If result.Success Then
-                            _isChatLoggedIn = True
-
-                            ' The login runs on a pool thread, so UI work is posted back to the
-                            ' form's thread.
-                            Me.BeginInvoke(New Action(
-                                Sub()
-                                    _chatPanel.CanCreateAnnouncements = False
-                                    LoadChatContacts()
-                                    UpdateChatNavBadge()
-                                    UpdateAnnouncementsNavBadge()
-                                End Sub))
-                        End If
-                    End Function)
+                Task.Run(Function() LoginToChatAsync(server, username, password))
             End If
         Catch
         End Try
     End Sub
 
-    Private Sub ShowChatLogin()
+    Private Sub ShowChatLogin(Optional errorMessage As String = Nothing)
         Using loginForm As New ChatLoginForm()
+            If Not String.IsNullOrWhiteSpace(errorMessage) Then loginForm.ShowStatus(errorMessage, True)
             If ShowDialogSafe(loginForm) = DialogResult.OK Then
-                ' Login stays disabled while the request runs and is re-enabled only on failure
-                ' below.
-                loginForm.SetLoginEnabled(False)
-                Task.Run(
-                    Async Function()
-                        Dim result = Await _chatService.LoginAsync(loginForm.Server, loginForm.Username, loginForm.Password)
-                        If result.Success Then
-                            SettingsHelper.SaveRegistryValue("Software\\OmniPhone\\Chat", "Server", loginForm.Server)
-                            SettingsHelper.SaveRegistryValue("Software\\OmniPhone\\Chat", "Username", loginForm.Username)
-                            SettingsHelper.SaveRegistryInt("Software\\OmniPhone\\Chat", "Remember", If(loginForm.RememberPassword, 1, 0))
-                            ' With Remember off an empty string is written, replacing any password
-                            ' saved by an earlier login.
-                            Dim encryptedPassword = If(loginForm.RememberPassword, SettingsHelper.EncryptPassword(loginForm.Password), "")
-                            SettingsHelper.SaveRegistryValue("Software\\OmniPhone\\Chat", "Password", encryptedPassword)
-                            _isChatLoggedIn = True
-
-                            Me.BeginInvoke(New Action(
-                                Sub()
-                                    _chatPanel.CanCreateAnnouncements = False
-                                    LoadChatContacts()
-                                    UpdateChatNavBadge()
-                                    UpdateAnnouncementsNavBadge()
-                                End Sub))
-                        Else
-                            Me.BeginInvoke(New Action(
-                                Sub()
-                                    loginForm.SetLoginEnabled(True)
-                                    MessageBox.Show(loginForm, result.Error, "Ошибка входа", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                End Sub))
-                        End If
-                    End Function)
+                Dim server = loginForm.Server
+                Dim username = loginForm.Username
+                Dim password = loginForm.Password
+                Task.Run(Function() LoginToChatAsync(server, username, password))
             Else
                 ' Cancelling the chat login still refreshes the registration status while the
                 ' phone is not registered.
@@ -349,6 +307,7 @@ Partial Public Class Form1
     Private Sub OnChatUserOnline(sender As Object, userId As Integer)
         Me.BeginInvoke(New Action(
             Sub()
+                _chatPanel.SetUserOnline(userId, True)
                 If _contacts IsNot Nothing Then
                     Dim contact = _contacts.FirstOrDefault(Function(x) x.Tag IsNot Nothing AndAlso x.Tag.Id = userId)
                     If contact IsNot Nothing Then
@@ -368,6 +327,7 @@ Partial Public Class Form1
     Private Sub OnChatUserOffline(sender As Object, userId As Integer)
         Me.BeginInvoke(New Action(
             Sub()
+                _chatPanel.SetUserOnline(userId, False)
                 ' Unlike the online handler, the list is refreshed only when contacts exist.
                 If _contacts IsNot Nothing Then
                     Dim contact = _contacts.FirstOrDefault(Function(x) x.Tag IsNot Nothing AndAlso x.Tag.Id = userId)
@@ -387,10 +347,11 @@ Partial Public Class Form1
     Private Sub OnChatOperatorStatusReceived(sender As Object, e As OperatorStatusEventArgs)
         Me.BeginInvoke(New Action(
             Sub()
+                _chatPanel.UpdateContactStatus(e.UserId, e.Status, e.StatusText)
                 If _contacts IsNot Nothing Then
                     Dim contact = _contacts.FirstOrDefault(Function(x) x.Tag IsNot Nothing AndAlso x.Tag.Id = e.UserId)
                     If contact IsNot Nothing Then
-                        contact.StatusComment = e.Comment
+                        contact.StatusComment = e.StatusText
                         contact.StatusUpdatedAt = e.UpdatedAt
                     End If
                     Dim filter = If(lblSearchPlaceholder IsNot Nothing AndAlso Not lblSearchPlaceholder.Visible AndAlso txtSearch IsNot Nothing, txtSearch.Text, "")
@@ -402,7 +363,7 @@ Partial Public Class Form1
     Private Sub OnChatError(sender As Object, errorMsg As String)
     End Sub
 
-    Private Function ShowAnnouncementDialog() As AnnouncementDraft
+    Private Function ShowAnnouncementDialog() As Announcement
         Using dialog As New Form()
             dialog.Text = "Новое объявление"
             dialog.FormBorderStyle = FormBorderStyle.FixedDialog
@@ -485,7 +446,7 @@ Partial Public Class Form1
                     importance = "critical"
             End Select
 
-            Return New AnnouncementDraft With {
+            Return New Announcement With {
                 .Title = title,
                 .Body = body,
                 .Importance = importance

@@ -4,6 +4,7 @@ Module JsonElementExtensions
     ''' <summary>
     ''' Безопасно извлекает свойство из JsonElement
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function TryGetProperty(Of T)(element As JsonElement, propertyName As String, ByRef value As T) As Boolean
         Try
             Dim propValue As JsonElement

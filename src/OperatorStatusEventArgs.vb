@@ -7,6 +7,7 @@ Public Class OperatorStatusEventArgs
     Public ReadOnly Property UserId As Integer
     Public ReadOnly Property Status As String
     Public ReadOnly Property StatusText As String
+    Public ReadOnly Property UpdatedAt As Date = Date.Now
 
     Public Sub New(ByVal userId As Integer, ByVal status As String, ByVal statusText As String)
         Me.UserId = userId

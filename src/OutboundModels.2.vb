@@ -78,3 +78,19 @@ Public Class MissedCallEntry
     Public Property TimeLabel As String
 
 End Class
+
+Public Class OutboundSummaryRow
+    Public Property Id As Integer
+    Public Property Name As String
+    Public Property Total As Integer
+    Public Property Pending As Integer
+    Public Property InProgress As Integer
+    Public Property Completed As Integer
+End Class
+
+Public Class OutboundDispositionSummary
+    Public Property Id As Integer
+    Public Property Name As String
+    Public Property Today As Integer
+    Public Property Total As Integer
+End Class

@@ -73,3 +73,29 @@ Public Class OutboundAttemptHistory
     Public Property OperatorName As String
     Public Property Comment As String
 End Class
+Public Class OutboundDisposition
+    Public Property Id As Int32
+    Public Property Name As String
+    Public Property IsFinal As Boolean
+    Public Property IsActive As Boolean
+    Public Property SortOrder As Int32
+End Class
+Public Class OutboundTag
+    Public Property Id As Int32
+    Public Property Name As String
+    Public Property IsActive As Boolean
+    Public Property SortOrder As Int32
+End Class
+Public Class OutboundSaveResult
+    Public Property Success As Boolean
+    Public Property Message As String
+    Public Property ContactStatus As String
+End Class
+Public Class RetryOption
+    Public Property Seconds As Int32
+    Public Property Label As String
+
+    Public Overrides Function ToString() As String
+        Return Label
+    End Function
+End Class

@@ -13,35 +13,6 @@ Imports System.Text.RegularExpressions
 
 Namespace Services
 ''' <summary>
-''' Failed means registration is no longer wanted. Reconnecting means it is still wanted and retries
-''' continue.
-''' </summary>
-Public Enum SipRegistrationState
-    Disconnected
-    Registering
-    Registered
-    Reconnecting
-    Failed
-End Enum
-
-''' <summary>
-''' RetryAfterSeconds is 0 except for Reconnecting, where it carries the configured retry delay.
-''' </summary>
-Public Class SipRegistrationStateEventArgs
-    Inherits EventArgs
-
-    Public Property State As SipRegistrationState
-    Public Property Message As String
-    Public Property RetryAfterSeconds As Integer
-
-    Public Sub New(registrationState As SipRegistrationState, Optional stateMessage As String = "", Optional retrySeconds As Integer = 0)
-        Me.State = registrationState
-        Me.Message = stateMessage
-        Me.RetryAfterSeconds = retrySeconds
-    End Sub
-End Class
-
-''' <summary>
 ''' Owns the SIP transport, the incoming user agent, the registration agent and up to two call
 ''' slots, _activeCall and _heldCall. Events can be raised on SIPSorcery or thread-pool threads, so
 ''' handlers that touch forms must marshal to the UI thread.
@@ -849,6 +820,12 @@ Public Class SipService
     Public ReadOnly Property IsCallActive As Boolean
         Get
             Return HasActiveCall OrElse HasHeldCall
+        End Get
+    End Property
+
+    Public ReadOnly Property HasIncomingCall As Boolean
+        Get
+            Return Not String.IsNullOrEmpty(_incomingCallId)
         End Get
     End Property
 
