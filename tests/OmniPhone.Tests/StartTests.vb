@@ -10,9 +10,8 @@ Public Class StartTests
         Using form As New Form1()
             form.Show()
             Application.DoEvents()
-            For Each name In {"btn0", "btn5", "btnHash", "btnNavPhone", "btnNavContacts", "btnNavHistory", "btnNavMessages", "btnNavStats"}
-                Dim found = form.Controls.Find(name, True)
-                Assert.True(found.Length = 1 AndAlso found(0).Visible, name)
+            For Each button As Control In {form.btn0, form.btn5, form.btnHash, form.btnNavPhone, form.btnNavContacts, form.btnNavHistory, form.btnNavMessages, form.btnNavStats}
+                Assert.True(button.Visible)
             Next
             Assert.Equal("OmniPhone", form.Text)
             form.Close()
