@@ -100,6 +100,8 @@ Public Class ServerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
+            ' dotnet run leaves the server itself as its child.
+            Process.Start("pkill", $"-P {_process.Id}").WaitForExit()
             _process.Kill()
         Catch
         End Try
