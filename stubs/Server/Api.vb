@@ -1,5 +1,7 @@
-' Stand-in for the back-end's HTTP API (backend-api.md section 2) plus two admin endpoints for
-' tests: POST /admin/ring/?ext=&from=[&name=][&hangup_after=] and GET /admin/state/.
+' Stand-in for the back-end's HTTP API (backend-api.md section 2) plus admin endpoints for
+' tests: POST /admin/ring/?ext=&from=[&name=][&hangup_after=], GET /admin/state/ and
+' POST /admin/app_update/?update_enabled=&latest_version=[&download_url=][&release_notes=] (the admin's
+' app-update setting).
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -75,6 +77,14 @@ Public Module Api
                     Return Ok(New Dictionary(Of String, Object) From {{"status", "ok"}})
                 Case "GET /admin/state/"
                     Return Ok(StateSnapshot())
+                Case "POST /admin/app_update/"
+                    SyncLock Data.Sync
+                        Data.AppUpdate.UpdateEnabled = q("update_enabled") = "1"
+                        Data.AppUpdate.LatestVersion = If(q("latest_version"), Data.AppUpdate.LatestVersion)
+                        Data.AppUpdate.DownloadUrl = If(q("download_url"), "")
+                        Data.AppUpdate.ReleaseNotes = If(q("release_notes"), "")
+                    End SyncLock
+                    Return Ok(New Dictionary(Of String, Object) From {{"status", "ok"}})
             End Select
             Return Fail(404, "Not found")
         End If
