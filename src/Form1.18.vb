@@ -93,6 +93,7 @@ Partial Public Class Form1
         _outboundCurrentCampaign = campaign
         If Not sameCampaign Then
             _outboundCurrentContact = Nothing
+            UpdateOutboundContactUi(Nothing)
             _outboundCurrentAttemptId = 0
             _outboundAwaitingWrapup = False
             _outboundCallInProgress = False

@@ -94,8 +94,8 @@ Partial Public Class Form1
         End If
         _outboundCurrentContact = nextResult.Contact
         UpdateOutboundContactUi(nextResult.Contact)
-        ApplyOutboundFieldValues(nextResult.Contact)
         ClearOutboundWrapupInputs()
+        ApplyOutboundFieldValues(nextResult.Contact)
         ' Runs after _outboundCurrentContact is set, because the history request takes the
         ' campaign and contact ids from those fields.
         Await LoadOutboundAttemptHistoryAsync()

@@ -21,12 +21,12 @@ Partial Class Form1
             .AutoSize = True,
             .AutoSizeMode = AutoSizeMode.GrowAndShrink,
             .ColumnCount = 1,
-            .RowCount = 5,
+            .RowCount = 6,
             .Padding = New Padding(ScalePx(16), 0, ScalePx(16), ScalePx(8))
         }
-        ' One AutoSize row for each of the five panels added at rows 0 to 4. Keep RowCount, this
-        ' loop and the Controls.Add rows in step.
-        For i = 0 To 4
+        ' One AutoSize row for each of the five panels and the status line added at rows 0 to 5.
+        ' Keep RowCount, this loop and the Controls.Add rows in step.
+        For i = 0 To 5
             outboundLayout.RowStyles.Add(New RowStyle(SizeType.AutoSize))
         Next
 
@@ -50,7 +50,8 @@ Partial Class Form1
         outboundLayout.Controls.Add(contactPanel, 0, 1)
         outboundLayout.Controls.Add(historyPanel, 0, 2)
         outboundLayout.Controls.Add(actionsPanel, 0, 3)
-        outboundLayout.Controls.Add(wrapupPanel, 0, 4)
+        outboundLayout.Controls.Add(_outboundStatusLabel, 0, 4)
+        outboundLayout.Controls.Add(wrapupPanel, 0, 5)
 
         pnlViewOutbound.Controls.Add(outboundLayout)
         ' The wrap-up panel has already created the save button, so this returns at once. Both
