@@ -233,7 +233,8 @@ Partial Public Class Form1
 
         pnlViewContacts.Controls.Remove(txtContactsSearch)
         pnlViewContacts.Controls.Add(topBar)
-        topBar.BringToFront()
+        ' Sent to the back so it is docked before the Fill list, which then starts below it.
+        topBar.SendToBack()
 
         ' A Region is a fixed pixel shape, so it is rebuilt on every size change to keep the
         ' rounded outline matching the control.

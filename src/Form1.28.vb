@@ -303,7 +303,7 @@ Partial Public Class Form1
                 End If
                 g.FillRectangle(b, pie.Right + ScalePx(12), legendY + ScalePx(4), ScalePx(10), ScalePx(10))
             End Using
-            TextRenderer.DrawText(g, $"{slice.Item1}: {slice.Item2}%", pnlPieHost.Font, New Point(pie.Right + ScalePx(26), legendY), AppTheme.TextDark)
+            TextRenderer.DrawText(g, $"{slice.Item1}: {slice.Item2}%", pnlPieHost.Font, New Point(pie.Right + ScalePx(26), legendY), Color.WhiteSmoke)
             legendY += ScalePx(20)
         Next
         If total = 0 Then
