@@ -106,7 +106,7 @@ Public Class AppTests
             Assert.Equal({"901110001", "901110003"}, list.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).OrderBy(Function(t) t))
             Peek(Of TextBox)(form, "_historySearchBox").Text = "0003"
             Assert.Equal("901110003", list.Items.Cast(Of ListViewItem)().Single().Text)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -123,8 +123,7 @@ Public Class AppTests
             PumpUntil(Function() _server.Output.Contains("101 -> 998901234567"), "call back at the PBX")
             Peek(Of SipService)(form, "_sipService").HangupAsync()
             PumpUntil(Function() Not Peek(Of SipService)(form, "_sipService").HasActiveCall, "hang-up")
-            form.Close()
-            PumpUntil(Function() form.IsDisposed, "close")
+            Shut(form)
         End Using
     End Sub
 
@@ -148,7 +147,7 @@ Public Class AppTests
             Assert.Equal(recording, Peek(Of String)(player, "_filePath"))
             PumpUntil(Function() message() IsNot Nothing, "player error")
             Assert.StartsWith("Ошибка: ", message())
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -162,7 +161,7 @@ Public Class AppTests
             list.Items(0).Selected = True
             list.ContextMenuStrip.Items(0).PerformClick()
             Assert.Equal("901555666", Clipboard.GetText())
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -183,14 +182,14 @@ Public Class AppTests
                                           Peek(Of Button)(dialog, "btnSave").PerformClick()
                                       End Sub)
             form.mnuSettings.PerformClick()
-            form.Close()
+            Shut(form)
         End Using
         Using form As New Form1()
             Assert.Equal(ringtone, Peek(Of String)(form, "_ringtonePath"))
             Assert.Equal(20, Peek(Of Integer)(form, "_recordingRetentionDays"))
             Assert.Equal(10, Peek(Of Integer)(form, "_callHistoryRetentionDays"))
             Assert.Equal(-1, Peek(Of Integer)(form, "_micIndex"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -217,7 +216,7 @@ Public Class AppTests
             Assert.True(File.Exists(newRecording))
             Assert.Equal("901000011", HistoryList(form).Items.Cast(Of ListViewItem)().Single().Text)
             Assert.Equal("901000011", File.ReadAllLines(_historyFile).Single().Split(";"c)(2))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -241,11 +240,10 @@ Public Class AppTests
             Assert.True(SettingsHelper.LoadExternalAppEnabled())
 
             OnDialog(Of IncomingCallForm)(Sub(dialog) Peek(Of Button)(dialog, "btnAnswer").PerformClick())
-            _server.Admin("POST", "/admin/ring/?ext=101&from=901234567&hangup_after=1")
+            _server.Admin("POST", "/admin/ring/?ext=101&from=901234567&hangup_after=3")
             PumpUntil(Function() File.Exists(marker), "external app on answer")
             PumpUntil(Function() Not Peek(Of SipService)(form, "_sipService").HasActiveCall, "caller hangs up")
-            form.Close()
-            PumpUntil(Function() form.IsDisposed, "close")
+            Shut(form)
         End Using
         File.Delete(marker)
         File.Delete(script)
@@ -261,12 +259,12 @@ Public Class AppTests
                                           End Sub)
             form.mnuFile.DropDownItems.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Уведомления").PerformClick()
             Assert.False(Peek(Of Boolean)(form, "_notificationSoundEnabled"))
-            form.Close()
+            Shut(form)
         End Using
         Using form As New Form1()
             Assert.False(Peek(Of Boolean)(form, "_notificationSoundEnabled"))
             Assert.True(Peek(Of Boolean)(form, "_callEndedSoundEnabled"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -283,7 +281,7 @@ Public Class AppTests
             form.Size = New Size(form.Width + 60, form.Height + 40)
             Application.DoEvents()
             Dim size = form.Size
-            form.Close()
+            Shut(form)
             Using reopened As New Form1()
                 reopened.Show()
                 Application.DoEvents()
@@ -292,7 +290,7 @@ Public Class AppTests
                 Assert.Equal(size.Height, reopened.Height)
                 reopened.btnNavHistory.PerformClick()
                 Assert.Equal(size.Width, reopened.Width)
-                reopened.Close()
+                Shut(reopened)
             End Using
         End Using
     End Sub
@@ -314,7 +312,7 @@ Public Class AppTests
             form.btnNavHistory.PerformClick()
             form.mnuCloseView.PerformClick()
             Assert.False(form.pnlRight.Visible)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -354,8 +352,7 @@ Public Class AppTests
             form.mnuCheckUpdates.PerformClick()
             PumpUntil(Function() message() IsNot Nothing, "update error")
             Assert.Equal("Не удалось проверить обновления.", message())
-            form.Close()
-            PumpUntil(Function() form.IsDisposed, "close")
+            Shut(form)
         End Using
     End Sub
 
@@ -368,7 +365,7 @@ Public Class AppTests
             form.mnuAbout.PerformClick()
             PumpUntil(Function() message() IsNot Nothing, "about")
             Assert.StartsWith($"OmniPhone v{version.Major}.{version.Minor}.{version.Build}", message())
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -398,7 +395,7 @@ Public Class AppTests
             Assert.Equal("Ошибка звонка", Peek(Of Label)(form, "_statusBannerLabel").Text)
             Invoke(Peek(Of Label)(form, "_statusBannerClose"), "OnClick", EventArgs.Empty)
             Assert.False(banner.Visible)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -427,7 +424,7 @@ Public Class AppTests
             ' Started 270 s before it: only the file 30 s earlier is within 120 s.
             Assert.EndsWith(".flac", paths("901000022"))
             Assert.NotEqual(exact, paths("901000022"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 End Class

@@ -133,7 +133,7 @@ Public Class ContactsChatStatsTests
             Assert.Equal({"Бухгалтерия"}, form.lstContacts.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).ToArray())
             form.txtContactsSearch.Text = "Найти"
             Assert.Equal(onServer.Count, form.lstContacts.Items.Count)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -165,7 +165,7 @@ Public Class ContactsChatStatsTests
             ClickIcon(form, Row(form, "Тест Изменён"), 2)
             PumpUntil(Function() Row(form, "Тест Изменён") Is Nothing, "deleted row")
             Assert.DoesNotContain("Тест Изменён", serverNames())
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -209,7 +209,7 @@ Public Class ContactsChatStatsTests
             PumpUntil(Function() shown() IsNot Nothing, "warning shown")
             Assert.Contains("Контакт не найден", shown())
             Assert.NotNull(Row(form, "Временный"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -229,7 +229,7 @@ Public Class ContactsChatStatsTests
             Dim before = calls()
             ClickIcon(form, Row(form, "Дмитрий Орлов"), 0)
             PumpUntil(Function() calls() > before, "call reaches the PBX")
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -241,7 +241,7 @@ Public Class ContactsChatStatsTests
             Dim copy = form.lstContacts.ContextMenuStrip.Items.Cast(Of ToolStripItem)().Single()
             copy.PerformClick()
             Assert.Equal("74951234567", Clipboard.GetText())
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -262,7 +262,7 @@ Public Class ContactsChatStatsTests
                 PumpUntil(Function() Peek(Of List(Of ChatMessage))(panel, "_messages").Any(Function(m) m.Text = "История до входа"), "history")
                 Assert.False(Peek(Of List(Of ChatMessage))(panel, "_messages").First(Function(m) m.Text = "История до входа").IsOutgoing)
                 PumpUntil(Function() peer.Reads.Contains(1), "read receipt to the sender")
-                form.Close()
+                Shut(form)
             End Using
         Finally
             peer.Close()
@@ -290,7 +290,7 @@ Public Class ContactsChatStatsTests
                            Return True
                        End Function)
                 PumpUntil(Function() mine.IsRead, "read mark")
-                form.Close()
+                Shut(form)
             End Using
         Finally
             peer.Close()
@@ -332,7 +332,7 @@ Public Class ContactsChatStatsTests
             Await_(Function() peer.Service.SendCallControlAsync("unpause", "102"))
             peer.Close()
             PumpUntil(Function() Not ChatContactOf(form, 2).IsOnline, "offline event")
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -344,7 +344,7 @@ Public Class ContactsChatStatsTests
             PumpUntil(Function() Peek(Of Panel)(panel, "pnlAnnouncements").Visible, "announcements view")
             PumpUntil(Function() Peek(Of List(Of Announcement))(panel, "_announcements").Any(Function(a) a.Title = "Добро пожаловать"), "listed")
             Assert.True(AllControls(Peek(Of FlowLayoutPanel)(panel, "pnlAnnouncementsList")).Any(Function(c) c.Text = "Добро пожаловать"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -353,7 +353,7 @@ Public Class ContactsChatStatsTests
         Using form = SignedIn("op1", "op1pass", _server)
             PumpUntil(Function() ChatContactOf(form, 2) IsNot Nothing, "chat list")
             Assert.False(Peek(Of ChatPanel)(form, "_chatPanel").CanCreateAnnouncements)
-            form.Close()
+            Shut(form)
         End Using
         Using form = SignedIn("sup", "suppass", _server)
             Dim panel = Peek(Of ChatPanel)(form, "_chatPanel")
@@ -371,7 +371,7 @@ Public Class ContactsChatStatsTests
             PumpUntil(Function() Peek(Of List(Of Announcement))(panel, "_announcements").Any(Function(a) a.Title = "Планёрка"), "created and listed")
             Dim onServer = Await_(Function() Peek(Of ChatService)(form, "_chatService").GetAnnouncementsAsync())
             Assert.Contains(onServer, Function(a) a.Title = "Планёрка" AndAlso a.Body = "В 10:00 в переговорной" AndAlso a.AuthorName = "Вера Кузнецова")
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -395,7 +395,7 @@ Public Class ContactsChatStatsTests
             Finally
                 peer.Close()
             End Try
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -436,7 +436,7 @@ Public Class ContactsChatStatsTests
                     If share.Item1 = 0 Then Assert.DoesNotContain(share.Item2.ToArgb(), seen)
                 Next
             End Using
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 

@@ -38,7 +38,7 @@ Public Class OutboundTests
             PumpUntil(Function() Text(form, "_outboundSummaryLabel").StartsWith("Всего: 2 •"), "second campaign summary")
             Assert.Equal("Режим: Preview • Макс. попыток: 2", Text(form, "_outboundModeLabel"))
             Assert.Equal("Окно: 10:00 - 20:00 • Дни: Сб,Вс", Text(form, "_outboundWindowLabel"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -58,7 +58,7 @@ Public Class OutboundTests
             Finally
                 Wait(sup.SetOutboundCampaignStatusAsync(1, "active"))
             End Try
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -85,7 +85,7 @@ Public Class OutboundTests
             Assert.Equal("Статус: active", Text(form, "_outboundCampaignStateLabel"))
             Assert.True(Peek(Of Button)(form, "_outboundNextButton").Enabled)
             Assert.Contains("campaign 1 'Опрос клиентов' -> active by sup", _server.Output)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -115,7 +115,7 @@ Public Class OutboundTests
             Assert.Equal(held.FullName, Text(form, "_outboundContactName"))
             Assert.Equal(note, Peek(Of Dictionary(Of Integer, Control))(form, "_outboundFieldInputs")(2).Text)
             Assert.Contains("Перезвонить", Text(form, "_outboundHistoryLabel"))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -131,7 +131,7 @@ Public Class OutboundTests
             Assert.False(Peek(Of Button)(form, "_outboundCallButton").Enabled)
             Assert.False(Peek(Of Button)(form, "_outboundNextButton").Enabled)
             Assert.True(Peek(Of Button)(form, "_outboundSaveButton").Enabled)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -173,7 +173,7 @@ Public Class OutboundTests
             ' The wrap-up inputs are cleared for the next contact.
             Assert.Null(Peek(Of ComboBox)(form, "_outboundDispositionCombo").SelectedItem)
             watcher.Dispose()
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -212,7 +212,7 @@ Public Class OutboundTests
             Finally
                 Wait(sup.SetOutboundCampaignStatusAsync(2, "paused"))
             End Try
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 

@@ -36,7 +36,7 @@ Public Class SessionTests
             PumpUntil(Function() Peek(Of Boolean)(form, "_callTagsLoaded"), "call topics")
             PumpUntil(Function() Peek(Of System.Collections.IList)(form, "_chatContacts")?.Count = 2, "chat contacts")
             Assert.Contains("101 registered", Since(mark))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -77,7 +77,7 @@ Public Class SessionTests
             Assert.Equal("Оффлайн", form.lblRegStatus.Text)
             Assert.Equal(1, System.Text.RegularExpressions.Regex.Matches(Since(mark), "POST /api/login/").Count)
             Assert.DoesNotContain("REGISTER", Since(mark))
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -96,7 +96,7 @@ Public Class SessionTests
                                            End Sub)
                 first.btnNavMessages.PerformClick()
                 PumpUntil(Function() Peek(Of Boolean)(first, "_isRegistered"), "first registration")
-                first.Close()
+                Shut(first)
             End Using
 
             Dim mark = _server.Output.Length
@@ -107,7 +107,7 @@ Public Class SessionTests
                 Assert.Empty(Application.OpenForms.OfType(Of ChatLoginForm)())
                 Assert.Contains("""username"":""op2""", Since(mark))
                 Assert.Equal("Онлайн", second.lblRegStatus.Text)
-                second.Close()
+                Shut(second)
             End Using
         Finally
             Registry.CurrentUser.DeleteSubKeyTree("Software\OmniPhone\Chat", False)
@@ -140,7 +140,7 @@ Public Class SessionTests
             PickStatus(form, "_statusItemOnline")
             PumpUntil(Function() Since(mark).Contains("call_control: op1 (101) unpause"), "unpause")
             Assert.Equal("Онлайн", form.lblRegStatus.Text)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -158,7 +158,7 @@ Public Class SessionTests
             Assert.Equal("Оффлайн", form.lblRegStatus.Text)
             Assert.False(Peek(Of Boolean)(form, "_isChatLoggedIn"))
             Assert.False(Peek(Of Timer)(form, "tmrKeepAlive").Enabled)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -175,7 +175,7 @@ Public Class SessionTests
             Dim mark = _server.Output.Length
             Invoke(form, "tmrKeepAlive_Tick", timer, EventArgs.Empty)
             PumpUntil(Function() Since(mark).Contains("<< OPTIONS sip:127.0.0.1:" & _server.SipPort), "OPTIONS")
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 
@@ -194,7 +194,7 @@ Public Class SessionTests
             Assert.False(Peek(Of Boolean)(form, "_isRegistered"))
             Assert.True(Peek(Of Panel)(form, "_statusBannerPanel").Visible)
             Assert.Equal("Ошибка регистрации", Peek(Of Label)(form, "_statusBannerLabel").Text)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 End Class

@@ -14,7 +14,7 @@ Public Class StartTests
                 Assert.True(button.Visible)
             Next
             Assert.Equal("OmniPhone", form.Text)
-            form.Close()
+            Shut(form)
         End Using
     End Sub
 End Class

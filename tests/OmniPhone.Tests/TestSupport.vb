@@ -130,6 +130,15 @@ Public Module Ui
         End While
     End Sub
 
+    ''' <summary>
+    ''' Closes the main form as a user does and waits until it is gone: a registered phone first
+    ''' unregisters, and the closed form drops its sockets.
+    ''' </summary>
+    Public Sub Shut(form As Form1)
+        form.Close()
+        PumpUntil(Function() form.IsDisposed, "close", 10000)
+    End Sub
+
     ''' <summary>Runs action on the dialog of type T as soon as it shows (it may be modal).</summary>
     Public Sub OnDialog(Of T As Form)(action As Action(Of T))
         Dim timer As New Timer With {.Interval = 50}
