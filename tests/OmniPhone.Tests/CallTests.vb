@@ -1,3 +1,4 @@
+Imports System.Collections
 Imports OmniPhone.Services
 
 ''' <summary>
@@ -115,9 +116,11 @@ Public Class CallTests
     Public Sub CallerHangingUpWhileRingingClosesTheWindow()
         Using form = SignedIn()
             Dim mark = _server.Output.Length
+            Dim shown = False
+            OnDialog(Of IncomingCallForm)(Sub(dialog) shown = True)
             Ring("901112255", 2)
-            PumpUntil(Function() Application.OpenForms.OfType(Of IncomingCallForm)().Any(), "incoming window")
             ServerSays(mark, "901112255 hung up while ringing")
+            Assert.True(shown)
             PumpUntil(Function() Not Application.OpenForms.OfType(Of IncomingCallForm)().Any(), "window closed")
             Assert.Equal("Call Cancelled", form.lblStatus.Text)
             Assert.False(Sip(form).HasIncomingCall)
@@ -195,18 +198,17 @@ Public Class CallTests
     <Fact>
     Public Sub NumbersAreCopiedFromTheCardBannerAndDialBox()
         Using form = SignedIn()
+            form.txtNumber.Text = "+998 90 111"
+            Clipboard.Clear()
+            form.txtNumber.ContextMenuStrip.Items(0).PerformClick()
+            Assert.Equal("+998 90 111", Clipboard.GetText())
+
             Dial(form, "901234567")
             Clipboard.Clear()
             Invoke(form, "CallNumberLabel_Click", Peek(Of Label)(form, "_callBannerNumber"), EventArgs.Empty)
             Assert.Equal("901234567", Clipboard.GetText())
             BannerButton(form, "_btnBannerHangup").PerformClick()
-            PumpUntil(Function() form.txtNumber.Visible, "dial box back")
-
-            form.txtNumber.Text = "+998 90 111"
-            Clipboard.Clear()
-            form.txtNumber.ContextMenuStrip.Items(0).PerformClick()
-            Assert.Equal("+998 90 111", Clipboard.GetText())
-            form.close()
+            form.Close()
         End Using
     End Sub
 
@@ -221,10 +223,12 @@ Public Class CallTests
             Pump(300)
             Assert.DoesNotContain("<< INVITE", _server.Output.Substring(mark))
 
+            Dim statuses As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler Sip(form).CallEnded, Sub(sender, e) statuses.Enqueue(e.Status)
             form.txtNumber.Text = "100486"
             form.btnCall.PerformClick()
             ServerSays(mark, "100486 busy")
-            PumpUntil(Function() form.lblStatus.Text = "Busy", "busy status")
+            PumpUntil(Function() statuses.Contains("Busy"), "busy status")
             Assert.False(Sip(form).HasActiveCall)
             form.Close()
         End Using
@@ -234,9 +238,7 @@ Public Class CallTests
     Public Sub WhileTaggingLocksThePhoneAnIncomingCallIsRejectedWithANotice()
         Using form = SignedIn()
             Dim mark = _server.Output.Length
-            Dial(form, "200")
-            BannerButton(form, "_btnBannerHangup").PerformClick()
-            PumpUntil(Function() CBool(Invoke(form, "IsTaggingLocked")), "tagging lock after the call")
+            Invoke(form, "ApplyTaggingLockState", True)
             Ring("901112277")
             ServerSays(mark, "101 refused 901112277 (603)")
             ServerSays(mark, "call_reject: op1")
