@@ -4,8 +4,8 @@ Imports System.IO
 Partial Public Class Form1
     Inherits Form
 
-    Private _queueWaitingItems As List(Of QueueCaller)
-    Private _queueMissedItems As List(Of MissedCallEntry)
+    Private _queueWaitingItems As New List(Of QueueCaller)
+    Private _queueMissedItems As New List(Of MissedCallEntry)
     Private _queueWaitingCountOverride As Integer?
     Private _registrationUiState As OmniPhone.Services.SipRegistrationState
     Private _taggingEnabled As Boolean

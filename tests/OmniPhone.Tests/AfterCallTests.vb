@@ -1,0 +1,267 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports OmniPhone.Services
+
+''' <summary>
+''' Jobs 20-23 and 41-42: what happens after a call — the history log, the call topic, the queue
+''' panel, the external program, the recording and its upload, and the retention purge.
+''' </summary>
+<Collection("UI")>
+Public Class AfterCallTests
+    Private ReadOnly _server As ServerFixture
+
+    Public Sub New(server As ServerFixture)
+        _server = server
+    End Sub
+
+    ''' <summary>Signs op1 in and waits for the phone line and the AMI socket.</summary>
+    Private Shared Sub SignInOp1(form As Form1, server As ServerFixture, output As Func(Of String))
+        Dim sockets = Regex.Matches(output(), "WS supervisor open: op1").Count
+        form.Show()
+        SignIn(form, server, "op1", "op1pass")
+        PumpUntil(Function() Peek(Of Boolean)(form, "_isRegistered"), "registration")
+        PumpUntil(Function() Regex.Matches(output(), "WS supervisor open: op1").Count > sockets, "supervisor socket")
+    End Sub
+
+    Private Sub SignInOp1(form As Form1)
+        SignInOp1(form, _server, Function() _server.Output)
+    End Sub
+
+    ''' <summary>
+    ''' An outside caller rings ext 101, is answered in the incoming-call window and hangs up after
+    ''' two seconds. Returns the AMI Uniqueid the server gave the call.
+    ''' </summary>
+    Private Shared Function AnsweredCall(ring As Action(Of String), output As Func(Of String), from As String) As String
+        OnDialog(Of IncomingCallForm)(Sub(d) Peek(Of Button)(d, "btnAnswer").PerformClick())
+        ring($"/admin/ring/?ext=101&from={from}&hangup_after=2")
+        Dim pattern = $"\[call end\] ext 101 in {from} answered=True .* uniqueid=(\S+)"
+        PumpUntil(Function() Regex.IsMatch(output(), pattern), "answered call ends")
+        Return Regex.Match(output(), pattern).Groups(1).Value
+    End Function
+
+    Private Function AnsweredCall(from As String) As String
+        Return AnsweredCall(Sub(q) _server.Admin("POST", q), Function() _server.Output, from)
+    End Function
+
+    ''' <summary>
+    ''' Closes as the user does: a registered phone first unregisters and closes itself two seconds
+    ''' later; only then is its SIP line shut, so the next test's phone gets the calls.
+    ''' </summary>
+    Private Shared Sub CloseForm(form As Form1)
+        form.Close()
+        PumpUntil(Function() form.IsDisposed, "phone closed", 10000)
+    End Sub
+
+    Private Shared Function TagPopup(form As Form1) As Form
+        Return Peek(Of Form)(form, "_callTagPopupHost")
+    End Function
+
+    Private Shared Function HistoryRows() As String()
+        Dim file = AppSettings.GetCallHistoryFile(0)
+        Return If(IO.File.Exists(file), IO.File.ReadAllLines(file), New String() {})
+    End Function
+
+    ' ---- Job 20 ----
+
+    <Fact>
+    Public Sub EveryCallIsLoggedAndShownInHistory()
+        Using form As New Form1()
+            SignInOp1(form)
+            ' Not answered: the caller gives up while it rings.
+            _server.Admin("POST", "/admin/ring/?ext=101&from=901000201&hangup_after=1")
+            PumpUntil(Function() HistoryRows().Any(Function(r) r.Contains(";Incoming;901000201;Caller cancelled;-;")), "missed call logged")
+            AnsweredCall("901000202")
+            PumpUntil(Function() HistoryRows().Any(Function(r) Regex.IsMatch(r, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d;Incoming;901000202;Remote ended;00:0[0-3];")), "answered call logged")
+
+            form.btnNavHistory.PerformClick()
+            Dim shown = Peek(Of ListView)(form, "_historyListView").Items.Cast(Of ListViewItem)().Select(Function(i) DirectCast(i.Tag, CallLogEntry)).ToList()
+            Dim answered = shown.First(Function(en) en.Number = "901000202")
+            Assert.Equal("Incoming", answered.Direction)
+            Assert.Matches("^00:0[0-3]$", answered.Duration)
+            Assert.Equal(DateTime.Now.ToString("HH:mm"), Invoke(form, "FormatHistoryTime", answered))
+            Assert.Contains(shown, Function(en) en.Number = "901000201" AndAlso en.Status = "Caller cancelled")
+            CloseForm(form)
+        End Using
+    End Sub
+
+    ' ---- Job 21 ----
+
+    <Fact>
+    Public Sub TopicPopupAtCallEndSavesTheTagWithThePushedUniqueid()
+        Using form As New Form1()
+            SignInOp1(form)
+            Dim uniqueId = AnsweredCall("901000203")
+            PumpUntil(Function() TagPopup(form) IsNot Nothing AndAlso TagPopup(form).Visible AndAlso
+                          Peek(Of Label)(form, "_callTagSelectionLabel").Text = "Требуется выбрать тему звонка.", "topic prompt")
+
+            Dim list = Peek(Of FlowLayoutPanel)(form, "_callTagList")
+            Dim click = Sub(name As String) list.Controls.OfType(Of Button)().First(Function(b) b.Text = name).PerformClick()
+            click("Продажи")
+            Assert.Equal({"Консультация", "Заказ"}, list.Controls.OfType(Of Button)().Select(Function(b) b.Text).ToArray())
+            Peek(Of Button)(form, "_callTagBackButton").PerformClick()
+            click("Продажи")
+            click("Консультация")
+            Peek(Of TextBox)(form, "_callTagCommentText").Text = "перезвонить"
+            Peek(Of Button)(form, "_callTagSaveButton").PerformClick()
+
+            PumpUntil(Function() Not TagPopup(form).Visible, "popup closes after save")
+            Dim saved = _server.Output.Substring(_server.Output.IndexOf("save_tag: call"))
+            Assert.StartsWith($"save_tag: call {uniqueId} tagged 'Консультация' by op1 comment='перезвонить'", saved)
+            Assert.Contains("call_control: op1 (101) unpause", saved)
+            Assert.True(form.btnCall.Enabled)
+            CloseForm(form)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UntilTheTopicIsSavedThePhoneStaysLocked()
+        Using form As New Form1()
+            SignInOp1(form)
+            AnsweredCall("901000204")
+            PumpUntil(Function() Peek(Of Label)(form, "_callTagSelectionLabel")?.Text = "Требуется выбрать тему звонка.", "topic prompt")
+            Assert.Contains("call_control: op1 (101) pause", _server.Output)
+            Assert.False(form.btnCall.Enabled)
+            Assert.False(form.btn5.Enabled)
+            Assert.True(form.txtNumber.ReadOnly)
+            TagPopup(form).Close()
+            Assert.True(TagPopup(form).Visible)
+
+            ' A caller now is turned away without ringing, and the server is told.
+            Dim windows = 0
+            OnDialog(Of IncomingCallForm)(Sub(d) windows += 1)
+            _server.Admin("POST", "/admin/ring/?ext=101&from=901000205")
+            PumpUntil(Function() _server.Output.Contains("call_reject: op1") AndAlso _server.Output.Contains("101 refused 901000205 (603)"), "call refused while locked")
+            Pump(300)
+            Assert.Equal(0, windows)
+            CloseForm(form)
+        End Using
+    End Sub
+
+    ' ---- Job 23 ----
+
+    <Fact>
+    Public Sub QueuePanelShowsWaitingCallersFromThePollingAndTheQueueEvent()
+        ' A caller for a line nobody has registered becomes a missed call on the server.
+        _server.Admin("POST", "/admin/ring/?ext=109&from=901000206")
+        Using form As New Form1()
+            SignInOp1(form)
+            PumpUntil(Function() Peek(Of List(Of MissedCallEntry))(form, "_queueMissedItems").Any(Function(m) m.Number = "901000206"), "missed calls loaded")
+
+            form.btnNavPhone.PerformClick()
+            Dim summary = Peek(Of Label)(form, "_queueWaitingSummary")
+            Dim waiting = Peek(Of ListView)(form, "_queueWaitingList")
+            Dim rows As List(Of ListViewItem) = Nothing
+            Dim countWhileRinging As String = Nothing
+            ' The incoming-call window is modal: the panel is read from a timer while it rings,
+            ' once the polling has brought the caller in.
+            OnDialog(Of IncomingCallForm)(Sub(d)
+                                              countWhileRinging = summary.Text
+                                              Dim check As New Timer With {.Interval = 100}
+                                              AddHandler check.Tick, Sub()
+                                                                         If Not waiting.Items.Cast(Of ListViewItem)().Any(Function(i) i.SubItems(1).Text = "901000207") Then Return
+                                                                         check.Stop()
+                                                                         Invoke(form, "OnQueueMoreClicked", Peek(Of LinkLabel)(form, "_queueWaitingMoreLink"), Nothing)
+                                                                         Dim popup = Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Text = "Очередь")
+                                                                         rows = popup.Controls.OfType(Of ListView)().Single().Items.Cast(Of ListViewItem)().ToList()
+                                                                         popup.Close()
+                                                                         d.Close()
+                                                                     End Sub
+                                              check.Start()
+                                          End Sub)
+            _server.Admin("POST", "/admin/ring/?ext=101&from=901000207")
+            PumpUntil(Function() rows IsNot Nothing, "caller polled into the waiting list", 15000)
+            Assert.Equal("Ожидают: 1", countWhileRinging)
+            Assert.Contains(rows, Function(i) i.Text = "1" AndAlso i.SubItems(1).Text = "901000207" AndAlso i.SubItems(3).Text = "operators")
+            CloseForm(form)
+        End Using
+    End Sub
+
+    ' ---- Job 22 ----
+
+    <Fact>
+    Public Sub AnsweringStartsTheExternalProgram()
+        ' Under Mono only a local program can be started (shell-opening a URL fails inside Mono).
+        Dim dir = Path.Combine(Path.GetTempPath(), "h7-app-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim program = Path.Combine(dir, "crm.sh")
+        Dim marker = Path.Combine(dir, "started.txt")
+        File.WriteAllText(program, $"#!/bin/sh{vbLf}echo started >> ""{marker}""{vbLf}")
+        Process.Start("chmod", $"+x ""{program}""").WaitForExit()
+        Try
+            Using form As New Form1()
+                SignInOp1(form)
+                OnDialog(Of IntegrationForm)(Sub(d)
+                                                 Peek(Of TextBox)(d, "txtPath").Text = program
+                                                 Peek(Of ComboBox)(d, "cmbTrigger").SelectedIndex = 1
+                                                 Peek(Of Button)(d, "btnSave").PerformClick()
+                                             End Sub)
+                form.mnuFile.DropDownItems.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Интеграция").PerformClick()
+                Assert.Equal(program, SettingsHelper.LoadExternalAppPath())
+
+                AnsweredCall("901000208")
+                PumpUntil(Function() File.Exists(marker), "external program started")
+                Assert.Equal("started", File.ReadAllText(marker).Trim())
+                CloseForm(form)
+            End Using
+        Finally
+            SettingsHelper.SaveExternalAppSettings("", "", False, 0)
+        End Try
+    End Sub
+
+    ' ---- Job 41 ----
+
+    <Fact>
+    Public Sub StereoCallIsRecordedLinkedToItsRowAndUploaded()
+        Using form As New Form1()
+            SignInOp1(form)
+            AnsweredCall("901000209")
+            Dim pattern = "recording stored: (\S+) \((\d+) bytes\) call_id=\S+ sip_call_id=\S+@127\.0\.0\.1 direction=Incoming number=901000209 "
+            PumpUntil(Function() Regex.IsMatch(_server.Output, pattern), "recording uploaded")
+            Dim stored = Regex.Match(_server.Output, pattern)
+
+            Dim local = Directory.GetFiles(AppSettings.GetRecordingsRoot(1), Path.GetFileName(stored.Groups(1).Value), SearchOption.AllDirectories).Single()
+            Assert.Equal("fLaC", Text.Encoding.ASCII.GetString(File.ReadAllBytes(local), 0, 4))
+            Assert.Equal(New FileInfo(local).Length, Long.Parse(stored.Groups(2).Value))
+            PumpUntil(Function() Not File.Exists(local & ".upload.json"), "sidecar removed")
+            Dim history = Peek(Of CallHistoryService)(form, "_historyService")
+            PumpUntil(Function() history.History.Any(Function(en) en.Number = "901000209" AndAlso en.RecordingPath = local), "recording linked to its row")
+            CloseForm(form)
+        End Using
+    End Sub
+
+    ' ---- Job 42 ----
+
+    <Fact>
+    Public Sub SavingSettingsPurgesOldRecordingsAndHistoryRows()
+        Dim historyFile = AppSettings.GetCallHistoryFile(0)
+        Directory.CreateDirectory(Path.GetDirectoryName(historyFile))
+        File.AppendAllText(historyFile, $"2020-01-10 10:00:00;Incoming;900000042;Remote ended;00:05;{Environment.NewLine}")
+        Using form As New Form1()
+            SignInOp1(form)
+            ' An old recording cannot be made here: under Mono the creation time is the inode change
+            ' time, which cannot be set back. A fresh one must survive, an empty day folder must go.
+            Dim emptyDay = Path.Combine(AppSettings.RecordingsRoot, "20200110")
+            Directory.CreateDirectory(emptyDay)
+            Dim fresh = Path.Combine(AppSettings.RecordingsRoot, DateTime.Now.ToString("yyyyMMdd"), "call_fresh.flac")
+            Directory.CreateDirectory(Path.GetDirectoryName(fresh))
+            File.WriteAllText(fresh, "x")
+            AnsweredCall("901000210")
+            PumpUntil(Function() HistoryRows().Any(Function(r) r.Contains(";901000210;")), "new call logged")
+
+            OnDialog(Of SettingsForm)(Sub(d)
+                                          Peek(Of NumericUpDown)(d, "nudRecordingRetentionDays").Value = 30
+                                          Peek(Of NumericUpDown)(d, "nudHistoryRetentionDays").Value = 30
+                                          Peek(Of Button)(d, "btnSave").PerformClick()
+                                      End Sub)
+            form.mnuSettings.PerformClick()
+
+            Assert.False(Directory.Exists(emptyDay))
+            Assert.True(File.Exists(fresh))
+            Assert.DoesNotContain(HistoryRows(), Function(r) r.Contains(";900000042;"))
+            Assert.Contains(HistoryRows(), Function(r) r.Contains(";901000210;"))
+            Assert.Equal(30, SettingsHelper.GetRegistryInt(AppSettings.RegistryPath, "RecordingRetentionDays"))
+            CloseForm(form)
+        End Using
+    End Sub
+End Class
