@@ -171,6 +171,7 @@ Namespace SIPSorcery.Media
         ' Reorder buffer (AudioStream.AddBuffer).
         Private ReadOnly _held As New SortedList(Of Integer, Tuple(Of RTPPacket, DateTime))
         Private _nextSequence As Integer = -1
+        Private _heldSsrc As UInteger
 
         Public Property AcceptRtpFromAny As Boolean
         Public ReadOnly Property AudioStream As New AudioStream()
@@ -366,11 +367,25 @@ Namespace SIPSorcery.Media
 
         ' RFC 4733 telephone-event: events 0-9, 10 = *, 11 = #; three packets, then the end
         ' packet three times, all with the event's starting timestamp.
+        ' Keys pressed in quick succession go out one event after the other, each with its own
+        ' timestamp, so the far end sees every digit.
+        Private ReadOnly _dtmfGate As New SemaphoreSlim(1, 1)
+
         Friend Async Function SendDtmfAsync(key As Byte) As Task
             If key > 15 Then Throw New ArgumentOutOfRangeException(NameOf(key))
+            Await _dtmfGate.WaitAsync().ConfigureAwait(False)
+            Try
+                Await SendDtmfEventAsync(key).ConfigureAwait(False)
+            Finally
+                _dtmfGate.Release()
+            End Try
+        End Function
+
+        Private Async Function SendDtmfEventAsync(key As Byte) As Task
             Dim eventTimestamp As UInteger
             SyncLock _lock
                 eventTimestamp = _timestamp
+                _timestamp = CUInt((CLng(_timestamp) + 4 * 160) And &HFFFFFFFFL)
             End SyncLock
             For stepIndex = 1 To 6
                 Dim isEnd = stepIndex > 3
@@ -429,8 +444,14 @@ Namespace SIPSorcery.Media
         Private Function Reorder(packet As RTPPacket) As List(Of RTPPacket)
             Dim ready As New List(Of RTPPacket)
             Dim seq As Integer = packet.Header.SequenceNumber
-            If _nextSequence < 0 Then _nextSequence = seq
             Dim offset = ((seq - _nextSequence) And &HFFFF)
+            If _nextSequence < 0 OrElse packet.Header.SyncSource <> _heldSsrc OrElse (offset >= &H8000 AndAlso &H10000 - offset > 100) Then
+                ' First packet, a new stream, or a sequence jump: start over from this packet.
+                _held.Clear()
+                _heldSsrc = packet.Header.SyncSource
+                _nextSequence = seq
+                offset = 0
+            End If
             If offset >= &H8000 Then Return ready ' late: already played past it
             If Not _held.ContainsKey(offset) Then _held.Add(offset, Tuple.Create(packet, DateTime.UtcNow))
             Dim limit = DateTime.UtcNow - AudioStream.BufferDelay

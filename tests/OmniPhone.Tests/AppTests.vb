@@ -374,6 +374,7 @@ Public Class AppTests
         Dim form As New Form1()
         form.Show()
         SignIn(form, _server, "op1", "op1pass")
+        PumpUntil(Function() Peek(Of Boolean)(form, "_isRegistered"), "registration")
         PumpUntil(Function() _server.Admin("GET", "/admin/state/").Contains("""101"":"), "registered at the PBX")
         Dim watch = Stopwatch.StartNew()
         form.mnuExit.PerformClick()

@@ -115,19 +115,27 @@ Public Module Ui
 
     Public Sub PumpUntil(condition As Func(Of Boolean), what As String, Optional timeoutMs As Integer = 20000)
         Dim watch = Stopwatch.StartNew()
-        While Not condition()
-            If watch.ElapsedMilliseconds > timeoutMs Then Throw New TimeoutException(what)
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
+        ' A message box that pops up meanwhile runs its own loop inside DoEvents; past the deadline
+        ' it is closed, so the wait ends as a failure instead of hanging the run.
+        Using guard As New Timer With {.Interval = 500}
+            AddHandler guard.Tick, Sub()
+                                       If watch.ElapsedMilliseconds <= timeoutMs Then Return
+                                       For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                           dialog.Close()
+                                       Next
+                                   End Sub
+            guard.Start()
+            While Not condition()
+                If watch.ElapsedMilliseconds > timeoutMs Then Throw New TimeoutException(what)
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+        End Using
     End Sub
 
     Public Sub Pump(milliseconds As Integer)
         Dim watch = Stopwatch.StartNew()
-        While watch.ElapsedMilliseconds < milliseconds
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
+        PumpUntil(Function() watch.ElapsedMilliseconds >= milliseconds, "pump", milliseconds + 10000)
     End Sub
 
     ''' <summary>
@@ -137,7 +145,14 @@ Public Module Ui
     Public Sub Shut(form As Form1)
         form.Close()
         PumpUntil(Function() form.IsDisposed, "close", 10000)
+        ' A dialog a test waited for in vain must not be answered in the next test.
+        For Each waiting In _dialogWaits.ToList()
+            waiting.Dispose()
+        Next
+        _dialogWaits.Clear()
     End Sub
+
+    Private ReadOnly _dialogWaits As New List(Of Timer)
 
     ''' <summary>Runs action on the dialog of type T as soon as it shows (it may be modal).</summary>
     Public Sub OnDialog(Of T As Form)(action As Action(Of T))
@@ -147,8 +162,10 @@ Public Module Ui
                                    If dialog Is Nothing OrElse Not dialog.Visible Then Return
                                    timer.Stop()
                                    timer.Dispose()
+                                   _dialogWaits.Remove(timer)
                                    action(dialog)
                                End Sub
+        _dialogWaits.Add(timer)
         timer.Start()
     End Sub
 
@@ -179,6 +196,10 @@ Public Module Ui
     ''' and sent.
     ''' </summary>
     Public Sub SignIn(form As Form1, server As ServerFixture, user As String, password As String)
+        ' A phone left open by a failed test would still hold the line.
+        For Each leftover In Application.OpenForms.OfType(Of Form1)().Where(Function(f) f IsNot form).ToList()
+            Shut(leftover)
+        Next
         OnDialog(Of ChatLoginForm)(Sub(dialog)
                                        Peek(Of TextBox)(dialog, "txtServer").Text = server.Url
                                        Peek(Of TextBox)(dialog, "txtUsername").Text = user
