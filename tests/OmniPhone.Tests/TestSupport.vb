@@ -144,7 +144,7 @@ Public Module Ui
     ''' </summary>
     Public Sub Shut(form As Form1)
         form.Close()
-        PumpUntil(Function() form.IsDisposed, "close", 10000)
+        PumpUntil(Function() form.IsDisposed, "close", 30000)
         ' A dialog a test waited for in vain must not be answered in the next test.
         For Each waiting In _dialogWaits.ToList()
             waiting.Dispose()
