@@ -55,8 +55,11 @@ Public Class AfterCallTests
 
     ' ---- Job 20 ----
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub EveryCallIsLoggedAndShownInHistory()
+        ' Under Mono the hidden history grid cannot take a new row when rows were loaded at start
+        ' (its DataGridView throws), so this test starts without history.
+        File.Delete(AppSettings.GetCallHistoryFile(0))
         Using form As New Form1()
             SignInOp1(form)
             ' Not answered: the caller gives up while it rings.
@@ -78,7 +81,7 @@ Public Class AfterCallTests
 
     ' ---- Job 21 ----
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub TopicPopupAtCallEndSavesTheTagWithThePushedUniqueid()
         Using form As New Form1()
             SignInOp1(form)
@@ -105,7 +108,7 @@ Public Class AfterCallTests
         End Using
     End Sub
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub UntilTheTopicIsSavedThePhoneStaysLocked()
         Using form As New Form1()
             SignInOp1(form)
@@ -170,7 +173,7 @@ Public Class AfterCallTests
 
     ' ---- Job 41 ----
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub StereoCallIsRecordedLinkedToItsRowAndUploaded()
         Using form As New Form1()
             SignInOp1(form)

@@ -220,7 +220,7 @@ Public Class AppTests
         End Using
     End Sub
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub IntegrationAppIsSavedAndStartedWhenACallIsAnswered()
         Dim marker = Path.Combine(Path.GetTempPath(), $"omniphone-crm-{Guid.NewGuid():N}")
         Dim script = marker & ".sh"

@@ -112,7 +112,7 @@ Public Class CallTests
         End Using
     End Sub
 
-    <Fact(Skip:="Flaky after other call tests in the same run: the incoming call is sometimes not answered in time; open in the notes")>
+    <Fact>
     Public Sub CallerHangingUpWhileRingingClosesTheWindow()
         Using form = SignedIn()
             Dim mark = _server.Output.Length

@@ -45,6 +45,11 @@ Public Class ServerFixture
     End Property
 
     Public Sub New()
+        ' On a machine without a sound card Mono's system sounds never return, each holding a pool
+        ' thread, until the pool starves; ALSA's null device plays them instead.
+        Dim nullSound = Path.Combine(Path.GetTempPath(), "omniphone-null-sound.conf")
+        File.WriteAllText(nullSound, "pcm.!default { type null }")
+        Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", nullSound)
         Registry.CurrentUser.DeleteSubKeyTree("Software\OmniPhone", False)
         Dim appData = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "OmniPhone")
         If Directory.Exists(appData) Then Directory.Delete(appData, True)
