@@ -57,8 +57,9 @@ Public Class AfterCallTests
 
     <Fact>
     Public Sub EveryCallIsLoggedAndShownInHistory()
-        ' Under Mono the hidden history grid cannot take a new row when rows were loaded at start
-        ' (its DataGridView throws), so this test starts without history.
+        ' Under Mono the hidden history grid, bound to rows loaded at start, holds a current cell,
+        ' and a row inserted at the top then throws inside its DataGridView before the row is
+        ' written: this test starts without history.
         File.Delete(AppSettings.GetCallHistoryFile(0))
         Using form As New Form1()
             SignInOp1(form)
