@@ -186,7 +186,7 @@ Namespace SIPSorcery.Media
             _formats = If(_source IsNot Nothing, _source.GetAudioSourceFormats(), New AudioEncoder().SupportedFormats)
             _socket = BindRtpSocket(If(config.BindAddress, IPAddress.Any), config.RtpPortRange)
             _port = DirectCast(_socket.LocalEndPoint, IPEndPoint).Port
-            Dim t As New Thread(AddressOf ReceiveLoop) With {.IsBackground = True, .Name = "RTP " & _port}
+            Dim t As New Thread(Sub() UdpReceiver.Run(_socket, 2048, Function() _closed, "RTP packet", AddressOf OnDatagram)) With {.IsBackground = True, .Name = "RTP " & _port}
             t.Start()
         End Sub
 
@@ -407,37 +407,19 @@ Namespace SIPSorcery.Media
             Next
         End Function
 
-        Private Sub ReceiveLoop()
-            Dim buffer(2047) As Byte
-            While Not _closed
-                Dim from As EndPoint = New IPEndPoint(IPAddress.Any, 0)
-                Dim count As Integer
-                Try
-                    count = _socket.ReceiveFrom(buffer, from)
-                Catch ex As SocketException
-                    If _closed Then Exit While
-                    Continue While
-                Catch
-                    Exit While
-                End Try
-                Try
-                    Dim packet = RTPPacket.Parse(buffer, count)
-                    If packet Is Nothing Then Continue While
-                    Dim remote = DirectCast(from, IPEndPoint)
-                    Dim expected = _remoteRtp
-                    If Not AcceptRtpFromAny AndAlso expected IsNot Nothing AndAlso Not expected.Equals(remote) Then Continue While
-                    RaiseEvent OnRtpPacketReceived(remote, SDPMediaTypesEnum.audio, packet)
-                    If AudioStream.UseBuffer() Then
-                        For Each ready In Reorder(packet)
-                            DeliverAudio(ready)
-                        Next
-                    Else
-                        DeliverAudio(packet)
-                    End If
-                Catch ex As Exception
-                    LogFactory.Trace("RTP packet dropped: " & ex.Message)
-                End Try
-            End While
+        Private Sub OnDatagram(buffer As Byte(), count As Integer, remote As IPEndPoint)
+            Dim packet = RTPPacket.Parse(buffer, count)
+            If packet Is Nothing Then Return
+            Dim expected = _remoteRtp
+            If Not AcceptRtpFromAny AndAlso expected IsNot Nothing AndAlso Not expected.Equals(remote) Then Return
+            RaiseEvent OnRtpPacketReceived(remote, SDPMediaTypesEnum.audio, packet)
+            If AudioStream.UseBuffer() Then
+                For Each ready In Reorder(packet)
+                    DeliverAudio(ready)
+                Next
+            Else
+                DeliverAudio(packet)
+            End If
         End Sub
 
         ' Holds packets up to the buffer delay and releases them in sequence order.

@@ -7,6 +7,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
+Imports SIPSorcery.Sys
 
 Namespace SIPSorcery.SIP
 
@@ -40,7 +41,7 @@ Namespace SIPSorcery.SIP
             _socket.Bind(New IPEndPoint(IPAddress.Any, 0))
             _port = DirectCast(_socket.LocalEndPoint, IPEndPoint).Port
             _channel = New SIPChannel(New SIPEndPoint(New IPEndPoint(IPAddress.Any, _port)))
-            Dim t As New Thread(AddressOf ReceiveLoop) With {.IsBackground = True, .Name = "SIP UDP " & _port}
+            Dim t As New Thread(Sub() UdpReceiver.Run(_socket, 65536, Function() _closed, "SIP message", AddressOf OnDatagram)) With {.IsBackground = True, .Name = "SIP UDP " & _port}
             t.Start()
         End Sub
 
@@ -213,33 +214,15 @@ Namespace SIPSorcery.SIP
             Return SocketError.Success
         End Function
 
-        Private Sub ReceiveLoop()
-            Dim buffer(65535) As Byte
-            While Not _closed
-                Dim remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
-                Dim count As Integer
-                Try
-                    count = _socket.ReceiveFrom(buffer, remote)
-                Catch ex As SocketException
-                    If _closed Then Exit While
-                    Continue While
-                Catch
-                    Exit While
-                End Try
-                If count < 4 Then Continue While ' keep-alive CRLFs
-                Try
-                    Dim text = Encoding.UTF8.GetString(buffer, 0, count)
-                    Dim msg = SIPMessageBase.Parse(text)
-                    If msg Is Nothing Then Continue While
-                    Dim remoteEP = DirectCast(remote, IPEndPoint)
-                    msg.RemoteSIPEndPoint = New SIPEndPoint(remoteEP)
-                    msg.LocalSIPEndPoint = New SIPEndPoint(New IPEndPoint(LocalAddressFor(remoteEP.Address), _port))
-                    LogFactory.Trace($"SIP received from {remoteEP}:{vbCrLf}{text}")
-                    Dispatch(msg)
-                Catch ex As Exception
-                    LogFactory.Trace("SIP message dropped: " & ex.Message)
-                End Try
-            End While
+        Private Sub OnDatagram(buffer As Byte(), count As Integer, remoteEP As IPEndPoint)
+            If count < 4 Then Return ' keep-alive CRLFs
+            Dim text = Encoding.UTF8.GetString(buffer, 0, count)
+            Dim msg = SIPMessageBase.Parse(text)
+            If msg Is Nothing Then Return
+            msg.RemoteSIPEndPoint = New SIPEndPoint(remoteEP)
+            msg.LocalSIPEndPoint = New SIPEndPoint(New IPEndPoint(LocalAddressFor(remoteEP.Address), _port))
+            LogFactory.Trace($"SIP received from {remoteEP}:{vbCrLf}{text}")
+            Dispatch(msg)
         End Sub
 
         Private Sub Dispatch(msg As SIPMessageBase)

@@ -1,5 +1,7 @@
 ' Stand-in for SIPSorcery.LogFactory (SIPSorcery NuGet package): keeps the logger factory the
 ' program hands over; the SIP transport writes its message traces to a logger made from it.
+Imports System.Net
+Imports System.Net.Sockets
 Imports Microsoft.Extensions.Logging
 
 Namespace SIPSorcery
@@ -27,6 +29,31 @@ Namespace SIPSorcery
 End Namespace
 
 Namespace SIPSorcery.Sys
+
+    ' The receive loop of the SIP and RTP sockets: hands each datagram to handle until closed()
+    ' says the socket was closed. A datagram whose handler throws is dropped and traced.
+    Friend Module UdpReceiver
+        Friend Sub Run(socket As Socket, bufferSize As Integer, closed As Func(Of Boolean), what As String, handle As Action(Of Byte(), Integer, IPEndPoint))
+            Dim buffer(bufferSize - 1) As Byte
+            While Not closed()
+                Dim from As EndPoint = New IPEndPoint(IPAddress.Any, 0)
+                Dim count As Integer
+                Try
+                    count = socket.ReceiveFrom(buffer, from)
+                Catch ex As SocketException
+                    If closed() Then Exit While
+                    Continue While
+                Catch
+                    Exit While
+                End Try
+                Try
+                    handle(buffer, count, DirectCast(from, IPEndPoint))
+                Catch ex As Exception
+                    LogFactory.Trace(what & " dropped: " & ex.Message)
+                End Try
+            End While
+        End Sub
+    End Module
 
     ' Stand-in for SIPSorcery.Sys.PortRange: hands out ports of an inclusive range for RTP sockets.
     Public Class PortRange
