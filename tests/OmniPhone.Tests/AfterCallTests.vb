@@ -16,32 +16,24 @@ Public Class AfterCallTests
     End Sub
 
     ''' <summary>Signs op1 in and waits for the phone line and the AMI socket.</summary>
-    Private Shared Sub SignInOp1(form As Form1, server As ServerFixture, output As Func(Of String))
-        Dim sockets = Regex.Matches(output(), "WS supervisor open: op1").Count
-        form.Show()
-        SignIn(form, server, "op1", "op1pass")
-        PumpUntil(Function() Peek(Of Boolean)(form, "_isRegistered"), "registration")
-        PumpUntil(Function() Regex.Matches(output(), "WS supervisor open: op1").Count > sockets, "supervisor socket")
-    End Sub
-
     Private Sub SignInOp1(form As Form1)
-        SignInOp1(form, _server, Function() _server.Output)
+        Dim sockets = Regex.Matches(_server.Output, "WS supervisor open: op1").Count
+        form.Show()
+        SignIn(form, _server, "op1", "op1pass")
+        PumpUntil(Function() Peek(Of Boolean)(form, "_isRegistered"), "registration")
+        PumpUntil(Function() Regex.Matches(_server.Output, "WS supervisor open: op1").Count > sockets, "supervisor socket")
     End Sub
 
     ''' <summary>
     ''' An outside caller rings ext 101, is answered in the incoming-call window and hangs up after
     ''' four seconds. Returns the AMI Uniqueid the server gave the call.
     ''' </summary>
-    Private Shared Function AnsweredCall(ring As Action(Of String), output As Func(Of String), from As String) As String
-        OnDialog(Of IncomingCallForm)(Sub(d) Peek(Of Button)(d, "btnAnswer").PerformClick())
-        ring($"/admin/ring/?ext=101&from={from}&hangup_after=4")
-        Dim pattern = $"\[call end\] ext 101 in {from} answered=True .* uniqueid=(\S+)"
-        PumpUntil(Function() Regex.IsMatch(output(), pattern), "answered call ends")
-        Return Regex.Match(output(), pattern).Groups(1).Value
-    End Function
-
     Private Function AnsweredCall(from As String) As String
-        Return AnsweredCall(Sub(q) _server.Admin("POST", q), Function() _server.Output, from)
+        OnDialog(Of IncomingCallForm)(Sub(d) Peek(Of Button)(d, "btnAnswer").PerformClick())
+        _server.Admin("POST", $"/admin/ring/?ext=101&from={from}&hangup_after=4")
+        Dim pattern = $"\[call end\] ext 101 in {from} answered=True .* uniqueid=(\S+)"
+        PumpUntil(Function() Regex.IsMatch(_server.Output, pattern), "answered call ends")
+        Return Regex.Match(_server.Output, pattern).Groups(1).Value
     End Function
 
     Private Shared Function TagPopup(form As Form1) As Form
