@@ -417,7 +417,7 @@ Partial Public Class Form1
         layoutTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         ' With 60/40 row percentages in the stack, the number line gets the larger share of the
         ' banner height.
-        layoutTable.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        layoutTable.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
 
         Dim stack As New TableLayoutPanel() With {
             .Dock = DockStyle.Fill,

@@ -215,9 +215,11 @@ Partial Public Class Form1
         If grpHistory Is Nothing Then Return
 
         If dgvCallLog IsNot Nothing Then
-            ' The grid is only hidden. It is still the fallback target in RefreshHistoryView.
+            ' The grid is hidden and unbound. RefreshHistoryView binds it again only as the fallback
+            ' when the list is missing.
             dgvCallLog.Visible = False
             dgvCallLog.Dock = DockStyle.None
+            dgvCallLog.DataSource = Nothing
         End If
 
         _historyListView = New ListView() With {

@@ -124,9 +124,9 @@ Partial Public Class Form1
             MessageBox.Show("Не удалось изменить статус кампании.", "Обзвон", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        ' The returned campaign replaces the local one, so labels and controls show the status it
-        ' carries.
-        _outboundCurrentCampaign = updated
+        ' The returned status is kept on the campaign the list holds, so labels and controls show
+        ' it, and so does picking the campaign again.
+        _outboundCurrentCampaign.Status = updated.Status
         UpdateOutboundModeLabel(updated)
         UpdateOutboundCampaignControls()
         Await LoadOutboundSummaryAsync()

@@ -300,10 +300,7 @@ Public Module Api
             End If
         End SyncLock
         Say($"call_control: {o.Username} ({o.Extension}) {action}")
-        Hub.SendToChat(Function(c) True, New Dictionary(Of String, Object) From {
-            {"type", "operator_status"},
-            {"data", New Dictionary(Of String, Object) From {
-                {"user_id", o.Id}, {"status", If(o.Paused, "paused", "online")}, {"status_text", If(o.Paused, "На паузе", "")}}}})
+        Hub.SendOperatorStatus(o)
         Return Ok(New Dictionary(Of String, Object) From {{"status", "ok"}})
     End Function
 

@@ -43,6 +43,7 @@ Public Module Hub
         Say($"WS {kind} open: {op.Username} (id {op.Id})")
         If kind = "chat" AndAlso first Then
             SendToChat(Function(c) c.UserId <> op.Id, New Dictionary(Of String, Object) From {{"type", "online"}, {"user_id", op.Id}})
+            SendOperatorStatus(op)
         End If
 
         Try
@@ -76,6 +77,7 @@ Public Module Hub
         Say($"WS {kind} closed: {op.Username}")
         If kind = "chat" AndAlso last Then
             SendToChat(Function(c) c.UserId <> op.Id, New Dictionary(Of String, Object) From {{"type", "offline"}, {"user_id", op.Id}})
+            SendOperatorStatus(op)
         End If
     End Function
 
@@ -142,6 +144,15 @@ Public Module Hub
             Case Else
                 Say($"chat: ignored frame type '{type}'")
         End Select
+    End Sub
+
+    ''' <summary>Sends every chat socket the operator's status as /api/contacts/ gives it now.</summary>
+    Public Sub SendOperatorStatus(o As OperatorInfo)
+        Dim status = If(Not IsOnline(o.Id), "offline", If(o.Paused, "paused", "online"))
+        SendToChat(Function(c) True, New Dictionary(Of String, Object) From {
+            {"type", "operator_status"},
+            {"data", New Dictionary(Of String, Object) From {
+                {"user_id", o.Id}, {"status", status}, {"status_text", If(status = "paused", "На паузе", "")}}}})
     End Sub
 
     Public Sub SendToChat(filter As Func(Of SocketConn, Boolean), frame As Object)

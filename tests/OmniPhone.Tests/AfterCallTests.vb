@@ -49,10 +49,9 @@ Public Class AfterCallTests
 
     <Fact>
     Public Sub EveryCallIsLoggedAndShownInHistory()
-        ' Under Mono the hidden history grid, bound to rows loaded at start, holds a current cell,
-        ' and a row inserted at the top then throws inside its DataGridView before the row is
-        ' written: this test starts without history.
-        File.Delete(AppSettings.GetCallHistoryFile(0))
+        ' The program starts with history rows, as after a restart.
+        Directory.CreateDirectory(Path.GetDirectoryName(AppSettings.GetCallHistoryFile(0)))
+        File.WriteAllText(AppSettings.GetCallHistoryFile(0), $"{DateTime.Now:yyyy-MM-dd HH:mm:ss};Outgoing;441;Remote ended;00:05;{Environment.NewLine}")
         Using form As New Form1()
             SignInOp1(form)
             ' Not answered: the caller gives up while it rings.

@@ -56,7 +56,11 @@ Public Class CallTests
             PumpUntil(Function() form.lblActiveDuration.Text <> "00:00", "running duration")
             Assert.Equal("901234567", form.lblActiveNumber.Text)
             Assert.Equal("901234567", Peek(Of Label)(form, "_callBannerNumber").Text)
-            Assert.StartsWith("Разговор  00:0", Peek(Of Label)(form, "_callBannerStatus").Text)
+            Dim status = Peek(Of Label)(form, "_callBannerStatus")
+            Assert.StartsWith("Разговор  00:0", status.Text)
+            ' The status line lies inside the banner, where it can be seen.
+            Dim banner = Peek(Of Panel)(form, "_callBannerPanel")
+            Assert.True(banner.ClientRectangle.Contains(banner.RectangleToClient(status.RectangleToScreen(status.ClientRectangle))))
             BannerButton(form, "_btnBannerHangup").PerformClick()
             ServerSays(mark, "101 hung up")
             Shut(form)

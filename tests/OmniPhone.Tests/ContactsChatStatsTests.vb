@@ -303,7 +303,7 @@ Public Class ContactsChatStatsTests
             Dim panel = Peek(Of ChatPanel)(form, "_chatPanel")
             PumpUntil(Function() ChatContactOf(form, 2) IsNot Nothing, "chat list")
             Dim peer As New Peer(_server.Url, "op2", "op2pass")
-            PumpUntil(Function() ChatContactOf(form, 2).IsOnline, "online event")
+            PumpUntil(Function() ChatContactOf(form, 2).Status = "online", "online status")
             form.btnNavPhone.PerformClick()
 
             Await_(Function() peer.Socket.SendMessageAsync(1, "Вам сообщение"))
@@ -331,7 +331,7 @@ Public Class ContactsChatStatsTests
             Assert.True(ChatContactOf(form, 2).IsOnline)
             Await_(Function() peer.Service.SendCallControlAsync("unpause", "102"))
             peer.Close()
-            PumpUntil(Function() Not ChatContactOf(form, 2).IsOnline, "offline event")
+            PumpUntil(Function() ChatContactOf(form, 2).Status = "offline" AndAlso Not ChatContactOf(form, 2).IsOnline, "offline status")
             Shut(form)
         End Using
     End Sub

@@ -80,6 +80,15 @@ Public Class OutboundTests
             Assert.False(Peek(Of Button)(form, "_outboundNextButton").Enabled)
             Assert.Contains("campaign 1 'Опрос клиентов' -> paused by sup", _server.Output)
 
+            ' The list keeps the new status: switching away and back still shows it.
+            Dim combo = Peek(Of ComboBox)(form, "_outboundCampaignSelect")
+            combo.SelectedIndex = 1
+            PumpUntil(Function() Text(form, "_outboundSummaryLabel").StartsWith("Всего: 2 •"), "second campaign")
+            combo.SelectedIndex = 0
+            PumpUntil(Function() Text(form, "_outboundSummaryLabel").StartsWith("Всего: 3 •"), "first campaign again")
+            Assert.Equal("Статус: paused", Text(form, "_outboundCampaignStateLabel"))
+            Assert.True(resumeButton.Visible)
+
             resumeButton.PerformClick()
             PumpUntil(Function() pauseButton.Visible, "pause button")
             Assert.Equal("Статус: active", Text(form, "_outboundCampaignStateLabel"))
