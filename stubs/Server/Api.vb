@@ -175,7 +175,7 @@ Public Module Api
         SyncLock Data.Sync
             For Each o In Data.Operators.Where(Function(x) x.Id <> op.Id)
                 Dim isOn = online.Contains(o.Id)
-                Dim status = If(Not isOn, "offline", If(o.Paused, "paused", "online"))
+                Dim status = Hub.StatusOf(o, isOn)
                 Dim unread = Data.Messages.Where(Function(m) m.SenderId = o.Id AndAlso m.RecipientId = op.Id AndAlso Not m.IsRead).Count()
                 list.Add(New Dictionary(Of String, Object) From {
                     {"id", o.Id}, {"username", o.Username}, {"full_name", o.FullName}, {"extension", o.Extension},

@@ -146,9 +146,14 @@ Public Module Hub
         End Select
     End Sub
 
+    ''' <summary>An operator's status, as /api/contacts/ and the operator_status frame give it.</summary>
+    Public Function StatusOf(o As OperatorInfo, online As Boolean) As String
+        Return If(Not online, "offline", If(o.Paused, "paused", "online"))
+    End Function
+
     ''' <summary>Sends every chat socket the operator's status as /api/contacts/ gives it now.</summary>
     Public Sub SendOperatorStatus(o As OperatorInfo)
-        Dim status = If(Not IsOnline(o.Id), "offline", If(o.Paused, "paused", "online"))
+        Dim status = StatusOf(o, IsOnline(o.Id))
         SendToChat(Function(c) True, New Dictionary(Of String, Object) From {
             {"type", "operator_status"},
             {"data", New Dictionary(Of String, Object) From {
