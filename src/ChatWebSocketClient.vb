@@ -61,8 +61,9 @@ Public Class ChatWebSocketClient
             Dim uri As New Uri(serverUrl)
             ' Convert http:// to ws:// or https:// to wss://
             Dim wsScheme = If(uri.Scheme = "https", "wss", "ws")
-            ' Use the server's port, or 7001 when the URL has none
-            Dim wsPort = If(uri.Port > 0, uri.Port, 7001)
+            ' Use the server's port, or 7001 when the URL has none (Uri then reports the scheme's
+            ' default port)
+            Dim wsPort = If(uri.IsDefaultPort, 7001, uri.Port)
             Return $"{wsScheme}://{uri.Host}:{wsPort}/ws/chat/"
         Catch
             Return Nothing

@@ -53,7 +53,8 @@ Public Class SupervisorWebSocketClient
             Dim uri As New Uri(serverUrl)
             ' Any scheme other than https, including http, maps to ws.
             Dim scheme = If(uri.Scheme = "https", "wss", "ws")
-            Dim port = If(uri.Port > 0, uri.Port, 7001)
+            ' 7001 when the URL names no port (Uri then reports the scheme's default port).
+            Dim port = If(uri.IsDefaultPort, 7001, uri.Port)
             Return $"{scheme}://{uri.Host}:{port}/ws/supervisor/"
         Catch
             Return Nothing

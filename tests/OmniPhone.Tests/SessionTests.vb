@@ -36,6 +36,8 @@ Public Class SessionTests
             PumpUntil(Function() Peek(Of Boolean)(form, "_callTagsLoaded"), "call topics")
             PumpUntil(Function() Peek(Of System.Collections.IList)(form, "_chatContacts")?.Count = 2, "chat contacts")
             Assert.Contains("101 registered", Since(mark))
+            ' A server address with no port puts the sockets on port 7001.
+            Assert.Equal("wss://pbx.example:7001/ws/chat/", Invoke(New ChatWebSocketClient(), "BuildWebSocketUrl", "https://pbx.example"))
             Shut(form)
         End Using
     End Sub
