@@ -210,6 +210,10 @@ Public Class ChatWebSocketClient
     End Function
 
     Private Async Function OpenWebSocketAsync(wsUrl As String, sessionToken As String) As Task
+        ' Cancelling the previous token source before its socket is disposed ends any receive loop
+        ' still bound to it. That loop then takes the cancellation path and does not start a
+        ' second reconnect.
+        _cancellationTokenSource?.Cancel()
         _webSocket?.Dispose()
         _webSocket = New ClientWebSocket()
         ' The login session is passed as the sessionid cookie on the handshake. Keep-alive pings
@@ -217,9 +221,6 @@ Public Class ChatWebSocketClient
         _webSocket.Options.SetRequestHeader("Cookie", $"sessionid={sessionToken}")
         _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(30)
 
-        ' Cancelling the previous token source first ends any receive loop still bound to it. That
-        ' loop then takes the cancellation path and does not start a second reconnect.
-        _cancellationTokenSource?.Cancel()
         _cancellationTokenSource = New CancellationTokenSource()
 
         Await _webSocket.ConnectAsync(New Uri(wsUrl), _cancellationTokenSource.Token)
@@ -232,17 +233,23 @@ Public Class ChatWebSocketClient
         Dim buffer(4095) As Byte
         Dim shouldReconnect = False
         Dim reconnectReason = ""
+        ' The loop keeps the socket and token it started with, so a later ConnectAsync that
+        ' replaces the fields never has this loop reading the new socket.
+        Dim webSocket = _webSocket
+        Dim token = _cancellationTokenSource.Token
 
         Try
-            While _isConnected AndAlso _webSocket.State = WebSocketState.Open AndAlso Not _cancellationTokenSource.IsCancellationRequested
-                Dim sb As New StringBuilder()
+            While _isConnected AndAlso webSocket.State = WebSocketState.Open AndAlso Not token.IsCancellationRequested
+                ' Bytes are gathered whole before decoding, so a character split across two reads
+                ' is not broken.
+                Dim received As New IO.MemoryStream()
                 Dim result As WebSocketReceiveResult
 
                 ' A message can span several reads of the 4096-byte buffer. For example, a
                 ' 10,000-byte message takes at least three reads (4096 + 4096 + 1808), and only
                 ' the read with EndOfMessage ends it.
                 Do
-                    result = Await _webSocket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), _cancellationTokenSource.Token)
+                    result = Await webSocket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), token)
                     If result.MessageType = WebSocketMessageType.Close Then
                         _isConnected = False
                         reconnectReason = "Server closed connection"
@@ -251,10 +258,10 @@ Public Class ChatWebSocketClient
                         ' message is dropped.
                         Exit While
                     End If
-                    sb.Append(Encoding.UTF8.GetString(buffer, 0, result.Count))
+                    received.Write(buffer, 0, result.Count)
                 Loop While Not result.EndOfMessage
 
-                Dim message = sb.ToString()
+                Dim message = Encoding.UTF8.GetString(received.ToArray())
                 If Not String.IsNullOrWhiteSpace(message) Then
                     ProcessMessage(message)
                 End If

@@ -131,6 +131,10 @@ Public Class SupervisorWebSocketClient
                 Return False
             End If
 
+            ' Cancelling the old token ends any earlier receive loop before the new one starts;
+            ' it comes before the old socket is disposed, so that loop ends as cancelled.
+            _cancellationTokenSource?.Cancel()
+
             ' Allows reconnecting on the same instance; the old socket goes before its
             ' replacement.
             _webSocket?.Dispose()
@@ -139,8 +143,6 @@ Public Class SupervisorWebSocketClient
             _webSocket.Options.SetRequestHeader("Cookie", $"sessionid={sessionToken}")
             _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(30)
 
-            ' Cancelling the old token ends any earlier receive loop before the new one starts.
-            _cancellationTokenSource?.Cancel()
             _cancellationTokenSource = New Threading.CancellationTokenSource()
 
             Await _webSocket.ConnectAsync(New Uri(wsUrl), _cancellationTokenSource.Token)
@@ -179,24 +181,29 @@ Public Class SupervisorWebSocketClient
         ' Messages longer than 4096 bytes are assembled from several receives.
         Dim buffer(4095) As Byte
         Dim closeReason As String = ""
+        ' The loop keeps the socket and token it started with, not those of a later ConnectAsync.
+        Dim webSocket = _webSocket
+        Dim token = _cancellationTokenSource.Token
         Try
-            While _isConnected AndAlso _webSocket.State = WebSocketState.Open AndAlso Not _cancellationTokenSource.IsCancellationRequested
-                Dim sb As New StringBuilder()
+            While _isConnected AndAlso webSocket.State = WebSocketState.Open AndAlso Not token.IsCancellationRequested
+                ' Bytes are gathered whole before decoding, so a character split across two reads
+                ' is not broken.
+                Dim received As New IO.MemoryStream()
                 Dim endOfMessage As Boolean
 
                 Do
-                    Dim result = Await _webSocket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), _cancellationTokenSource.Token)
+                    Dim result = Await webSocket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), token)
                     If result.MessageType = WebSocketMessageType.Close Then
                         _isConnected = False
                         closeReason = "Server closed connection"
                         Exit While
                     End If
 
-                    sb.Append(Encoding.UTF8.GetString(buffer, 0, result.Count))
+                    received.Write(buffer, 0, result.Count)
                     endOfMessage = result.EndOfMessage
                 Loop While Not endOfMessage
 
-                Dim json = sb.ToString()
+                Dim json = Encoding.UTF8.GetString(received.ToArray())
                 If Not String.IsNullOrWhiteSpace(json) Then
                     ProcessMessage(json)
                 End If

@@ -31,11 +31,13 @@ Public Class ContactsChatStatsTests
         Public ReadOnly Messages As New ConcurrentQueue(Of ChatMessage)
         Public ReadOnly Reads As New ConcurrentQueue(Of Integer)
         Public ReadOnly Typing As New ConcurrentQueue(Of Integer)
+        Public ReadOnly Drops As New ConcurrentQueue(Of String)
 
         Public Sub New(url As String, user As String, password As String)
             AddHandler Socket.MessageReceived, Sub(s, m) Messages.Enqueue(m)
             AddHandler Socket.ReadReceived, Sub(s, id) Reads.Enqueue(id)
             AddHandler Socket.TypingReceived, Sub(s, id) Typing.Enqueue(id)
+            AddHandler Socket.Disconnected, Sub(s, reason) Drops.Enqueue(reason)
             Service.Initialize(url)
             Assert.True(Await_(Function() Service.LoginAsync(user, password)).Success)
             Assert.True(Await_(Function() Socket.ConnectAsync(Service.BaseUrl, Service.SessionToken)))
@@ -273,6 +275,8 @@ Public Class ContactsChatStatsTests
     Public Sub SentMessageShowsFromTheEchoAndReachesTheOtherSide()
         Dim peer As New Peer(_server.Url, "op2", "op2pass")
         Try
+            ' Connecting again while connected replaces the socket with no drop on the way.
+            Assert.True(Await_(Function() peer.Socket.ConnectAsync(peer.Service.BaseUrl, peer.Service.SessionToken)))
             Using form = SignedIn("op1", "op1pass", _server)
                 Dim panel = Peek(Of ChatPanel)(form, "_chatPanel")
                 PumpUntil(Function() ChatContactOf(form, 2) IsNot Nothing, "chat list")
@@ -290,6 +294,12 @@ Public Class ContactsChatStatsTests
                            Return True
                        End Function)
                 PumpUntil(Function() mine.IsRead, "read mark")
+
+                ' A message of many 4096-byte reads arrives whole.
+                Dim longText = String.Concat(Enumerable.Repeat("Клиент просит перезвонить завтра. ", 300))
+                Await_(Function() peer.Socket.SendMessageAsync(1, longText))
+                PumpUntil(Function() Peek(Of List(Of ChatMessage))(panel, "_messages").Any(Function(m) m.Text = longText), "long message")
+                Assert.Empty(peer.Drops)
                 Shut(form)
             End Using
         Finally
