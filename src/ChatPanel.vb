@@ -454,6 +454,9 @@ Partial Public Class ChatPanel
         For Each item As ListViewItem In lstContacts.Items
             Dim contact = TryCast(item.Tag, ChatContact)
             If contact IsNot Nothing AndAlso contact.Id = contactId Then
+                ' The chat open before stays selected otherwise, and the handler opens the first
+                ' selected item.
+                lstContacts.SelectedItems.Clear()
                 item.Selected = True
                 item.Focused = True
                 item.EnsureVisible()
@@ -1036,8 +1039,10 @@ Partial Public Class ChatPanel
     End Sub
 
     Private Sub ScrollToBottom()
-        ' A value past the end is clamped to the scroll range set by the last paint, so this
-        ' scrolls to the bottom of it.
+        ' The scroll range is set by painting, so a pending repaint is done first. A value past
+        ' the end is then clamped to the range of the current messages, so this scrolls to the
+        ' bottom of it.
+        pnlMessages.Update()
         pnlMessages.AutoScrollPosition = New Point(0, pnlMessages.DisplayRectangle.Height)
     End Sub
 

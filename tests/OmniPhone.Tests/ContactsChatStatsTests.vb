@@ -295,10 +295,18 @@ Public Class ContactsChatStatsTests
                        End Function)
                 PumpUntil(Function() mine.IsRead, "read mark")
 
-                ' A message of many 4096-byte reads arrives whole.
+                ' A message of many 4096-byte reads arrives whole and is scrolled into view.
                 Dim longText = String.Concat(Enumerable.Repeat("Клиент просит перезвонить завтра. ", 300))
                 Await_(Function() peer.Socket.SendMessageAsync(1, longText))
                 PumpUntil(Function() Peek(Of List(Of ChatMessage))(panel, "_messages").Any(Function(m) m.Text = longText), "long message")
+                Pump(300)
+                Dim view = Peek(Of Panel)(panel, "pnlMessages")
+                ' The content ends 50 pixels below the newest bubble, whose bottom must be in view.
+                Assert.InRange(view.AutoScrollMinSize.Height - 50, 0, view.ClientSize.Height - view.AutoScrollPosition.Y)
+
+                ' Opening another chat by id while this one stays selected opens that chat.
+                panel.SelectContactById(3)
+                Assert.Equal("Вера Кузнецова", panel.SelectedContact.DisplayName)
                 Assert.Empty(peer.Drops)
                 Shut(form)
             End Using
