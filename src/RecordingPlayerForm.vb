@@ -28,7 +28,7 @@ Public Class RecordingPlayerForm : Inherits Form
     Private _isUserSeeking As Boolean = False
     ''' <summary>
     ''' Set before a deliberate stop so OnPlaybackStopped skips its end-of-track handling. That
-    ''' handler clears it again.
+    ''' handler clears it again, or Play does after Stop.
     ''' </summary>
     Private _isDisposingPlayback As Boolean = False
 
@@ -185,6 +185,8 @@ Public Class RecordingPlayerForm : Inherits Form
                 _waveOut = New WaveOutEvent()
                 _waveOut.Init(_reader)
                 AddHandler _waveOut.PlaybackStopped, AddressOf OnPlaybackStopped
+                ' Stop detached the handler, so it never cleared the flag it set.
+                _isDisposingPlayback = False
                 _waveOut.Play()
                 _timer.Start()
                 UpdatePlayButton(True)
@@ -261,13 +263,17 @@ Public Class RecordingPlayerForm : Inherits Form
         _isUserSeeking = True
         Dim sec = _seekTrack.Value
         _lblTime.Text = $"{FormatTime(TimeSpan.FromSeconds(sec))} / {FormatTime(_totalTime)}"
+        ' Keys and the wheel move the thumb without mouse capture, so no capture change follows
+        ' to apply the seek; it is applied here.
+        If Not _seekTrack.Capture Then SeekTrack_MouseCaptureChanged(sender, e)
     End Sub
 
     Private Sub PerformSeek()
         If _totalTime.TotalSeconds <= 0 OrElse _reader Is Nothing OrElse _waveOut Is Nothing Then Return
         _timer.Stop()
+        ' Taken before the output is paused, so the fallback below sees it too.
+        Dim wasPlaying = (_waveOut.PlaybackState = PlaybackState.Playing)
         Try
-            Dim wasPlaying = (_waveOut.PlaybackState = PlaybackState.Playing)
             ' Output is paused while the reader position changes and resumed only if it was
             ' playing before.
             If wasPlaying Then _waveOut.Pause()
@@ -283,8 +289,10 @@ Public Class RecordingPlayerForm : Inherits Form
             UpdatePlayButton(wasPlaying)
         Catch ex As Exception
             Try
-                Dim wasPlaying = (_waveOut IsNot Nothing AndAlso _waveOut.PlaybackState = PlaybackState.Playing)
                 If _waveOut IsNot Nothing Then
+                    ' Detached first, so the old output's late stop does not stop the timer of the
+                    ' new one.
+                    RemoveHandler _waveOut.PlaybackStopped, AddressOf OnPlaybackStopped
                     _waveOut.Stop()
                     _waveOut.Dispose()
                     _waveOut = Nothing
@@ -341,6 +349,8 @@ Public Class RecordingPlayerForm : Inherits Form
         End Try
 
         If isFinished Then
+            ' Rewound, so the next Play starts the recording again from the beginning.
+            _reader.Position = 0
             _seekTrack.Value = 0
             UpdateTimeLabel()
         End If
