@@ -129,7 +129,8 @@ Partial Public Class CallTagSelectionForm
         lblSelection.Text = "Нажмите 'Сохранить' для подтверждения"
         For Each ctrl In pnlTags.Controls
             Dim b As Button = TryCast(ctrl, Button)
-            If b IsNot Nothing Then
+            ' Buttons that open a sub-level keep their white look.
+            If b IsNot Nothing AndAlso Not TagHasChildren(CType(b.Tag, CallTag).Id) Then
                 b.BackColor = Color.FromArgb(47, 79, 79)
                 b.ForeColor = Color.White
             End If

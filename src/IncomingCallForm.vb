@@ -10,6 +10,11 @@ Public Class IncomingCallForm
     Private _waveOut As NAudio.Wave.IWavePlayer
     Private _audioFileReader As NAudio.Wave.AudioFileReader
     Private _loopTokenSource As Threading.CancellationTokenSource
+    ''' <summary>
+    ''' Held by the ringtone loop while it rewinds and by StopRingtone while it releases the
+    ''' player, so the loop never restarts a player that is being stopped.
+    ''' </summary>
+    Private ReadOnly _ringtoneLock As New Object()
     Private _isClosed As Boolean = False
     ''' <summary>
     ''' Set by the constructor and cleared in FormClosing, so it points only at the most recently
@@ -133,16 +138,19 @@ Public Class IncomingCallForm
                                  _waveOut.Play()
 
                                  ' The loop polls every 100 ms and rewinds to the start once
-                                 ' playback ends. Cancellation is only seen between polls.
+                                 ' playback ends. Cancellation is seen between polls and again
+                                 ' under the lock, after which the player may already be gone.
                                  While Not token.IsCancellationRequested
-                                     If _waveOut.PlaybackState = NAudio.Wave.PlaybackState.Stopped Then
-                                         _audioFileReader.Position = 0
-                                         _waveOut.Play()
-                                     End If
+                                     SyncLock _ringtoneLock
+                                         If Not token.IsCancellationRequested AndAlso _waveOut.PlaybackState = NAudio.Wave.PlaybackState.Stopped Then
+                                             _audioFileReader.Position = 0
+                                             _waveOut.Play()
+                                         End If
+                                     End SyncLock
                                      Thread.Sleep(100)
                                  End While
 
-                                 _waveOut.Stop()
+                                 _waveOut?.Stop()
                              Catch ex As Exception
                              End Try
                          End Sub, token)
@@ -170,22 +178,24 @@ Public Class IncomingCallForm
     ''' </summary>
     Private Sub StopRingtone()
         Try
-            If _loopTokenSource IsNot Nothing Then
-                _loopTokenSource.Cancel()
-                _loopTokenSource.Dispose()
-                _loopTokenSource = Nothing
-            End If
+            SyncLock _ringtoneLock
+                If _loopTokenSource IsNot Nothing Then
+                    _loopTokenSource.Cancel()
+                    _loopTokenSource.Dispose()
+                    _loopTokenSource = Nothing
+                End If
 
-            If _waveOut IsNot Nothing Then
-                _waveOut.Stop()
-                _waveOut.Dispose()
-                _waveOut = Nothing
-            End If
+                If _waveOut IsNot Nothing Then
+                    _waveOut.Stop()
+                    _waveOut.Dispose()
+                    _waveOut = Nothing
+                End If
 
-            If _audioFileReader IsNot Nothing Then
-                _audioFileReader.Dispose()
-                _audioFileReader = Nothing
-            End If
+                If _audioFileReader IsNot Nothing Then
+                    _audioFileReader.Dispose()
+                    _audioFileReader = Nothing
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
@@ -226,8 +236,9 @@ Public Class IncomingCallForm
     End Sub
 
     Private Sub IncomingCallForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
-        ' Cleared before teardown so StopAnyRingtone no longer reaches this closing form.
-        CurrentInstance = Nothing
+        ' Cleared before teardown so StopAnyRingtone no longer reaches this closing form; a newer
+        ' form that took its place stays reachable.
+        If CurrentInstance Is Me Then CurrentInstance = Nothing
         StopRingtone()
     End Sub
 End Class
