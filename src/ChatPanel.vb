@@ -510,6 +510,10 @@ Partial Public Class ChatPanel
 
     Public Sub SetAnnouncements(items As IEnumerable(Of Announcement))
         _announcements.Clear()
+        ' The old cards are disposed as they go, or their handles would stay behind.
+        For Each oldCard In pnlAnnouncementsList.Controls.Cast(Of Control)().ToList()
+            oldCard.Dispose()
+        Next
         pnlAnnouncementsList.Controls.Clear()
 
         If items IsNot Nothing Then
@@ -1074,6 +1078,7 @@ Partial Public Class ChatPanel
 
         ' Фон
         e.Graphics.FillRectangle(bgBrush, e.Bounds)
+        bgBrush.Dispose()
 
         ' Аватар (кружочек с инициалами)
         Dim avatarSize = 36
@@ -1089,11 +1094,12 @@ Partial Public Class ChatPanel
         End Using
 
         ' Инициалы на аватаре
-        Dim sf2 As New StringFormat() With {
+        Using sf2 As New StringFormat() With {
             .Alignment = StringAlignment.Center,
             .LineAlignment = StringAlignment.Center
-        }
-        e.Graphics.DrawString(initials, New Font("Segoe UI", 10, FontStyle.Bold), New SolidBrush(AppTheme.BluePrimary), avatarRect, sf2)
+        }, initialsFont As New Font("Segoe UI", 10, FontStyle.Bold), initialsBrush As New SolidBrush(AppTheme.BluePrimary)
+            e.Graphics.DrawString(initials, initialsFont, initialsBrush, avatarRect, sf2)
+        End Using
 
         ' Онлайн-точка статуса
         Dim statusSize = 10
@@ -1127,14 +1133,18 @@ Partial Public Class ChatPanel
         Dim textWidth = Math.Max(40, e.Bounds.Width - 60 - textStart)
         ' 54 is the 8-pixel avatar inset, plus the 36-pixel avatar, plus a 10-pixel gap.
         Dim nameRect = New Rectangle(e.Bounds.X + 54, e.Bounds.Y + 8, textWidth, 20)
-        TextRenderer.DrawText(e.Graphics, contact.ToString(), New Font("Segoe UI", 10, FontStyle.Bold), nameRect, textColor, TextFormatFlags.EndEllipsis)
+        Using nameFont As New Font("Segoe UI", 10, FontStyle.Bold)
+            TextRenderer.DrawText(e.Graphics, contact.ToString(), nameFont, nameRect, textColor, TextFormatFlags.EndEllipsis)
+        End Using
         Dim statusLabel = GetStatusLabel(contact)
         ' Extensions are shown for employees but never for the general chat.
         If contact.Id <> 0 AndAlso Not String.IsNullOrWhiteSpace(contact.Extension) Then
             statusLabel &= $" • {contact.Extension}"
         End If
         Dim statusRect2 = New Rectangle(e.Bounds.X + 54, e.Bounds.Y + 28, textWidth, 18)
-        TextRenderer.DrawText(e.Graphics, statusLabel, New Font("Segoe UI", 8.5), statusRect2, statusColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.VerticalCenter)
+        Using statusFont As New Font("Segoe UI", 8.5)
+            TextRenderer.DrawText(e.Graphics, statusLabel, statusFont, statusRect2, statusColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.VerticalCenter)
+        End Using
 
         ' Бейдж непрочитанных сообщений (Telegram-style)
         If unreadWidth > 0 Then
@@ -1150,6 +1160,7 @@ Partial Public Class ChatPanel
             TextRenderer.DrawText(e.Graphics, unreadText, badgeFont, badgeRect, Color.White, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
             e.Graphics.SmoothingMode = SmoothingMode.Default
         End If
+        badgeFont.Dispose()
 
         ' Разделитель
         Using borderPen = New Pen(AppTheme.BorderLight)
@@ -1530,6 +1541,8 @@ Partial Public Class ChatPanel
             ' Увеличиваем 'y' для следующего сообщения
             y += bubbleHeight + 15 ' Высота пузыря + отступ между сообщениями
         Next
+        regularFont.Dispose()
+        timeFont.Dispose()
 
         ' === Обновляем размер для скролла ===
         Dim totalHeight = y + 50 ' Учитываем нижний отступ

@@ -70,6 +70,10 @@ Public Class DialPadButton
                 g.DrawString(letters, fontLetters, brL, xLetters, yLetters)
             End Using
         End If
+
+        ' Only the default fonts made above belong to this paint.
+        If Me.DigitFont Is Nothing Then fontDigit.Dispose()
+        If Me.LettersFont Is Nothing Then fontLetters.Dispose()
     End Sub
 
 End Class

@@ -109,13 +109,14 @@ Public Class NotificationToastForm
         ' Clamped to 1 through the shorter side.
         Dim adjustedRadius = Math.Max(1, Math.Min(radius, Math.Min(area.Width, area.Height)))
 
-        Dim path As New GraphicsPath()
-        path.AddArc(area.X, area.Y, adjustedRadius, adjustedRadius, 180, 90)
-        path.AddArc(area.Right - adjustedRadius, area.Y, adjustedRadius, adjustedRadius, 270, 90)
-        path.AddArc(area.Right - adjustedRadius, area.Bottom - adjustedRadius, adjustedRadius, adjustedRadius, 0, 90)
-        path.AddArc(area.X, area.Bottom - adjustedRadius, adjustedRadius, adjustedRadius, 90, 90)
-        path.CloseFigure()
-        Region = New Region(path)
+        Using path As New GraphicsPath()
+            path.AddArc(area.X, area.Y, adjustedRadius, adjustedRadius, 180, 90)
+            path.AddArc(area.Right - adjustedRadius, area.Y, adjustedRadius, adjustedRadius, 270, 90)
+            path.AddArc(area.Right - adjustedRadius, area.Bottom - adjustedRadius, adjustedRadius, adjustedRadius, 0, 90)
+            path.AddArc(area.X, area.Bottom - adjustedRadius, adjustedRadius, adjustedRadius, 90, 90)
+            path.CloseFigure()
+            Region = New Region(path)
+        End Using
     End Sub
 
 

@@ -59,11 +59,10 @@ Public Class RoundedButton
 
         ' Text is drawn only when there is no image.
         If Not String.IsNullOrEmpty(Me.Text) AndAlso Image Is Nothing Then
-            Dim sf As New StringFormat With {
+            Using sf As New StringFormat With {
                 .Alignment = StringAlignment.Center,
                 .LineAlignment = StringAlignment.Center
-            }
-            Using brush As New SolidBrush(Me.ForeColor)
+            }, brush As New SolidBrush(Me.ForeColor)
                 g.DrawString(Me.Text, Me.Font, brush, r, sf)
             End Using
         End If

@@ -28,10 +28,15 @@ Friend NotInheritable Class SvgIconCache
         End SyncLock
 
         ' Rendering runs outside the lock, so two threads missing the same key may both render;
-        ' the later store replaces the earlier entry.
+        ' the later one frees its own copy and returns the stored entry.
         Try
             Dim bmp = RenderSvg(ReadEmbeddedText(resourceName), sizePx)
             SyncLock CacheLock
+                Dim stored As Image = Nothing
+                If Cache.TryGetValue(cacheKey, stored) Then
+                    bmp.Dispose()
+                    Return stored
+                End If
                 Cache(cacheKey) = bmp
             End SyncLock
             Return bmp
