@@ -180,9 +180,10 @@ Namespace Services
         Private Sub WriterLoop()
             Do
                 ' The 50 ms timeout makes the loop re-check the stop flag even when no data signal
-                ' arrives.
+                ' arrives. Once stopping, a pass also writes the partial remainder, so the queues
+                ' empty and the loop ends.
                 _dataReady.WaitOne(50)
-                WriteAvailableBlocks(False)
+                WriteAvailableBlocks(_stopRequested)
             Loop While Not _stopRequested OrElse Not _localQueue.IsEmpty OrElse Not _remoteQueue.IsEmpty
 
             WriteAvailableBlocks(True)
@@ -224,8 +225,8 @@ Namespace Services
                 ElseIf Not pad Then
                     Exit For
                 End If
-                localBlock(i) = remoteSample
-                remoteBlock(i) = localSample
+                localBlock(i) = localSample
+                remoteBlock(i) = remoteSample
             Next
 
             ' The writer takes interleaved Int32 samples, channel 0 then channel 1 per sample: 160
@@ -354,10 +355,12 @@ Namespace Services
             }
 
             Dim session As New RecordingSession(info, mediaSession, audioEndPoint)
-            ' A key already in use is refused. The session just built is disposed and Nothing is
-            ' returned.
+            ' A key already in use is refused. The session just built is stopped, disposed and its
+            ' file deleted, and Nothing is returned.
             If Not _sessions.TryAdd(callKey, session) Then
+                session.StopRecording()
                 session.Dispose()
+                Try : File.Delete(filePath) : Catch : End Try
                 Return Nothing
             End If
             Return callKey
