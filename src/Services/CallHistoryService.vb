@@ -62,8 +62,8 @@ End Class
 ''' </summary>
 Public Class CallHistoryService
     ''' <summary>
-    ''' New entries are inserted at index 0, while rows loaded from the file are appended in file
-    ''' order.
+    ''' New entries and rows loaded from the file are both inserted at index 0, so the list runs
+    ''' newest first.
     ''' </summary>
     Private ReadOnly _callHistory As New BindingList(Of CallLogEntry)
     Private _callStartTime As DateTime?
@@ -118,7 +118,7 @@ Public Class CallHistoryService
     Public Sub SetOperatorId(operatorId As Integer)
         Dim normalized = NormalizeOperatorId(operatorId)
         ' The comparison uses normalized ids, so -5 and 0 count as the same operator and cause no
-        ' reload. The list is cleared first because loading appends.
+        ' reload. The list is cleared first because loading adds to it.
         If normalized = _operatorId Then Return
 
         _operatorId = normalized
@@ -144,9 +144,8 @@ Public Class CallHistoryService
         If _callLogged Then Return
         If ShouldSkipDuplicate(_currentCallDirection, _currentCallNumber, status) Then Return
 
-        ' "mm\:ss" keeps only the minutes component, so a call of 1 h 2 min 5 s is shown as
-        ' "02:05".
-        Dim durationText As String = If(duration.HasValue, duration.Value.ToString("mm\:ss"), "-")
+        ' A call of an hour or more gets its hours too: 1 h 2 min 5 s is shown as "1:02:05".
+        Dim durationText As String = If(duration.HasValue, duration.Value.ToString(If(duration.Value.TotalHours >= 1, "h\:mm\:ss", "mm\:ss")), "-")
         Dim entry As New CallLogEntry With {
             .Time = DateTime.Now.ToString("HH:mm:ss"),
             .Direction = _currentCallDirection,
@@ -182,7 +181,7 @@ Public Class CallHistoryService
     Public Sub AddEntryWithDuration(direction As String, number As String, status As String, duration As TimeSpan?)
         If ShouldSkipDuplicate(direction, number, status) Then Return
 
-        Dim durationText As String = If(duration.HasValue, duration.Value.ToString("mm\:ss"), "-")
+        Dim durationText As String = If(duration.HasValue, duration.Value.ToString(If(duration.Value.TotalHours >= 1, "h\:mm\:ss", "mm\:ss")), "-")
         Dim entry As New CallLogEntry With {
             .Time = DateTime.Now.ToString("HH:mm:ss"),
             .Direction = direction,
@@ -320,7 +319,8 @@ Public Class CallHistoryService
                         .Duration = parts(4),
                         .RecordingPath = If(parts.Length >= 6, parts(5), "")
                     }
-                    _callHistory.Add(entry)
+                    ' The file runs oldest first, so each row goes on top, as new entries do.
+                    _callHistory.Insert(0, entry)
                 End If
             Next
         Catch ex As Exception
@@ -393,8 +393,9 @@ Public Class CallHistoryService
             Return
         End If
 
+        ' The list runs newest first; the file is written oldest first, as appending leaves it.
         Dim builder As New StringBuilder()
-        For Each entry In entries
+        For Each entry In entries.Reverse()
             If entry Is Nothing Then Continue For
             Dim entryTime As DateTime = ParseEntryTime(entry.Time)
             Dim normalizedTime As String = entryTime.ToString("yyyy-MM-dd HH:mm:ss")
@@ -441,9 +442,13 @@ Public Class CallHistoryService
         ' 12:01:30: a row at 12:03:00 (90 s off) matches, but one at 12:07:00 (330 s off) does
         ' not.
         If candidate IsNot Nothing AndAlso smallestDelta <= 300 Then
-            ' Only the in-memory row changes. The file keeps the old line until RewriteHistoryFile
-            ' runs.
+            ' The file is rewritten so the link survives a reload. A failed write leaves the link
+            ' in memory only.
             candidate.RecordingPath = info.FilePath
+            Try
+                RewriteHistoryFile(_callHistory)
+            Catch
+            End Try
             RaiseEvent HistoryChanged(Me, EventArgs.Empty)
         End If
     End Sub

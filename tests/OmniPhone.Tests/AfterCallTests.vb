@@ -51,7 +51,7 @@ Public Class AfterCallTests
     Public Sub EveryCallIsLoggedAndShownInHistory()
         ' The program starts with history rows, as after a restart.
         Directory.CreateDirectory(Path.GetDirectoryName(AppSettings.GetCallHistoryFile(0)))
-        File.WriteAllText(AppSettings.GetCallHistoryFile(0), $"{DateTime.Now:yyyy-MM-dd HH:mm:ss};Outgoing;441;Remote ended;00:05;{Environment.NewLine}")
+        File.WriteAllText(AppSettings.GetCallHistoryFile(0), $"{DateTime.Now.AddHours(-1):yyyy-MM-dd HH:mm:ss};Outgoing;440;Remote ended;00:07;{Environment.NewLine}{DateTime.Now:yyyy-MM-dd HH:mm:ss};Outgoing;441;Remote ended;00:05;{Environment.NewLine}")
         Using form As New Form1()
             SignInOp1(form)
             ' Not answered: the caller gives up while it rings.
@@ -67,6 +67,8 @@ Public Class AfterCallTests
             Assert.Matches("^00:0[0-5]$", answered.Duration)
             Assert.Equal(DateTime.Now.ToString("HH:mm"), Invoke(form, "FormatHistoryTime", answered))
             Assert.Contains(shown, Function(en) en.Number = "901000201" AndAlso en.Status = "Caller cancelled")
+            ' The loaded rows run newest first too.
+            Assert.True(shown.FindIndex(Function(en) en.Number = "441") < shown.FindIndex(Function(en) en.Number = "440"))
             Shut(form)
         End Using
     End Sub
@@ -169,6 +171,12 @@ Public Class AfterCallTests
     Public Sub StereoCallIsRecordedLinkedToItsRowAndUploaded()
         Using form As New Form1()
             SignInOp1(form)
+            ' The operator mutes the call, so at its end the caller's side holds more audio.
+            Dim sip = Peek(Of SipService)(form, "_sipService")
+            Dim endedAt, readyAt As DateTime
+            AddHandler sip.CallStarted, Sub() Peek(Of AudioService)(form, "_audioService").SetMuteAsync(True)
+            AddHandler sip.CallEnded, Sub() endedAt = DateTime.Now
+            AddHandler sip.RecordingReady, Sub() readyAt = DateTime.Now
             AnsweredCall("901000209")
             Dim pattern = "recording stored: (\S+) \((\d+) bytes\) call_id=\S+ sip_call_id=\S+@127\.0\.0\.1 direction=Incoming number=901000209 "
             PumpUntil(Function() Regex.IsMatch(_server.Output, pattern), "recording uploaded")
@@ -180,8 +188,25 @@ Public Class AfterCallTests
             PumpUntil(Function() Not File.Exists(local & ".upload.json"), "sidecar removed")
             Dim history = Peek(Of CallHistoryService)(form, "_historyService")
             PumpUntil(Function() history.History.Any(Function(en) en.Number = "901000209" AndAlso en.RecordingPath = local), "recording linked to its row")
+            PumpUntil(Function() HistoryRows().Any(Function(r) r.EndsWith(";" & local)), "link kept in the history file")
+            Assert.InRange((readyAt - endedAt).TotalSeconds, 0, 3)
             Shut(form)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARecordingKeyAlreadyInUseLeavesNoSecondFile()
+        Dim audio As New AudioService()
+        Dim bundle = audio.CreateMediaSessionBundleAsync().Result
+        Dim recorder As New CallRecordingService()
+        Dim folder = Path.Combine(AppSettings.RecordingsRoot, "20010203")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Assert.Equal("key", recorder.StartRecording("key", "Outgoing", "200", New DateTime(2001, 2, 3), bundle.Session, bundle.EndPoint, "key"))
+        Assert.Null(recorder.StartRecording("key", "Outgoing", "200", New DateTime(2001, 2, 3), bundle.Session, bundle.EndPoint, "key"))
+        Assert.Single(Directory.GetFiles(folder))
+        recorder.StopRecording("key", Nothing)
+        bundle.Session.Dispose()
+        audio.ReleaseEndPoint(bundle.EndPoint)
     End Sub
 
 End Class
