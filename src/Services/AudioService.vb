@@ -87,6 +87,7 @@ Namespace Services
                     Dim encoder As New AudioEncoder(False, False)
 
                     _audioEndPoint = New WindowsAudioEndPoint(encoder, speaker, microphone, False, False)
+                    RestrictAudioFormats(_audioEndPoint)
                 End If
             End SyncLock
         End Sub
@@ -186,8 +187,9 @@ Namespace Services
             End SyncLock
             SyncLock _audioLock
                 ' A rebuild happens only when an active endpoint already exists. With none, the
-                ' indices just wait for the next creation.
-                If _audioEndPoint IsNot Nothing Then
+                ' indices just wait for the next creation. A call that took an endpoint since the
+                ' check above also skips it.
+                If _audioEndPoint IsNot Nothing AndAlso _endPoints.Count = 0 Then
                     Try
                         Dim disposable = TryCast(_audioEndPoint, IDisposable)
                         If disposable IsNot Nothing Then
@@ -198,6 +200,13 @@ Namespace Services
                     _audioEndPoint = Nothing
                     _audioEndPoint = New WindowsAudioEndPoint(New AudioEncoder(False, False), _spkIndex, _micIndex, False, False)
                     RestrictAudioFormats(_audioEndPoint)
+                    ' The mute state carries over to the new endpoint, as in SetActiveEndPoint.
+                    If _isMuted Then
+                        Try
+                            _audioEndPoint.PauseAudio()
+                        Catch
+                        End Try
+                    End If
                 End If
             End SyncLock
         End Sub
