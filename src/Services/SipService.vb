@@ -341,6 +341,9 @@ Public Class SipService
         End If
 
         Dim statusText As String = BuildOutgoingFailStatus(errorMsg, resp)
+        ' Kept on the slot, so the finalize in PlaceOutgoingCallAsync reports it too if it runs
+        ' before the one queued below.
+        slot.FailureStatus = statusText
         ' The failure text is raised first. FinalizeCallAsync then replaces it with Connected,
         ' Ready or Ready (Offline).
         RaiseEvent StatusChanged(Me, New SipStatusEventArgs(statusText, Color.DarkRed))
@@ -983,7 +986,10 @@ Public Class SipService
         Public Property IsSecondary As Boolean = False ' false=primary, true=secondary
         Public Property RecordingKey As String
         Public Property SipCallId As String
-        Public Property FinalizeMarker As Integer = 0
+        Public Property FailureStatus As String
+        ' A field, not a property: Interlocked.Exchange must swap the slot's own storage, and a
+        ' property passed ByRef is swapped through a temporary copy.
+        Public FinalizeMarker As Integer = 0
         Public Property AudioDebugProbe As AudioDebugProbe
 
 
@@ -1033,6 +1039,15 @@ Public Class SipService
         Catch
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The server with the configured port, for registration, calls and transfers. A server that
+    ''' already names a port ("host:5080"), or a blank port, leaves the server as it is.
+    ''' </summary>
+    Private Function GetServerWithPort() As String
+        If String.IsNullOrWhiteSpace(_sipPort) OrElse _sipServer.Contains(":") Then Return _sipServer
+        Return $"{_sipServer}:{_sipPort.Trim()}"
+    End Function
 
     ' ==========================================
     ' REGISTRATION
@@ -1093,7 +1108,7 @@ Public Class SipService
                 _registrationUserAgent = Nothing
             End If
 
-            _registrationUserAgent = New SIPRegistrationUserAgent(_sipTransport, _sipUser, _sipPassword, _sipServer,
+            _registrationUserAgent = New SIPRegistrationUserAgent(_sipTransport, _sipUser, _sipPassword, GetServerWithPort(),
                                                                   AppSettings.RegistrationExpiry,
                                                                   AppSettings.RegistrationAttemptTimeoutSeconds,
                                                                   AppSettings.RegistrationFailureRetrySeconds,
@@ -1714,7 +1729,7 @@ Public Class SipService
             ' sent.
             If slot IsNot _activeCall Then Return False
 
-            Dim targetUri As SIPURI = SIPURI.ParseSIPURI($"sip:{target}@{_sipServer}")
+            Dim targetUri As SIPURI = SIPURI.ParseSIPURI($"sip:{target}@{GetServerWithPort()}")
             ' BlindTransfer waits this many seconds at most for the REFER response.
             Dim timeout As TimeSpan = TimeSpan.FromSeconds(AppSettings.BlindTransferResponseTimeoutSeconds)
             Return Await ua.BlindTransfer(targetUri, timeout, Threading.CancellationToken.None, Nothing, Nothing, Nothing)
@@ -1851,7 +1866,9 @@ Public Class SipService
             Dim retryWithDefaultMic As Boolean = False
             Dim selectedMicError As Exception = Nothing
             Try
-                Await _userAgent.Answer(uasServer, session, CType(Nothing, IPAddress))
+                ' A False answer (the caller cancelled at that moment, or media negotiation failed)
+                ' is a failure like a throw.
+                If Not Await _userAgent.Answer(uasServer, session, CType(Nothing, IPAddress)) Then Throw New InvalidOperationException("The call could not be answered.")
             Catch answerEx As Exception
                 ' Only one retry is made, and only when opening the chosen microphone failed.
                 ' ShouldRetryWithDefaultMicrophone is false once the default-microphone fallback
@@ -1878,7 +1895,7 @@ Public Class SipService
                 AttachAudioDebug(slot, "incoming-media-created-default-mic-retry")
                 slot.AudioDebugProbe?.MarkStage(mediaBundle.DescribeAudioDevices())
                 slot.AudioDebugProbe?.MarkStage("incoming-answer-retry-default-mic")
-                Await _userAgent.Answer(uasServer, session, CType(Nothing, IPAddress))
+                If Not Await _userAgent.Answer(uasServer, session, CType(Nothing, IPAddress)) Then Throw New InvalidOperationException("The call could not be answered.")
             End If
 
             ' Duration counts from answer, not from ringing.
@@ -2006,7 +2023,7 @@ Public Class SipService
     ''' finalized or its media released.
     ''' </summary>
     Private Async Function PlaceOutgoingCallAsync(number As String, isSecondary As Boolean) As Task(Of CallSlot)
-        Dim destination As String = $"sip:{number}@{_sipServer}"
+        Dim destination As String = $"sip:{number}@{GetServerWithPort()}"
         ' Each outgoing call gets its own user agent, so GetSlotByUserAgent can tell lines apart.
         ' Incoming calls share _userAgent.
         Dim ua = CreateOutgoingUserAgent()
@@ -2030,7 +2047,17 @@ Public Class SipService
 
         ' This await lasts until the call is answered or fails. StartTime stays Nothing until
         ' then, so every failure path computes a duration of Nothing.
-        Dim callResult As Boolean = Await ua.Call(destination, _sipUser, _sipPassword, session, 0)
+        Dim callResult As Boolean
+        Try
+            callResult = Await ua.Call(destination, _sipUser, _sipPassword, session, 0)
+        Catch
+            ' A throw (for example, the microphone cannot be opened) skips the failure path below,
+            ' so the slot's media is released and the line freed here before MakeCallAsync
+            ' reports the error.
+            CleanupFailedSlotMedia(slot)
+            If _activeCall Is slot Then _activeCall = Nothing
+            Throw
+        End Try
         ' The Call-ID is read after Call returns, unless IsCallIdMatch already cached it during a
         ' failure callback.
         If String.IsNullOrWhiteSpace(slot.SipCallId) Then
@@ -2039,18 +2066,19 @@ Public Class SipService
 
         If Not callResult Then
             Dim finalized As Boolean = False
-            ' Finalizes only while the slot is still the active one. Otherwise the session and
-            ' endpoint are disposed here and no CallEnded is raised.
+            ' Finalizes only while the slot is still the active one, with the status a failure
+            ' callback left on it. Otherwise, unless another path already finalized the slot,
+            ' the session and endpoint are disposed here and no CallEnded is raised.
             If _activeCall Is slot Then
                 Dim tookTime As TimeSpan? = Nothing
                 If slot.StartTime.HasValue Then
                     tookTime = DateTime.Now - slot.StartTime.Value
                 End If
-                Await FinalizeCallAsync(slot, "Call failed", tookTime)
+                Await FinalizeCallAsync(slot, If(slot.FailureStatus, "Call failed"), tookTime)
                 finalized = True
             End If
 
-            If Not finalized Then
+            If Not finalized AndAlso slot.FinalizeMarker = 0 Then
                 StopAudioDebug(slot, "outgoing-call-failed")
                 Try
                     session?.Dispose()

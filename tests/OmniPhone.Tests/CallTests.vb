@@ -234,6 +234,20 @@ Public Class CallTests
             ServerSays(mark, "100486 busy")
             PumpUntil(Function() statuses.Contains("Busy"), "busy status")
             Assert.False(Sip(form).HasActiveCall)
+
+            ' A microphone that cannot be opened fails the answered call and frees the line.
+            Dim audio = Peek(Of AudioService)(form, "_audioService")
+            audio.MicrophoneIndex = 5
+            Dim closer As New Timer With {.Interval = 50}
+            AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "SIP Error")?.Close()
+            closer.Start()
+            form.txtNumber.Text = "200"
+            form.btnCall.PerformClick()
+            PumpUntil(Function() form.lblStatus.Text = "Call Error", "call error")
+            closer.Dispose()
+            audio.MicrophoneIndex = -1
+            Assert.False(Sip(form).HasAnyCallSlot)
+            Assert.Empty(Peek(Of IList)(audio, "_endPoints"))
             Shut(form)
         End Using
     End Sub

@@ -194,6 +194,11 @@ Public Class SessionTests
             Assert.False(Peek(Of Boolean)(form, "_isRegistered"))
             Assert.True(Peek(Of Panel)(form, "_statusBannerPanel").Visible)
             Assert.Equal("Ошибка регистрации", Peek(Of Label)(form, "_statusBannerLabel").Text)
+
+            ' The port given apart from the server is the one registered with.
+            mark = _server.Output.Length
+            Invoke(form, "DoRegister", "127.0.0.1", "101", "sip101", CStr(_server.SipPort), "UDP")
+            PumpUntil(Function() Since(mark).Contains("101 registered"), "registration on the given port")
             Shut(form)
         End Using
     End Sub
