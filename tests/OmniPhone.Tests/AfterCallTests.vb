@@ -207,6 +207,7 @@ Public Class AfterCallTests
         recorder.StopRecording("key", Nothing)
         bundle.Session.Dispose()
         audio.ReleaseEndPoint(bundle.EndPoint)
+        Directory.Delete(folder, True)
     End Sub
 
 End Class
