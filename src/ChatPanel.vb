@@ -456,7 +456,7 @@ Partial Public Class ChatPanel
             If contact IsNot Nothing AndAlso contact.Id = contactId Then
                 ' The chat open before stays selected otherwise, and the handler opens the first
                 ' selected item.
-                lstContacts.SelectedItems.Clear()
+                If Not item.Selected Then lstContacts.SelectedItems.Clear()
                 item.Selected = True
                 item.Focused = True
                 item.EnsureVisible()
