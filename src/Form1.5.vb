@@ -619,11 +619,15 @@ Partial Public Class Form1
     End Sub
 
     Private Sub RenderQueueLists(waitingShown As Integer)
+        ' A refresh may have replaced the list since the count was taken, so the render reads one
+        ' list and never shows more rows than it holds.
+        Dim waitingItems = _queueWaitingItems
+        waitingShown = Math.Min(waitingShown, waitingItems.Count)
         _queueWaitingList.BeginUpdate()
         _queueWaitingList.Items.Clear()
 
         For i As Integer = 0 To waitingShown - 1
-            Dim caller = _queueWaitingItems(i)
+            Dim caller = waitingItems(i)
             Dim number = If(String.IsNullOrWhiteSpace(caller.CallerNumber), "-", caller.CallerNumber)
             Dim waitText = FormatSeconds(caller.WaitSeconds)
             Dim item = New ListViewItem(caller.Position.ToString())
@@ -634,9 +638,9 @@ Partial Public Class Form1
 
         _queueWaitingList.EndUpdate()
 
-        _queueWaitingFooter.Text = $"Показано {waitingShown} из {_queueWaitingItems.Count}"
+        _queueWaitingFooter.Text = $"Показано {waitingShown} из {waitingItems.Count}"
         ' The link appears only when some waiting callers were not rendered.
-        _queueWaitingMoreLink.Visible = _queueWaitingItems.Count > waitingShown
+        _queueWaitingMoreLink.Visible = waitingItems.Count > waitingShown
 
         UpdateQueueListColumns()
     End Sub
