@@ -268,9 +268,14 @@ Partial Public Class Form1
 
     Private Sub OnChatDisconnected(sender As Object, reason As String)
         _isChatLoggedIn = False
-        _chatPanel.CanCreateAnnouncements = False
-        UpdateChatNavBadge()
-        UpdateAnnouncementsNavBadge()
+        ' A dropped socket raises this on its receive thread, so the controls change on the UI
+        ' thread.
+        Me.BeginInvoke(New Action(
+            Sub()
+                _chatPanel.CanCreateAnnouncements = False
+                UpdateChatNavBadge()
+                UpdateAnnouncementsNavBadge()
+            End Sub))
     End Sub
 
     Private Sub OnChatMessageReceived(sender As Object, message As ChatMessage)

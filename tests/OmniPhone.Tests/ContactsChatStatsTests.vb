@@ -371,6 +371,23 @@ Public Class ContactsChatStatsTests
             PumpUntil(Function() Peek(Of List(Of Announcement))(panel, "_announcements").Any(Function(a) a.Title = "Планёрка"), "created and listed")
             Dim onServer = Await_(Function() Peek(Of ChatService)(form, "_chatService").GetAnnouncementsAsync())
             Assert.Contains(onServer, Function(a) a.Title = "Планёрка" AndAlso a.Body = "В 10:00 в переговорной" AndAlso a.AuthorName = "Вера Кузнецова")
+
+            ' A chat socket the server closes is reported from its receive thread: the add button
+            ' goes and the socket reconnects.
+            Dim opened = Function() Text.RegularExpressions.Regex.Matches(_server.Output, "WS chat open: sup").Count
+            Dim before = opened()
+            Dim socket = Peek(Of Net.WebSockets.ClientWebSocket)(Peek(Of ChatWebSocketClient)(form, "_chatWebSocket"), "_webSocket")
+            Control.CheckForIllegalCrossThreadCalls = True
+            Try
+                Await_(Async Function()
+                           Await socket.CloseOutputAsync(Net.WebSockets.WebSocketCloseStatus.NormalClosure, "", Threading.CancellationToken.None)
+                           Return True
+                       End Function)
+                PumpUntil(Function() opened() > before, "chat socket reconnected")
+            Finally
+                Control.CheckForIllegalCrossThreadCalls = False
+            End Try
+            Assert.False(Peek(Of Button)(panel, "btnAnnouncementAdd").Visible)
             Shut(form)
         End Using
     End Sub
