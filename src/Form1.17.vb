@@ -24,11 +24,9 @@ Partial Public Class Form1
             If _chatService.IsLoggedIn Then
                 _isChatLoggedIn = True
                 LogUploadStatus("ChatLogin: already logged in")
-                ' Contacts load in the background and this method returns without waiting for
-                ' them.
-                Task.Run(Async Function()
-                             LoadChatDataAsync()
-                         End Function)
+                ' Contacts load on the UI thread, as they fill the chat list, and this method
+                ' returns without waiting for them.
+                BeginInvoke(New MethodInvoker(AddressOf LoadChatDataAsync))
                 Exit Function
             End If
             If String.IsNullOrWhiteSpace(server) OrElse String.IsNullOrWhiteSpace(username) OrElse String.IsNullOrWhiteSpace(password) Then

@@ -36,6 +36,20 @@ Public Class SessionTests
             PumpUntil(Function() Peek(Of Boolean)(form, "_callTagsLoaded"), "call topics")
             PumpUntil(Function() Peek(Of System.Collections.IList)(form, "_chatContacts")?.Count = 2, "chat contacts")
             Assert.Contains("101 registered", Since(mark))
+
+            ' After the chat socket drops, the Messages view signs in again on the session that
+            ' still holds, and the chat list reloads.
+            Dim chatList = Peek(Of ListView)(Peek(Of ChatPanel)(form, "_chatPanel"), "lstContacts")
+            Peek(Of ChatPanel)(form, "_chatPanel").SetContacts(New List(Of Chat.ChatContact)())
+            Invoke(form, "OnChatDisconnected", Nothing, "Server closed connection")
+            form.btnNavPhone.PerformClick()
+            Control.CheckForIllegalCrossThreadCalls = True
+            Try
+                SignIn(form, _server, "op1", "op1pass")
+                PumpUntil(Function() chatList.Items.Count = 3, "chat list reloaded")
+            Finally
+                Control.CheckForIllegalCrossThreadCalls = False
+            End Try
             Shut(form)
         End Using
     End Sub
