@@ -47,6 +47,9 @@ Partial Public Class Form1
             _callCardsLayout.Controls.Add(_queueStatusPanel, 0, 1)
 
             pnlViewCalls.Controls.Add(_callCardsLayout)
+            ' The call buttons are added after the filling layout, so they dock first and keep the
+            ' bottom of the view.
+            pnlViewCalls.Controls.Add(pnlCallControls)
         End If
 
         _activeCallCard = New Panel With {

@@ -7,7 +7,7 @@ Partial Public Class Form1
     Private pnlViewOutbound As Panel
     Private txtSearch As TextBox
     Private lblSearchPlaceholder As Label
-    ' Never parented, like pnlCallControls: the incoming-call flow only toggles them.
+    ' Never parented: the incoming-call flow only toggles them.
     Private lblRingingStatus As New Label()
     Private btnNumpad As New Button()
     Private _positioningQuickRegister As Boolean

@@ -61,7 +61,13 @@ Public Class CallTests
             ' The status line lies inside the banner, where it can be seen.
             Dim banner = Peek(Of Panel)(form, "_callBannerPanel")
             Assert.True(banner.ClientRectangle.Contains(banner.RectangleToClient(status.RectangleToScreen(status.ClientRectangle))))
-            BannerButton(form, "_btnBannerHangup").PerformClick()
+            ' The Calls view, which the call opened, shows the call buttons too; its END hangs up.
+            Dim view = form.pnlViewCalls
+            For Each button In {form.btnHold, form.btnTransfer, form.btnMute, form.btnHangup}
+                Assert.True(button.Visible AndAlso button.FindForm() Is form AndAlso
+                            view.ClientRectangle.Contains(view.RectangleToClient(button.RectangleToScreen(button.ClientRectangle))), button.Text)
+            Next
+            form.btnHangup.PerformClick()
             ServerSays(mark, "101 hung up")
             Shut(form)
         End Using
