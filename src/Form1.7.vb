@@ -224,12 +224,13 @@ Partial Public Class Form1
         End If
 
         _callTagPanel.Visible = True
-        PositionCallTagPopup()
         If Not _callTagPopupHost.Visible Then
             _callTagPopupHost.Show(Me)
         Else
             _callTagPopupHost.BringToFront()
         End If
+        ' Placed once shown: PositionCallTagPopup leaves a hidden host where it is.
+        PositionCallTagPopup()
     End Sub
 
     Private Sub HideCallTagPopup()

@@ -96,6 +96,14 @@ Public Class AfterCallTests
             Assert.StartsWith($"save_tag: call {uniqueId} tagged 'Консультация' by op1 comment='перезвонить'", saved)
             Assert.Contains("call_control: op1 (101) unpause", saved)
             Assert.True(form.btnCall.Enabled)
+
+            ' Shown again, as for the next call, after the window moved: it stands beside the window.
+            form.Top += 40
+            Invoke(form, "ShowCallTagPanel")
+            Dim shownAt = TagPopup(form).Location
+            Invoke(form, "PositionCallTagPopup")
+            Assert.Equal(shownAt, TagPopup(form).Location)
+            Invoke(form, "HideCallTagPanel")
             Shut(form)
         End Using
     End Sub
