@@ -271,8 +271,12 @@ Partial Public Class Form1
                     logoStream = asm.GetManifestResourceStream(resourceName)
                 End If
                 If logoStream IsNot Nothing Then
+                    ' An image read from a stream needs the stream while it is drawn, so the logo
+                    ' keeps a copy and the stream can close.
                     Using logoStream
-                        pbLogo.Image = Image.FromStream(logoStream)
+                        Using loaded = Image.FromStream(logoStream)
+                            pbLogo.Image = New Bitmap(loaded)
+                        End Using
                     End Using
                 End If
             Catch ex As Exception
