@@ -137,7 +137,10 @@ Partial Public Class Form1
             ' The region is built from the current size. After a resize the button must be
             ' re-shaped, or the clipped area will no longer match.
             gp.AddEllipse(0, 0, btn.Width, btn.Height)
+            Dim oldRegion = btn.Region
             btn.Region = New Region(gp)
+            oldRegion?.Dispose()
+            gp.Dispose()
         Catch
             ' тихо, если что-то пошло не так
         End Try
