@@ -272,7 +272,11 @@ Partial Public Class Form1
         path.AddArc(rect.Right - r, rect.Bottom - r, r, r, 0, 90)
         path.AddArc(rect.X, rect.Bottom - r, r, r, 90, 90)
         path.CloseFigure()
+        ' Every resize lands here, so the region replaced and the path are released.
+        Dim oldRegion = ctrl.Region
         ctrl.Region = New Region(path)
+        oldRegion?.Dispose()
+        path.Dispose()
     End Sub
 
     Private Sub InitializeContactsList()
