@@ -548,7 +548,7 @@ Partial Public Class Form1
             Using playFill As New SolidBrush(playBack)
                 g.FillRectangle(playFill, playBounds)
             End Using
-            ApplyRoundedRect(g, playBounds, 8, Color.FromArgb(225, 225, 225))
+            ApplyRoundedRect(g, playBounds, 8, playBack)
 
             Dim playGlyph As Char = ChrW(&HE768)
             Dim playSize = g.MeasureString(playGlyph, _historyIconFont)
@@ -566,7 +566,7 @@ Partial Public Class Form1
             Using callFill As New SolidBrush(callBack)
                 g.FillRectangle(callFill, callBounds)
             End Using
-            ApplyRoundedRect(g, callBounds, 8, Color.FromArgb(225, 225, 225))
+            ApplyRoundedRect(g, callBounds, 8, callBack)
 
             Dim callGlyph As Char = ChrW(&HE717)
             Dim iconSize = g.MeasureString(callGlyph, _historyIconFont)
