@@ -53,7 +53,7 @@ Partial Public Class Form1
             End If
 
             If campaigns.Count > 0 Then
-                _outboundCampaignSelect.SelectedIndex = 0
+                If _outboundCampaignSelect IsNot Nothing Then _outboundCampaignSelect.SelectedIndex = 0
                 Await SelectOutboundCampaignAsync(campaigns(0))
             Else
                 _outboundCurrentCampaign = Nothing
