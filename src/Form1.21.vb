@@ -90,6 +90,8 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
+            ' The ringing window and status do not outlast a failed answer or reject.
+            StopIncomingRingingUI("Error: " & ex.Message)
         End Try
     End Sub
 
