@@ -186,7 +186,7 @@ Partial Public Class Form1
                 _updateLatestVersion = ""
                 _updateDownloadUrl = ""
                 _updateReleaseNotes = ""
-                BeginInvoke(New MethodInvoker(AddressOf ShowNoUpdatesMessage))
+                If showResult Then BeginInvoke(New MethodInvoker(AddressOf ShowNoUpdatesMessage))
                 Return
             End If
 
