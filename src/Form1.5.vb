@@ -164,6 +164,10 @@ Partial Public Class Form1
         ' Each SuspendLayout is matched by a ResumeLayout on both exit paths, including the early
         ' return for no fields.
         _outboundFieldsHost.SuspendLayout()
+        ' The old field blocks are released with their labels and inputs, not just removed.
+        For Each oldBlock In _outboundFieldsHost.Controls.Cast(Of Control)().ToList()
+            oldBlock.Dispose()
+        Next
         _outboundFieldsHost.Controls.Clear()
         _outboundFieldInputs.Clear()
 
