@@ -48,7 +48,8 @@ Partial Public Class Form1
 
             pnlViewCalls.Controls.Add(_callCardsLayout)
             ' The call buttons are added after the filling layout, so they dock first and keep the
-            ' bottom of the view.
+            ' bottom of the view. RefreshActiveCallView shows them while a call is up.
+            pnlCallControls.Visible = False
             pnlViewCalls.Controls.Add(pnlCallControls)
         End If
 

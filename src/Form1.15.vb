@@ -223,6 +223,9 @@ Partial Public Class Form1
         ' field, and otherwise it is "-". The "-" is a placeholder that the copy and banner code
         ' skip.
         Dim hasActiveCall As Boolean = (_sipService IsNot Nothing AndAlso _sipService.HasActiveCall)
+        ' The call buttons take the bottom of the Calls view only while a call is up; otherwise the
+        ' queue list keeps that room.
+        pnlCallControls.Visible = hasActiveCall
 
         If hasActiveCall Then
             lblActiveNumber.Text = NormalizeDisplayCallNumber(_sipService.CurrentCallNumber)
