@@ -38,6 +38,20 @@ Public Class SessionTests
             Assert.Contains("101 registered", Since(mark))
             ' A server address with no port puts the sockets on port 7001.
             Assert.Equal("wss://pbx.example:7001/ws/chat/", Invoke(New ChatWebSocketClient(), "BuildWebSocketUrl", "https://pbx.example"))
+
+            ' After the chat socket drops, the Messages view signs in again on the session that
+            ' still holds, and the chat list reloads.
+            Dim chatList = Peek(Of ListView)(Peek(Of ChatPanel)(form, "_chatPanel"), "lstContacts")
+            Peek(Of ChatPanel)(form, "_chatPanel").SetContacts(New List(Of Chat.ChatContact)())
+            Invoke(form, "OnChatDisconnected", Nothing, "Server closed connection")
+            form.btnNavPhone.PerformClick()
+            Control.CheckForIllegalCrossThreadCalls = True
+            Try
+                SignIn(form, _server, "op1", "op1pass")
+                PumpUntil(Function() chatList.Items.Count = 3, "chat list reloaded")
+            Finally
+                Control.CheckForIllegalCrossThreadCalls = False
+            End Try
             Shut(form)
         End Using
     End Sub
