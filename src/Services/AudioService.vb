@@ -200,13 +200,8 @@ Namespace Services
                     _audioEndPoint = Nothing
                     _audioEndPoint = New WindowsAudioEndPoint(New AudioEncoder(False, False), _spkIndex, _micIndex, False, False)
                     RestrictAudioFormats(_audioEndPoint)
-                    ' The mute state carries over to the new endpoint, as in SetActiveEndPoint.
-                    If _isMuted Then
-                        Try
-                            _audioEndPoint.PauseAudio()
-                        Catch
-                        End Try
-                    End If
+                    ' SetActiveEndPoint carries the mute state over to the new endpoint.
+                    SetActiveEndPoint(_audioEndPoint)
                 End If
             End SyncLock
         End Sub
