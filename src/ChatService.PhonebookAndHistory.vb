@@ -174,8 +174,6 @@ Partial Public Class ChatService
         Return result
     End Function
 
-#Region "New API Calls"
-
     ''' <summary>
     ''' Get chat history from the server.
     ''' Server endpoint: GET /api/chat/history/?partner_id={uid}
@@ -249,8 +247,6 @@ Partial Public Class ChatService
         End Try
         Return list
     End Function
-
-#End Region
 
 
 End Class

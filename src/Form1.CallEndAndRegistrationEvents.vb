@@ -1,6 +1,6 @@
 #Region "File Overview"
 ' ============================================================================
-' File:           Form1.vb
+' File:           Form1.CallEndAndRegistrationEvents.vb
 ' Purpose:        Partial class for the main application window.
 '                 This file handles the end of outbound calls and their wrapup
 '                 state, registration changes with the SIP keep-alive timer
@@ -32,10 +32,6 @@ Partial Public Class Form1
 
 #End Region
 
-#Region "--- Register+Monitoring (Recording Capture) ---"
-
-#End Region
-
     ''' <summary>
     ''' Hangup errors are swallowed so this Async Sub cannot throw into the message loop.
     ''' </summary>
@@ -47,10 +43,6 @@ Partial Public Class Form1
         Catch
         End Try
     End Sub
-
-#Region "--- UI: Navigation ---"
-
-#End Region
 
     Private Sub OnChatAnnouncementReceived(sender As Object, e As EventArgs)
         ' BeginInvoke moves the panel and badge updates onto the UI thread.

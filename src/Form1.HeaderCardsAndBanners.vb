@@ -121,7 +121,7 @@ Partial Public Class Form1
             .Margin = New Padding(ScalePx(2), 0, ScalePx(6), 0),
             .Anchor = AnchorStyles.None
         }
-        ' Operation: Keep the dot's circular region in step with its size.
+        ' Keep the dot's circular region in step with its size.
         AddHandler _accountDot.SizeChanged, Sub() ApplyCircularRegion(_accountDot)
         ApplyCircularRegion(_accountDot)
 
@@ -170,11 +170,11 @@ Partial Public Class Form1
         ' Menu drawing is delegated to ModernMenuRenderer.
         _statusMenu.Renderer = New ModernMenuRenderer()
 
-        ' Operation: Build status menu entries for presence selection.
+        ' Build status menu entries for presence selection.
         _statusItemOnline = New ToolStripMenuItem("Онлайн")
         _statusItemAway = New ToolStripMenuItem("Отошел")
         _statusItemOffline = New ToolStripMenuItem("Оффлайн")
-        ' Operation: Attach status dot icons so presence is visually obvious.
+        ' Attach status dot icons so presence is visually obvious.
         _statusItemOnline.Image = CreateStatusDot(AppTheme.GreenSuccess)
         _statusItemAway.Image = CreateStatusDot(AppTheme.OrangeWarning)
         _statusItemOffline.Image = CreateStatusDot(AppTheme.OfflineDot)
@@ -205,7 +205,7 @@ Partial Public Class Form1
             Return
         End If
 
-        ' Operation: Keep the checked state aligned with the current presence status.
+        ' Keep the checked state aligned with the current presence status.
         _statusItemOnline.Checked = (_presenceStatus = PresenceStatus.Online)
         If _statusItemAway IsNot Nothing Then
             _statusItemAway.Checked = (_presenceStatus = PresenceStatus.Away)
@@ -241,7 +241,7 @@ Partial Public Class Form1
         ' If DisconnectChat or DoUnregister throws, the Catch skips everything below. The
         ' credentials then stay set and the status display is not refreshed.
         Try
-            ' Operation: Drop all connections and clear credentials on logout.
+            ' Drop all connections and clear credentials on logout.
             DisconnectChat()
             DoUnregister()
 
@@ -263,7 +263,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function CreateStatusDot(dotColor As Color) As Image
-        ' Operation: Render a small colored dot icon for status menu items.
+        ' Render a small colored dot icon for status menu items.
         Dim dotSize As Integer = ScalePx(ContactsIconSpacing)
         If dotSize < 8 Then
             dotSize = 8
@@ -307,7 +307,7 @@ Partial Public Class Form1
         inputLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
         inputLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
 
-        ' Operation: Fold the existing number input row into a rounded panel.
+        ' Fold the existing number input row into a rounded panel.
         txtNumber.Multiline = False
         txtNumber.BorderStyle = BorderStyle.None
         txtNumber.BackColor = Color.White
@@ -340,7 +340,7 @@ Partial Public Class Form1
             Return
         End If
 
-        ' Operation: Create a hidden red status banner.
+        ' Create a hidden red status banner.
         _statusBannerPanel = New Panel() With {
             .Dock = DockStyle.Top,
             .Height = ScalePx(24),
@@ -349,7 +349,7 @@ Partial Public Class Form1
             .Padding = New Padding(ScalePx(ContactsIconSpacing), 0, ScalePx(ContactsIconSpacing), 0)
         }
 
-        ' Operation: Lay out the label and close button to keep the banner on one line.
+        ' Lay out the label and close button to keep the banner on one line.
         Dim layoutTable As New TableLayoutPanel() With {
             .Dock = DockStyle.Fill,
             .ColumnCount = 2,
@@ -380,7 +380,7 @@ Partial Public Class Form1
             .TextAlign = ContentAlignment.MiddleCenter,
             .Anchor = AnchorStyles.Right
         }
-        ' Operation: Manually dismiss the status banner.
+        ' Manually dismiss the status banner.
         AddHandler _statusBannerClose.Click, Sub()
                                                  HideStatusBanner()
                                              End Sub
@@ -398,7 +398,7 @@ Partial Public Class Form1
             Return
         End If
 
-        ' Operation: Build an in-call banner that shows the number and live status text.
+        ' Build an in-call banner that shows the number and live status text.
         _callBannerPanel = New Panel() With {
             .Dock = DockStyle.Top,
             .Height = ScalePx(54),
@@ -429,7 +429,7 @@ Partial Public Class Form1
         stack.RowStyles.Add(New RowStyle(SizeType.Percent, 60.0F))
         stack.RowStyles.Add(New RowStyle(SizeType.Percent, 40.0F))
 
-        ' Operation: Show the number and the current call status on two stacked lines.
+        ' Show the number and the current call status on two stacked lines.
         _callBannerNumber = New Label() With {
             .Dock = DockStyle.Fill,
             .Font = New Font("Segoe UI", 9.0F, FontStyle.Bold),
@@ -452,7 +452,7 @@ Partial Public Class Form1
         stack.Controls.Add(_callBannerNumber, 0, 0)
         stack.Controls.Add(_callBannerStatus, 0, 1)
 
-        ' Operation: Place the call control buttons inside a flow panel for easy resizing.
+        ' Place the call control buttons inside a flow panel for easy resizing.
         _callBannerButtons = New FlowLayoutPanel() With {
             .Dock = DockStyle.Right,
             .AutoSize = True,
@@ -482,7 +482,7 @@ Partial Public Class Form1
                                                  InitiateTransferAsync()
                                              End Sub
 
-        ' Operation: Hide the conference button.
+        ' Hide the conference button.
         _btnBannerConference.Visible = False
         ' The array order is the left-to-right order of the buttons.
         _callBannerButtons.Controls.AddRange(New Control() {_btnBannerHangup, _btnBannerMute, _btnBannerHold, _btnBannerConference, _btnBannerTransfer})
@@ -500,7 +500,7 @@ Partial Public Class Form1
             Return
         End If
 
-        ' Operation: Build a compact secondary-line dialer that can place a call without replacing the primary call.
+        ' Build a compact secondary-line dialer that can place a call without replacing the primary call.
         _secondLinePanel = New Panel() With {
             .Dock = DockStyle.Top,
             .Height = ScalePx(38),
@@ -549,11 +549,11 @@ Partial Public Class Form1
         }
         ' With the border removed, the flat button shows only its green fill.
         _secondLineButton.FlatAppearance.BorderSize = 0
-        ' Operation: Place a secondary call when the user clicks the 2-я линия button.
+        ' Place a secondary call when the user clicks the 2-я линия button.
         AddHandler _secondLineButton.Click, Sub()
                                                 CallSecondLineFromBanner()
                                             End Sub
-        ' Operation: Place a secondary call when the user presses Enter in the 2-я линия field.
+        ' Place a secondary call when the user presses Enter in the 2-я линия field.
         AddHandler _secondLineInput.KeyDown, AddressOf CallSecondLineInput_KeyDown
 
         layoutTable.Controls.Add(_secondLineLabel, 0, 0)

@@ -39,8 +39,6 @@ Partial Public Class Form1
 
 #Region "--- State Fields ---"
 
-    ' --- Chat WebSocket ---
-
     Private _isCallActive As Boolean = False
     Private _isDialing As Boolean = False
     Private _isRegistered As Boolean = False
@@ -63,7 +61,6 @@ Partial Public Class Form1
     Private _sessionUsername As String = ""
     Private _sessionPassword As String = ""
 
-    ' --- Incoming Call Notification ---
     ''' <summary>
     ''' Integer rather than Boolean; 0 means no chat login is running.
     ''' </summary>
@@ -87,8 +84,6 @@ Partial Public Class Form1
     Private _sipPassword As String = ""
     Private _sipPort As String = "5060"
     Private _sipTransportType As Integer = 0
-
-    ' --- UI Timers ---
 
     ' --- Nav Sizing ---
     Private _currentView As MainView = MainView.Calls

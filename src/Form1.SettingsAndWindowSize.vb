@@ -22,8 +22,6 @@ Partial Public Class Form1
     Private _expandedLeftHeight As Integer
     Private _baseMinimumSize As Size
 
-    ' === Controls ===
-
 #End Region
 
 #Region "Methods"

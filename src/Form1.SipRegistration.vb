@@ -22,8 +22,6 @@ Imports OmniPhone.Models
 Partial Public Class Form1
     Inherits Form
 
-    ' SipService UI state fields
-
     Private Sub DoRegister(server As String, user As String, password As String, port As String, transport As String)
         ' Сохраняем данные и сразу же сохраняем в реестр
         _sipServer = server

@@ -128,8 +128,6 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    ' ---- КОНЕЦ НОВОГО БЛОКА ----
-
 
     Private Sub MakeCircularButton(btn As Button)
         Try
@@ -176,7 +174,6 @@ Partial Public Class Form1
         StyleCallLogScrollbars()
     End Sub
 
-    ' Вынесенный блок инициализации UI
     Private Sub InitializeUi()
         ' Only this block is guarded. A failure here doesn't stop the rest of initialization, but
         ' an exception from any later call propagates.

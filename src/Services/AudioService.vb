@@ -24,10 +24,8 @@ Namespace Services
         ' Thread-safe media session factory with current optimized codec configuration
         Private ReadOnly _mediaSessionFactory As New RtpMediaSessionFactory()
 
-        ' Simplified locking for minimal contention
         Private ReadOnly _audioLock As New Object()
 
-        ' Simplified multiple call support
         Private ReadOnly _endPoints As New List(Of WindowsAudioEndPoint)()
         ''' <summary>
         ''' This counts owned endpoints currently holding the call-time runtime settings. Zero means
@@ -423,7 +421,6 @@ Namespace Services
 
         Public Async Function StopAudioAsync() As Task
             Try
-                ' Simple cleanup without complex locking
                 Dim endPointsToClose As New List(Of WindowsAudioEndPoint)()
 
                 SyncLock _audioLock

@@ -250,7 +250,6 @@ Namespace Services
                 Return
             End If
 
-            ' Then detach
             If _audioEndPoint IsNot Nothing Then
                 RemoveHandler _audioEndPoint.OnAudioSourceEncodedFrameReady, AddressOf AddLocalFrame
             End If
@@ -263,7 +262,6 @@ Namespace Services
             Catch
             End Try
 
-            ' Wait first
             Try
                 ' Waits at most 5 s for decoding, then goes on regardless.
                 Await Task.WhenAny(_decodeTask, Task.Delay(5000)).ConfigureAwait(False)

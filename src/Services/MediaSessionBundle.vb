@@ -8,7 +8,6 @@ Namespace Services
     ''' required for a call to function, plus a summary of the resolved audio devices.
     ''' </summary>
     Public Class MediaSessionBundle
-        ' Properties, one line each
         Public Property Session As VoIPMediaSession
         Public Property EndPoint As WindowsAudioEndPoint
         Public Property RequestedMicrophoneIndex As Integer

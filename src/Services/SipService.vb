@@ -19,7 +19,6 @@ Namespace Services
 ''' </summary>
 Public Class SipService
     Implements IDisposable
-    ' --- NEW OBZVONKA METHODS START ---
 
     ' Запрашиваем перевод вызова (Refer) без заголовка Replaces.
 
@@ -32,14 +31,11 @@ Public Class SipService
         End Get
     End Property
 
-    ' --- NEW OBZVONKA METHODS END ---
-
     ' ==========================================
     ' SIP INTERACTIONS
     ' ==========================================
 
     Private ReadOnly _incomingAnswerGate As New Threading.SemaphoreSlim(1, 1)
-    ' === FIX: SERVER-SIDE CANCEL HANDLER ===
     ' Обработчик отмены звонка, инициированной сервером (Asterisk).
     ' Не сбрасывает вызов, зато очищает состояние входящего вызова, чтобы не оставлять "зависший" статус.
     Private Sub OnServerCallCancelled(uas As App.ISIPServerUserAgent, cancelRequest As SIPRequest)
