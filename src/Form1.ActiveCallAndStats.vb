@@ -529,14 +529,14 @@ Partial Public Class Form1
     Private Sub LayoutStatsView()
         If pnlViewStats Is Nothing OrElse pnlViewStats.Width <= 0 Then Return
 
-        ' Margins and gaps are unscaled pixel counts taken from the constants: left 20, row gap
+        ' Margins and gaps are unscaled pixel counts: left 20, row gap
         ' 10, top gap 12.
-        Dim leftMargin As Integer = ScalePx(TaggingMaxHangupAgeSeconds)
+        Dim leftMargin As Integer = ScalePx(20)
         Dim rightMargin As Integer = ScalePx(30)
         Dim barHeight As Integer = Math.Max(4, ScalePx(6))
         Dim barGap As Integer = ScalePx(6)
-        Dim rowGap As Integer = ScalePx(ContactsIconSpacing)
-        Dim topGap As Integer = ScalePx(HistoryButtonTextPadding)
+        Dim rowGap As Integer = ScalePx(10)
+        Dim topGap As Integer = ScalePx(12)
         ' Widths never drop below 60 pixels, even on a very narrow panel.
         Dim barWidth As Integer = Math.Max(60, pnlViewStats.Width - leftMargin - rightMargin)
         Dim separatorWidth As Integer = Math.Max(60, pnlViewStats.Width - leftMargin * 2)
@@ -560,7 +560,7 @@ Partial Public Class Form1
         AlignStatRow(lblStatsIncoming, lblIncomingCount, currentTop, leftMargin, pnlViewStats.Width, rightMargin)
         LayoutStatBar(pnlStatsIncomingTrack, lblStatsIncoming, leftMargin, barWidth, barHeight, barGap)
 
-        currentTop = If(pnlStatsIncomingTrack IsNot Nothing, pnlStatsIncomingTrack.Bottom + rowGap, currentTop + ScalePx(HistoryButtonSize))
+        currentTop = If(pnlStatsIncomingTrack IsNot Nothing, pnlStatsIncomingTrack.Bottom + rowGap, currentTop + ScalePx(28))
         AlignStatRow(lblStatsOutgoing, lblOutgoingCount, currentTop, leftMargin, pnlViewStats.Width, rightMargin)
         LayoutStatBar(pnlStatsOutgoingTrack, lblStatsOutgoing, leftMargin, barWidth, barHeight, barGap)
 

@@ -27,7 +27,7 @@ Partial Public Class Form1
                 .ColumnCount = 1,
                 .RowCount = 2,
                 .BackColor = Color.Transparent,
-                .Padding = New Padding(ScalePx(HistoryButtonTextPadding), ScalePx(8), ScalePx(HistoryButtonTextPadding), ScalePx(HistoryButtonTextPadding))
+                .Padding = New Padding(ScalePx(12), ScalePx(8), ScalePx(12), ScalePx(12))
             }
             _callCardsLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
             ' Row 0 hugs the call cards and row 1, the queue status, takes all remaining height.

@@ -75,7 +75,7 @@ Partial Public Class Form1
             .Margin = New Padding(0, 8, 0, 2)
         }
         _callTagCommentText = New TextBox With {
-            .MaxLength = TaggingHangupPollMs,
+            .MaxLength = 200,
             .BorderStyle = BorderStyle.FixedSingle,
             .Dock = DockStyle.Top
         }
@@ -134,7 +134,7 @@ Partial Public Class Form1
             .Dock = DockStyle.Fill,
             .RowCount = 6,
             .ColumnCount = 1,
-            .Padding = New Padding(HistoryButtonTextPadding)
+            .Padding = New Padding(12)
         }
         mainTable.RowStyles.Add(New RowStyle(SizeType.AutoSize))
         mainTable.RowStyles.Add(New RowStyle(SizeType.AutoSize))
@@ -170,15 +170,15 @@ Partial Public Class Form1
             Return
         End If
 
-        Dim edgeMargin As Integer = TaggingMaxHangupAgeSeconds
+        Dim edgeMargin As Integer = 20
         Dim topOffset As Integer = 120
         ' Falls back to 90 pixels when pnlCallControls does not exist, so the panel still leaves
         ' room at the bottom.
-        Dim bottomMargin As Integer = If(pnlCallControls IsNot Nothing, pnlCallControls.Height, 90) + TaggingMaxHangupAgeSeconds
+        Dim bottomMargin As Integer = If(pnlCallControls IsNot Nothing, pnlCallControls.Height, 90) + 20
         ' The width never drops below 240. For example, a client width of 300 with margins of 40
         ' would give 220, which is raised to 240.
         Dim panelWidth As Integer = Math.Max(240, pnlViewCalls.ClientSize.Width - (edgeMargin * 2))
-        Dim panelHeight As Integer = Math.Max(TaggingHangupPollMs, pnlViewCalls.ClientSize.Height - topOffset - bottomMargin)
+        Dim panelHeight As Integer = Math.Max(200, pnlViewCalls.ClientSize.Height - topOffset - bottomMargin)
         _callTagPanel.Location = New Point(edgeMargin, topOffset)
         _callTagPanel.Size = New Size(panelWidth, panelHeight)
     End Sub
@@ -452,7 +452,7 @@ Partial Public Class Form1
         End If
         ' Buttons fill the list width minus padding but are never narrower than 100 pixels. Labels
         ' keep their own size.
-        Dim buttonWidth As Integer = Math.Max(100, _callTagList.ClientSize.Width - HistoryButtonTextPadding)
+        Dim buttonWidth As Integer = Math.Max(100, _callTagList.ClientSize.Width - 12)
         For Each ctrl As Control In _callTagList.Controls
             Dim btn = TryCast(ctrl, Button)
             If btn Is Nothing Then
@@ -583,7 +583,7 @@ Partial Public Class Form1
     Private Function GetRecentHangupId() As String
         SyncLock _taggingLock
             If Not String.IsNullOrWhiteSpace(_lastHangupUniqueId) AndAlso
-               (Date.Now - _lastHangupAt).TotalSeconds <= 20 Then
+               (Date.Now - _lastHangupAt).TotalSeconds <= TaggingMaxHangupAgeSeconds Then
                 Return _lastHangupUniqueId
             End If
         End SyncLock

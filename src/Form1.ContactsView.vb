@@ -201,7 +201,7 @@ Partial Public Class Form1
         _contactsSearchPanel = New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White,
-            .Padding = New Padding(HistoryButtonTextPadding, 6, HistoryButtonTextPadding, 6)
+            .Padding = New Padding(12, 6, 12, 6)
         }
         txtContactsSearch.Multiline = False
         txtContactsSearch.BorderStyle = BorderStyle.None
@@ -379,7 +379,7 @@ Partial Public Class Form1
         Dim number As String = If(e.Item.SubItems.Count > 1, e.Item.SubItems(1).Text, "")
         Dim avatarSize As Integer = 34
         ' With the 52 px row, the 34 px avatar sits (52 - 34) \ 2 = 9 px from the top.
-        Dim avatarRect As New Rectangle(bounds.X + HistoryButtonTextPadding, bounds.Y + (bounds.Height - avatarSize) \ 2, avatarSize, avatarSize)
+        Dim avatarRect As New Rectangle(bounds.X + 12, bounds.Y + (bounds.Height - avatarSize) \ 2, avatarSize, avatarSize)
         Dim avatarBg As Color = If(isSelected, AppTheme.BluePrimary, Color.FromArgb(230, 242, 255))
         Using avBrush As New SolidBrush(avatarBg)
             g.FillEllipse(avBrush, avatarRect)
@@ -393,7 +393,7 @@ Partial Public Class Form1
             g.DrawString(initials, _contactsAvatarFont, initBrush, initX, initY)
         End Using
 
-        Dim textLeft As Integer = avatarRect.Right + HistoryButtonTextPadding
+        Dim textLeft As Integer = avatarRect.Right + 12
         Dim callIcon As Char = ChrW(&HE717)
         Dim editIcon As Char = ChrW(&HE70F)
         Dim deleteIcon As Char = ChrW(&HE74D)
@@ -404,8 +404,8 @@ Partial Public Class Form1
         ' three glyph widths, two ContactsIconSpacing gaps and its 16 px right margin. If either
         ' side changes, names overlap the icons or clicks miss them.
         Dim iconTotal As Integer = CInt(Math.Ceiling(callSize.Width + editSize.Width + deleteSize.Width + (ContactsIconSpacing * 2) + 16))
-        ' The text area never drops below ContactsIconSpacing, even on a very narrow row.
-        Dim textWidth As Integer = Math.Max(ContactsIconSpacing, bounds.Width - textLeft - iconTotal)
+        ' The text area never drops below 10 px, even on a very narrow row.
+        Dim textWidth As Integer = Math.Max(10, bounds.Width - textLeft - iconTotal)
         ' The name sits at 8..28 and the number at 28..46, which fits inside the 52 px row.
         Dim nameRect As New Rectangle(textLeft, bounds.Y + 8, textWidth, 20)
         Dim numberRect As New Rectangle(textLeft, bounds.Y + 28, textWidth, 18)
@@ -425,7 +425,7 @@ Partial Public Class Form1
         End Using
 
         Using sepPen As New Pen(AppTheme.BorderLight)
-            g.DrawLine(sepPen, bounds.X + HistoryButtonTextPadding, bounds.Bottom - 1, bounds.Right - HistoryButtonTextPadding, bounds.Bottom - 1)
+            g.DrawLine(sepPen, bounds.X + 12, bounds.Bottom - 1, bounds.Right - 12, bounds.Bottom - 1)
         End Using
     End Sub
 

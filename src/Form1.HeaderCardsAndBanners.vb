@@ -30,7 +30,7 @@ Partial Public Class Form1
         Dim card As New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = AppTheme.BackgroundLight,
-            .Padding = New Padding(ScalePx(ContactsIconSpacing), 0, ScalePx(ContactsIconSpacing), 0),
+            .Padding = New Padding(ScalePx(10), 0, ScalePx(10), 0),
             .Margin = New Padding(ScalePx(4), 0, ScalePx(4), 0),
             .Cursor = Cursors.Default
         }
@@ -99,7 +99,7 @@ Partial Public Class Form1
         Dim card As New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = AppTheme.BackgroundLight,
-            .Padding = New Padding(ScalePx(ContactsIconSpacing), 0, ScalePx(ContactsIconSpacing), 0),
+            .Padding = New Padding(ScalePx(10), 0, ScalePx(10), 0),
             .Margin = New Padding(ScalePx(4), 0, ScalePx(4), 0),
             .Cursor = Cursors.Hand
         }
@@ -264,7 +264,7 @@ Partial Public Class Form1
 
     Private Function CreateStatusDot(dotColor As Color) As Image
         ' Render a small colored dot icon for status menu items.
-        Dim dotSize As Integer = ScalePx(ContactsIconSpacing)
+        Dim dotSize As Integer = ScalePx(10)
         If dotSize < 8 Then
             dotSize = 8
         End If
@@ -295,7 +295,7 @@ Partial Public Class Form1
             .Dock = DockStyle.Top,
             .Height = ScalePx(48),
             .BackColor = Color.White,
-            .Padding = New Padding(ScalePx(ContactsIconSpacing), ScalePx(6), ScalePx(ContactsIconSpacing), ScalePx(6))
+            .Padding = New Padding(ScalePx(10), ScalePx(6), ScalePx(10), ScalePx(6))
         }
 
         Dim inputLayout As New TableLayoutPanel() With {
@@ -320,10 +320,10 @@ Partial Public Class Form1
         inputLayout.Controls.Add(txtNumber, 0, 0)
         _numberPanel.Controls.Add(inputLayout)
         ' Inner controls are repositioned on resize. The rounded region below uses the radius
-        ' ScalePx(HistoryButtonTextPadding).
+        ' ScalePx(12).
         AddHandler _numberPanel.SizeChanged, Sub() PositionPhoneControls()
 
-        ApplyRoundedRegion(_numberPanel, ScalePx(HistoryButtonTextPadding))
+        ApplyRoundedRegion(_numberPanel, ScalePx(12))
         ' The panel is docked Top, so its place relative to the other Top-docked panels depends on
         ' the order they are added to pnlLeftBody.
         pnlLeftBody.Controls.Add(_numberPanel)
@@ -346,7 +346,7 @@ Partial Public Class Form1
             .Height = ScalePx(24),
             .BackColor = Color.FromArgb(255, 235, 235),
             .Visible = False,
-            .Padding = New Padding(ScalePx(ContactsIconSpacing), 0, ScalePx(ContactsIconSpacing), 0)
+            .Padding = New Padding(ScalePx(10), 0, ScalePx(10), 0)
         }
 
         ' Lay out the label and close button to keep the banner on one line.
@@ -504,7 +504,7 @@ Partial Public Class Form1
         _secondLinePanel = New Panel() With {
             .Dock = DockStyle.Top,
             .Height = ScalePx(38),
-            .Padding = New Padding(ScalePx(ContactsIconSpacing), ScalePx(4), ScalePx(ContactsIconSpacing), 0),
+            .Padding = New Padding(ScalePx(10), ScalePx(4), ScalePx(10), 0),
             .BackColor = Color.White,
             .Visible = False
         }

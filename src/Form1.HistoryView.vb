@@ -123,7 +123,7 @@ Partial Public Class Form1
         cmbHistoryFilter.DropDownStyle = ComboBoxStyle.DropDownList
         cmbHistoryFilter.BackColor = Color.White
         cmbHistoryFilter.FlatStyle = FlatStyle.Flat
-        cmbHistoryFilter.Margin = New Padding(0, 0, HistoryButtonTextPadding, 0)
+        cmbHistoryFilter.Margin = New Padding(0, 0, 12, 0)
         cmbHistoryFilter.Height = 30
 
         Dim selectedValue As String
@@ -153,7 +153,7 @@ Partial Public Class Form1
         _historySearchPanel = New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White,
-            .Padding = New Padding(HistoryButtonTextPadding, 6, HistoryButtonTextPadding, 6)
+            .Padding = New Padding(12, 6, 12, 6)
         }
 
         _historySearchBox = New TextBox() With {
@@ -509,24 +509,22 @@ Partial Public Class Form1
 
         Dim contentX = bounds.X + 48
         ' contentRight is a width measured from contentX, not an x coordinate, and is never below
-        ' ContactsIconSpacing (10). For a 380 px row with a recording: 380 - 48 - 92 = 240.
-        Dim contentRight = CInt(Math.Max(ContactsIconSpacing, bounds.Width - contentX - rightInset))
+        ' 10. For a 380 px row with a recording: 380 - 48 - 92 = 240.
+        Dim contentRight = CInt(Math.Max(10, bounds.Width - contentX - rightInset))
         Dim statusText = GetHistoryStatusLabel(entry)
         ' The status width is at least 84 and at most half of contentRight, but never below 84
         ' even when half is smaller. With contentRight 240 and a 70 px label: 76 is raised to 84,
         ' under the 120 cap.
         Dim statusWidth = CInt(Math.Min(Math.Max(84, TextRenderer.MeasureText(statusText, _historyMetaFont).Width + 6), Math.Max(84, contentRight \ 2)))
         Dim statusBounds = New Rectangle(contentX + Math.Max(0, contentRight - statusWidth), bounds.Y + 8, statusWidth, 16)
-        Dim timeBounds = New Rectangle(contentX, bounds.Y + 8, Math.Max(ContactsIconSpacing, statusBounds.X - contentX - 6), 16)
+        Dim timeBounds = New Rectangle(contentX, bounds.Y + 8, Math.Max(10, statusBounds.X - contentX - 6), 16)
 
         ' The duration column is a third of contentRight, clamped to 40..68. With 240 it is 68, so
         ' the number gets 240 - 68 - 8 = 164 px.
         Dim durationMaxWidth = CInt(Math.Min(68, Math.Max(40, contentRight \ 3)))
-        Dim numberWidth = CInt(Math.Max(ContactsIconSpacing, contentRight - durationMaxWidth - 8))
-        ' Both text rects take their height from TaggingMaxHangupAgeSeconds (20), so changing that
-        ' constant also changes this row layout.
-        Dim primaryRect = New Rectangle(contentX, bounds.Y + 26, numberWidth, TaggingMaxHangupAgeSeconds)
-        Dim secondaryRect = New Rectangle(primaryRect.Right + 8, bounds.Y + 26, durationMaxWidth, TaggingMaxHangupAgeSeconds)
+        Dim numberWidth = CInt(Math.Max(10, contentRight - durationMaxWidth - 8))
+        Dim primaryRect = New Rectangle(contentX, bounds.Y + 26, numberWidth, 20)
+        Dim secondaryRect = New Rectangle(primaryRect.Right + 8, bounds.Y + 26, durationMaxWidth, 20)
 
         TextRenderer.DrawText(g, meta, _historyMetaFont, timeBounds, Color.FromArgb(120, 120, 120),
                                TextFormatFlags.EndEllipsis)
@@ -579,7 +577,7 @@ Partial Public Class Form1
 
         Using sepPen As New Pen(Color.FromArgb(230, 230, 230))
             ' The separator is inset 12 px on each side and drawn on the row's last pixel line.
-            g.DrawLine(sepPen, bounds.X + HistoryButtonTextPadding, bounds.Bottom - 1, bounds.Right - HistoryButtonTextPadding, bounds.Bottom - 1)
+            g.DrawLine(sepPen, bounds.X + 12, bounds.Bottom - 1, bounds.Right - 12, bounds.Bottom - 1)
         End Using
     End Sub
 

@@ -187,14 +187,14 @@ Partial Public Class Form1
         '
         Me.pnlLeft.Dock = System.Windows.Forms.DockStyle.Left
         Me.pnlLeft.Name = "pnlLeft"
-        Me.pnlLeft.Size = New System.Drawing.Size(CallTagPopupWidth, 690)
+        Me.pnlLeft.Size = New System.Drawing.Size(420, 690)
         Me.pnlLeft.BackColor = System.Drawing.Color.White
         '
         'pnlLeftHeader
         '
         Me.pnlLeftHeader.Dock = System.Windows.Forms.DockStyle.Top
         Me.pnlLeftHeader.Name = "pnlLeftHeader"
-        Me.pnlLeftHeader.Size = New System.Drawing.Size(CallTagPopupWidth, 140)
+        Me.pnlLeftHeader.Size = New System.Drawing.Size(420, 140)
         Me.pnlLeftHeader.BackColor = System.Drawing.Color.FromArgb(CType(CType(47, Byte), Integer), CType(CType(79, Byte), Integer), CType(CType(79, Byte), Integer))
         '
         'pnlLeftBody
@@ -207,7 +207,7 @@ Partial Public Class Form1
         '
         Me.pnlNavBar.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.pnlNavBar.Name = "pnlNavBar"
-        Me.pnlNavBar.Size = New System.Drawing.Size(CallTagPopupWidth, 60)
+        Me.pnlNavBar.Size = New System.Drawing.Size(420, 60)
         Me.pnlNavBar.BackColor = System.Drawing.Color.White
         '
         'tlpNav
@@ -286,9 +286,9 @@ Partial Public Class Form1
         'pnlOnlineDot
         '
         Me.pnlOnlineDot.BackColor = System.Drawing.Color.FromArgb(CType(CType(39, Byte), Integer), CType(CType(174, Byte), Integer), CType(CType(96, Byte), Integer))
-        Me.pnlOnlineDot.Location = New System.Drawing.Point(18, TaggingMaxHangupAgeSeconds)
+        Me.pnlOnlineDot.Location = New System.Drawing.Point(18, 20)
         Me.pnlOnlineDot.Name = "pnlOnlineDot"
-        Me.pnlOnlineDot.Size = New System.Drawing.Size(HistoryButtonTextPadding, HistoryButtonTextPadding)
+        Me.pnlOnlineDot.Size = New System.Drawing.Size(12, 12)
 
         '
         'lblRegStatus
@@ -321,7 +321,7 @@ Partial Public Class Form1
         Me.txtNumber.Font = New System.Drawing.Font("Segoe UI", 18.0!, System.Drawing.FontStyle.Regular)
         Me.txtNumber.ForeColor = System.Drawing.Color.White
         Me.txtNumber.BackColor = System.Drawing.Color.FromArgb(CType(CType(47, Byte), Integer), CType(CType(79, Byte), Integer), CType(CType(79, Byte), Integer))
-        Me.txtNumber.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 80)
+        Me.txtNumber.Location = New System.Drawing.Point(20, 80)
         Me.txtNumber.Name = "txtNumber"
         Me.txtNumber.Size = New System.Drawing.Size(290, 40)
         Me.txtNumber.TextAlign = System.Windows.Forms.HorizontalAlignment.Left
@@ -329,7 +329,7 @@ Partial Public Class Form1
         'pnlNumberLine - thin line under number
         '
         Me.pnlNumberLine.BackColor = System.Drawing.Color.FromArgb(CType(CType(150, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.pnlNumberLine.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 122)
+        Me.pnlNumberLine.Location = New System.Drawing.Point(20, 122)
         Me.pnlNumberLine.Name = "pnlNumberLine"
         Me.pnlNumberLine.Size = New System.Drawing.Size(290, 1)
 
@@ -392,17 +392,17 @@ Partial Public Class Form1
         '
         'DialPad layout
         '
-        Me.btn1.Location = New System.Drawing.Point(35, ContactsIconSpacing)
-        Me.btn2.Location = New System.Drawing.Point(160, ContactsIconSpacing)
-        Me.btn3.Location = New System.Drawing.Point(285, ContactsIconSpacing)
+        Me.btn1.Location = New System.Drawing.Point(35, 10)
+        Me.btn2.Location = New System.Drawing.Point(160, 10)
+        Me.btn3.Location = New System.Drawing.Point(285, 10)
 
         Me.btn4.Location = New System.Drawing.Point(35, 105)
         Me.btn5.Location = New System.Drawing.Point(160, 105)
         Me.btn6.Location = New System.Drawing.Point(285, 105)
 
-        Me.btn7.Location = New System.Drawing.Point(35, TaggingHangupPollMs)
-        Me.btn8.Location = New System.Drawing.Point(160, TaggingHangupPollMs)
-        Me.btn9.Location = New System.Drawing.Point(285, TaggingHangupPollMs)
+        Me.btn7.Location = New System.Drawing.Point(35, 200)
+        Me.btn8.Location = New System.Drawing.Point(160, 200)
+        Me.btn9.Location = New System.Drawing.Point(285, 200)
 
         Me.btnStar.Location = New System.Drawing.Point(35, 295)
         Me.btn0.Location = New System.Drawing.Point(160, 295)
@@ -427,7 +427,7 @@ Partial Public Class Form1
         Me.lblRightTitle.AutoSize = True
         Me.lblRightTitle.Font = New System.Drawing.Font("Segoe UI", 12.0!, System.Drawing.FontStyle.Bold)
         Me.lblRightTitle.ForeColor = System.Drawing.Color.White
-        Me.lblRightTitle.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, ContactsIconSpacing)
+        Me.lblRightTitle.Location = New System.Drawing.Point(20, 10)
         Me.lblRightTitle.Name = "lblRightTitle"
         Me.lblRightTitle.Text = "Активные звонки"
 
@@ -474,7 +474,7 @@ Partial Public Class Form1
         Me.pnlCallControls.Height = 90
         Me.pnlCallControls.FlowDirection = System.Windows.Forms.FlowDirection.LeftToRight
         Me.pnlCallControls.WrapContents = False
-        Me.pnlCallControls.Padding = New System.Windows.Forms.Padding(25, ContactsIconSpacing, 25, ContactsIconSpacing)
+        Me.pnlCallControls.Padding = New System.Windows.Forms.Padding(25, 10, 25, 10)
         Me.pnlCallControls.BackColor = System.Drawing.Color.FromArgb(CType(CType(47, Byte), Integer), CType(CType(79, Byte), Integer), CType(CType(79, Byte), Integer))
         '
         'Call Buttons
@@ -544,7 +544,7 @@ Partial Public Class Form1
         Me.cmbHistoryFilter.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbHistoryFilter.Items.AddRange(New Object() {"Все звонки", "Входящие", "Исходящие", "Пропущенные"})
         Me.cmbHistoryFilter.SelectedIndex = 0
-        Me.cmbHistoryFilter.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, ContactsIconSpacing)
+        Me.cmbHistoryFilter.Location = New System.Drawing.Point(20, 10)
         Me.cmbHistoryFilter.Width = 160
         Me.pnlHistoryTop.Controls.Add(Me.cmbHistoryFilter)
         '
@@ -622,7 +622,7 @@ Partial Public Class Form1
         Me.lstMessages.View = System.Windows.Forms.View.Details
         Me.lstMessages.FullRowSelect = True
         Me.lstMessages.HeaderStyle = System.Windows.Forms.ColumnHeaderStyle.None
-        Me.lstMessages.Columns.Add("Messages", CallTagPopupWidth)
+        Me.lstMessages.Columns.Add("Messages", 420)
         Me.lstMessages.BorderStyle = System.Windows.Forms.BorderStyle.None
         '
         'pnlMessageInput
@@ -633,8 +633,8 @@ Partial Public Class Form1
         '
         'txtMsgNumber
         '
-        Me.txtMsgNumber.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 18)
-        Me.txtMsgNumber.Width = CallTagPopupWidth
+        Me.txtMsgNumber.Location = New System.Drawing.Point(20, 18)
+        Me.txtMsgNumber.Width = 420
         Me.txtMsgNumber.BorderStyle = System.Windows.Forms.BorderStyle.None
         Me.txtMsgNumber.BackColor = System.Drawing.Color.White
         Me.txtMsgNumber.Multiline = True
@@ -642,8 +642,8 @@ Partial Public Class Form1
         '
         'txtMsgText
         '
-        Me.txtMsgText.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 62)
-        Me.txtMsgText.Width = CallTagPopupWidth
+        Me.txtMsgText.Location = New System.Drawing.Point(20, 62)
+        Me.txtMsgText.Width = 420
         Me.txtMsgText.BorderStyle = System.Windows.Forms.BorderStyle.None
         Me.txtMsgText.BackColor = System.Drawing.Color.White
         Me.txtMsgText.Multiline = True
@@ -677,22 +677,22 @@ Partial Public Class Form1
         '
         Me.lblUserEmail.AutoSize = True
         Me.lblUserEmail.Font = New System.Drawing.Font("Segoe UI", 9.0!)
-        Me.lblUserEmail.ForeColor = System.Drawing.Color.FromArgb(TaggingHangupPollMs, CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.lblUserEmail.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, ContactsIconSpacing)
+        Me.lblUserEmail.ForeColor = System.Drawing.Color.FromArgb(CType(CType(200, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
+        Me.lblUserEmail.Location = New System.Drawing.Point(20, 10)
         Me.lblUserEmail.Text = ""
         '
         'pnlStatSep1
         '
         Me.pnlStatSep1.BackColor = System.Drawing.Color.FromArgb(CType(CType(50, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.pnlStatSep1.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 35)
+        Me.pnlStatSep1.Location = New System.Drawing.Point(20, 35)
         Me.pnlStatSep1.Size = New System.Drawing.Size(380, 1)
         '
         'lblShiftStartLabel
         '
         Me.lblShiftStartLabel.AutoSize = True
         Me.lblShiftStartLabel.Font = New System.Drawing.Font("Segoe UI", 9.0!)
-        Me.lblShiftStartLabel.ForeColor = System.Drawing.Color.FromArgb(TaggingHangupPollMs, CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.lblShiftStartLabel.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 45)
+        Me.lblShiftStartLabel.ForeColor = System.Drawing.Color.FromArgb(CType(CType(200, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
+        Me.lblShiftStartLabel.Location = New System.Drawing.Point(20, 45)
         Me.lblShiftStartLabel.Text = "Фактическое начало смены"
         '
         'lblShiftStartTime — big, bold
@@ -700,13 +700,13 @@ Partial Public Class Form1
         Me.lblShiftStartTime.AutoSize = True
         Me.lblShiftStartTime.Font = New System.Drawing.Font("Segoe UI", 16.0!, System.Drawing.FontStyle.Bold)
         Me.lblShiftStartTime.ForeColor = System.Drawing.Color.White
-        Me.lblShiftStartTime.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 65)
+        Me.lblShiftStartTime.Location = New System.Drawing.Point(20, 65)
         Me.lblShiftStartTime.Text = ""
         '
         'pnlStatSep2
         '
         Me.pnlStatSep2.BackColor = System.Drawing.Color.FromArgb(CType(CType(50, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.pnlStatSep2.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 105)
+        Me.pnlStatSep2.Location = New System.Drawing.Point(20, 105)
         Me.pnlStatSep2.Size = New System.Drawing.Size(380, 1)
         '
         'lblStatsCalls — calls header
@@ -714,7 +714,7 @@ Partial Public Class Form1
         Me.lblStatsCalls.AutoSize = True
         Me.lblStatsCalls.Font = New System.Drawing.Font("Segoe UI", 10.0!, System.Drawing.FontStyle.Bold)
         Me.lblStatsCalls.ForeColor = System.Drawing.Color.White
-        Me.lblStatsCalls.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 115)
+        Me.lblStatsCalls.Location = New System.Drawing.Point(20, 115)
         Me.lblStatsCalls.Text = "Звонки"
         '
         'lblCallsTotal
@@ -730,7 +730,7 @@ Partial Public Class Form1
         Me.lblStatsIncoming.AutoSize = True
         Me.lblStatsIncoming.Font = New System.Drawing.Font("Segoe UI", 9.0!)
         Me.lblStatsIncoming.ForeColor = System.Drawing.Color.WhiteSmoke
-        Me.lblStatsIncoming.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 140)
+        Me.lblStatsIncoming.Location = New System.Drawing.Point(20, 140)
         Me.lblStatsIncoming.Text = "Входящие"
         '
         'lblIncomingCount — right side count
@@ -743,14 +743,14 @@ Partial Public Class Form1
         '
         'pbStatsIncoming (hidden)
         '
-        Me.pbStatsIncoming.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 160)
+        Me.pbStatsIncoming.Location = New System.Drawing.Point(20, 160)
         Me.pbStatsIncoming.Size = New System.Drawing.Size(380, 8)
         Me.pbStatsIncoming.Visible = False
         '
         'pnlStatsIncomingTrack — progress track
         '
         Me.pnlStatsIncomingTrack.BackColor = System.Drawing.Color.FromArgb(CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer))
-        Me.pnlStatsIncomingTrack.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 160)
+        Me.pnlStatsIncomingTrack.Location = New System.Drawing.Point(20, 160)
         Me.pnlStatsIncomingTrack.Size = New System.Drawing.Size(380, 6)
         '
         'pnlStatsIncomingFill — grey fill
@@ -765,7 +765,7 @@ Partial Public Class Form1
         Me.lblStatsOutgoing.AutoSize = True
         Me.lblStatsOutgoing.Font = New System.Drawing.Font("Segoe UI", 9.0!)
         Me.lblStatsOutgoing.ForeColor = System.Drawing.Color.WhiteSmoke
-        Me.lblStatsOutgoing.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 175)
+        Me.lblStatsOutgoing.Location = New System.Drawing.Point(20, 175)
         Me.lblStatsOutgoing.Text = "Исходящие"
         '
         'lblOutgoingCount — right side count
@@ -778,14 +778,14 @@ Partial Public Class Form1
         '
         'pbStatsOutgoing (hidden)
         '
-        Me.pbStatsOutgoing.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 195)
+        Me.pbStatsOutgoing.Location = New System.Drawing.Point(20, 195)
         Me.pbStatsOutgoing.Size = New System.Drawing.Size(380, 8)
         Me.pbStatsOutgoing.Visible = False
         '
         'pnlStatsOutgoingTrack
         '
         Me.pnlStatsOutgoingTrack.BackColor = System.Drawing.Color.FromArgb(CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer))
-        Me.pnlStatsOutgoingTrack.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 195)
+        Me.pnlStatsOutgoingTrack.Location = New System.Drawing.Point(20, 195)
         Me.pnlStatsOutgoingTrack.Size = New System.Drawing.Size(380, 6)
         '
         'pnlStatsOutgoingFill
@@ -798,7 +798,7 @@ Partial Public Class Form1
         'pnlStatSep3
         '
         Me.pnlStatSep3.BackColor = System.Drawing.Color.FromArgb(CType(CType(50, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer))
-        Me.pnlStatSep3.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 215)
+        Me.pnlStatSep3.Location = New System.Drawing.Point(20, 215)
         Me.pnlStatSep3.Size = New System.Drawing.Size(380, 1)
         '
         'lblStatsWork — "Рабочее время"
@@ -806,7 +806,7 @@ Partial Public Class Form1
         Me.lblStatsWork.AutoSize = True
         Me.lblStatsWork.Font = New System.Drawing.Font("Segoe UI", 10.0!, System.Drawing.FontStyle.Bold)
         Me.lblStatsWork.ForeColor = System.Drawing.Color.White
-        Me.lblStatsWork.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 225)
+        Me.lblStatsWork.Location = New System.Drawing.Point(20, 225)
         Me.lblStatsWork.Text = "Рабочее время"
         '
         'lblWorkTotal
@@ -819,14 +819,14 @@ Partial Public Class Form1
         '
         'pbStatsWork (hidden)
         '
-        Me.pbStatsWork.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 250)
+        Me.pbStatsWork.Location = New System.Drawing.Point(20, 250)
         Me.pbStatsWork.Size = New System.Drawing.Size(380, 8)
         Me.pbStatsWork.Visible = False
         '
         'pnlStatsWorkTrack
         '
         Me.pnlStatsWorkTrack.BackColor = System.Drawing.Color.FromArgb(CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer), CType(CType(222, Byte), Integer))
-        Me.pnlStatsWorkTrack.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 250)
+        Me.pnlStatsWorkTrack.Location = New System.Drawing.Point(20, 250)
         Me.pnlStatsWorkTrack.Size = New System.Drawing.Size(380, 6)
         '
         'pnlStatsWorkFill
@@ -838,8 +838,8 @@ Partial Public Class Form1
         '
         'pnlPieHost
         '
-        Me.pnlPieHost.Location = New System.Drawing.Point(TaggingMaxHangupAgeSeconds, 275)
-        Me.pnlPieHost.Size = New System.Drawing.Size(380, TaggingHangupPollMs)
+        Me.pnlPieHost.Location = New System.Drawing.Point(20, 275)
+        Me.pnlPieHost.Size = New System.Drawing.Size(380, 200)
         Me.pnlPieHost.BackColor = System.Drawing.Color.Transparent
         '
         'lblUpdatedFooter

@@ -231,7 +231,7 @@ Partial Public Class Form1
                 ' over the menu's right edge and stay in front.
                 btnQuickRegister.Parent = Me
                 btnQuickRegister.BringToFront()
-                Dim spacing As Integer = ContactsIconSpacing
+                Dim spacing As Integer = 10
                 ' The button is centred vertically on the menu, but never closer than 2 px to the
                 ' top. For example, a 24 px menu and a 20 px button give Y = 2.
                 Dim buttonY As Integer = Math.Max(2, (mnuMain.Height - btnQuickRegister.Height) \ 2)
@@ -478,7 +478,7 @@ Partial Public Class Form1
         lblRightTitle.Dock = DockStyle.None
         lblRightTitle.TextAlign = ContentAlignment.TopLeft
         lblRightTitle.ForeColor = Color.White
-        lblRightTitle.Location = New Point(TaggingMaxHangupAgeSeconds, 2)
+        lblRightTitle.Location = New Point(20, 2)
         Select Case view
             Case MainView.Calls
                 lblRightTitle.Text = "Активные звонки"
@@ -512,7 +512,7 @@ Partial Public Class Form1
                 lblRightTitle.AutoSize = True
                 lblRightTitle.Dock = DockStyle.None
                 lblRightTitle.TextAlign = ContentAlignment.MiddleLeft
-                lblRightTitle.Location = New Point(TaggingMaxHangupAgeSeconds, 2)
+                lblRightTitle.Location = New Point(20, 2)
                 InitializeStatsBars()
                 RefreshStatsView()
         End Select

@@ -395,7 +395,7 @@ Partial Public Class Form1
         _queueStatusPanel = New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White,
-            .Padding = New Padding(ScalePx(HistoryButtonTextPadding), ScalePx(ContactsIconSpacing), ScalePx(HistoryButtonTextPadding), ScalePx(ContactsIconSpacing))
+            .Padding = New Padding(ScalePx(12), ScalePx(10), ScalePx(12), ScalePx(10))
         }
 
         Dim layout As New TableLayoutPanel() With {

@@ -127,7 +127,7 @@ Partial Class Form1
         ' font set below.
         _outboundRefreshButton = New Button() With {
             .Text = ChrW(&HE72C),
-            .Width = ScalePx(HistoryButtonSize),
+            .Width = ScalePx(28),
             .Height = ScalePx(24),
             .FlatStyle = FlatStyle.Flat,
             .BackColor = Color.WhiteSmoke,
@@ -152,7 +152,7 @@ Partial Class Form1
             .Text = "",
             .Font = New Font("Segoe UI", 8.0F, FontStyle.Italic),
             .ForeColor = Color.Gray,
-            .Margin = New Padding(0, 2, ScalePx(ContactsIconSpacing), 0)
+            .Margin = New Padding(0, 2, ScalePx(10), 0)
         }
 
         _outboundCampaignStateLabel = New Label() With {
@@ -167,7 +167,7 @@ Partial Class Form1
         ' campaign status is active.
         _outboundPauseButton = New Button() With {
             .Text = "⏸",
-            .Width = ScalePx(HistoryButtonSize),
+            .Width = ScalePx(28),
             .Height = ScalePx(22),
             .FlatStyle = FlatStyle.Flat,
             .BackColor = AppTheme.OrangeWarning,
@@ -182,7 +182,7 @@ Partial Class Form1
         ' campaign status is paused.
         _outboundResumeButton = New Button() With {
             .Text = "▶",
-            .Width = ScalePx(HistoryButtonSize),
+            .Width = ScalePx(28),
             .Height = ScalePx(22),
             .FlatStyle = FlatStyle.Flat,
             .BackColor = AppTheme.GreenSuccess,
@@ -198,7 +198,7 @@ Partial Class Form1
             .Text = "",
             .Font = New Font("Segoe UI", 7.5F),
             .ForeColor = Color.Gray,
-            .Margin = New Padding(ScalePx(ContactsIconSpacing), 2, 0, 0)
+            .Margin = New Padding(ScalePx(10), 2, 0, 0)
         }
 
         modePanel.Controls.Add(_outboundModeLabel)
@@ -308,7 +308,7 @@ Partial Class Form1
             .Font = New Font("Segoe UI", 9.5F, FontStyle.Bold),
             .ForeColor = AppTheme.BluePrimary,
             .Text = "-",
-            .Location = New Point(ScalePx(6), ScalePx(TaggingMaxHangupAgeSeconds))
+            .Location = New Point(ScalePx(6), ScalePx(20))
         }
 
         _outboundContactMeta = New Label() With {

@@ -181,7 +181,7 @@ Partial Public Class Form1
     ' --- Phone panel ---
 
     Private Sub PositionPhoneControls()
-        ApplyRoundedRegion(_numberPanel, ScalePx(HistoryButtonTextPadding))
+        ApplyRoundedRegion(_numberPanel, ScalePx(12))
     End Sub
 
     Private Sub CenterCallButton()

@@ -54,7 +54,7 @@ Partial Public Class Form1
         Dim popup As New Form With {
             .Text = title,
             .StartPosition = FormStartPosition.CenterParent,
-            .Size = New Size(CallTagPopupHeight, CallTagPopupWidth),
+            .Size = New Size(520, 420),
             .MaximizeBox = False,
             .MinimizeBox = False
         }

@@ -155,15 +155,14 @@ Partial Public Class Form1
                 vScroll.BackColor = scrollbarBackColor
                 vScroll.ForeColor = scrollbarColor
                 vScroll.Margin = New Padding(0)
-                ' This reuses HistoryButtonTextPadding, so the scrollbars are 12 px thick.
-                vScroll.Width = HistoryButtonTextPadding
+                vScroll.Width = 12
             Next
 
             For Each hScroll As HScrollBar In dgvCallLog.Controls.OfType(Of HScrollBar)()
                 hScroll.BackColor = scrollbarBackColor
                 hScroll.ForeColor = scrollbarColor
                 hScroll.Margin = New Padding(0)
-                hScroll.Height = HistoryButtonTextPadding
+                hScroll.Height = 12
             Next
         Catch
             ' Тихо игнорируем, если что-то пошло не так
@@ -342,9 +341,9 @@ Partial Public Class Form1
             If pbLogo Is Nothing OrElse pnlLeftHeader Is Nothing Then Return
             pbLogo.Parent = pnlLeftHeader
             pbLogo.Size = New Size(96, 48)
-            ' Places the logo 16 px from the header's right edge, with the top offset taken from
-            ' ContactsIconSpacing. The right anchor keeps it there when the header resizes.
-            pbLogo.Location = New Point(pnlLeftHeader.Width - pbLogo.Width - 16, ContactsIconSpacing)
+            ' Places the logo 16 px from the header's right edge and 10 px from its top. The right
+            ' anchor keeps it there when the header resizes.
+            pbLogo.Location = New Point(pnlLeftHeader.Width - pbLogo.Width - 16, 10)
             pbLogo.Anchor = AnchorStyles.Top Or AnchorStyles.Right
             pbLogo.Visible = True
         Catch
@@ -457,7 +456,7 @@ Partial Public Class Form1
                 .Dock = DockStyle.Top,
                 .Height = 56,
                 .TextAlign = ContentAlignment.MiddleLeft,
-                .Padding = New Padding(16, HistoryButtonTextPadding, 16, 0),
+                .Padding = New Padding(16, 12, 16, 0),
                 .Font = New Font("Segoe UI", 11, FontStyle.Bold),
                 .ForeColor = Color.FromArgb(47, 79, 79),
                 .Text = "Доступна новая версия OmniPhone"
@@ -477,7 +476,7 @@ Partial Public Class Form1
             pnlButtons = New Panel() With {
                 .Dock = DockStyle.Bottom,
                 .Height = 62,
-                .Padding = New Padding(HistoryButtonTextPadding, HistoryButtonTextPadding, HistoryButtonTextPadding, HistoryButtonTextPadding),
+                .Padding = New Padding(12, 12, 12, 12),
                 .BackColor = Color.White
             }
 

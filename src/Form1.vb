@@ -21,7 +21,6 @@ Partial Public Class Form1
     Private _chatPanel As ChatPanel
     Private _isChatLoggedIn As Boolean
     Private _chatContacts As List(Of ChatContact)
-    Private Const HistoryButtonTextPadding As Integer = 12
 
     Private _dialpadCollapsed As Boolean
     Private _callBarPanel As Panel
@@ -381,7 +380,7 @@ Partial Public Class Form1
                 .Dock = DockStyle.Fill,
                 .RowCount = 6,
                 .ColumnCount = 1,
-                .Padding = New Padding(HistoryButtonTextPadding)
+                .Padding = New Padding(12)
             }
             panel.RowStyles.Add(New RowStyle(SizeType.AutoSize))
             ' Rows 1 and 3 hold single-line inputs at a fixed 32 px. The last row takes all
@@ -404,7 +403,7 @@ Partial Public Class Form1
             Dim buttons As New FlowLayoutPanel With {
                 .Dock = DockStyle.Bottom,
                 .FlowDirection = FlowDirection.RightToLeft,
-                .Padding = New Padding(HistoryButtonTextPadding),
+                .Padding = New Padding(12),
                 .Height = 50
             }
             Dim okButton As New Button With {.Text = "Опубликовать", .DialogResult = DialogResult.OK, .BackColor = AppTheme.BluePrimary, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Width = 110}
