@@ -93,13 +93,13 @@ Partial Public Class CallTagSelectionForm
                 .AutoSize = False,
                 .Height = 38,
                 .FlatStyle = FlatStyle.Flat,
-                .BackColor = If(hasChildren, Color.White, Color.FromArgb(47, 79, 79)),
+                .BackColor = If(hasChildren, Color.White, AppTheme.BluePrimary),
                 .ForeColor = If(hasChildren, Color.Black, Color.White),
                 .Tag = tagItem,
                 .TextAlign = ContentAlignment.MiddleLeft
             }
             btn.FlatAppearance.BorderSize = 1
-            btn.FlatAppearance.BorderColor = Color.FromArgb(220, 220, 220)
+            btn.FlatAppearance.BorderColor = AppTheme.BorderLight
 
             AddHandler btn.Click, AddressOf TagButton_Click
             pnlTags.Controls.Add(btn)
@@ -131,7 +131,7 @@ Partial Public Class CallTagSelectionForm
             Dim b As Button = TryCast(ctrl, Button)
             ' Buttons that open a sub-level keep their white look.
             If b IsNot Nothing AndAlso Not TagHasChildren(CType(b.Tag, CallTag).Id) Then
-                b.BackColor = Color.FromArgb(47, 79, 79)
+                b.BackColor = AppTheme.BluePrimary
                 b.ForeColor = Color.White
             End If
         Next

@@ -17,7 +17,7 @@ Public Partial Class ChatLoginForm
     ''' Field initializers run before the constructor body, so this color is already set when
     ''' InitializeComponents reads it.
     ''' </summary>
-    Private ReadOnly _blueColor As Color = Color.FromArgb(47, 79, 79)
+    Private ReadOnly _blueColor As Color = AppTheme.BluePrimary
 
     Public Sub New()
         InitializeComponents()

@@ -21,12 +21,12 @@ Partial Public Class ChatPanel
     Private _hasUnreadAnnouncements As Boolean = False
 
     ' Цвета в стиле Telegram
-    Private ReadOnly _blueColor As Color = Color.FromArgb(47, 79, 79)   ' Основной цвет кнопок
-    Private ReadOnly _darkBlueColor As Color = Color.FromArgb(47, 79, 79) ' Цвет для заголовков
+    Private ReadOnly _blueColor As Color = AppTheme.BluePrimary   ' Основной цвет кнопок
+    Private ReadOnly _darkBlueColor As Color = AppTheme.BluePrimary ' Цвет для заголовков
     Private ReadOnly _greenColor As Color = Color.FromArgb(65, 209, 115) ' Онлайн статус
     Private ReadOnly _grayColor As Color = Color.FromArgb(180, 180, 180) ' Оффлайн статус
     Private ReadOnly _lightGrayColor As Color = Color.FromArgb(245, 245, 245) ' Фон
-    Private ReadOnly _outgoingBubbleColor As Color = Color.FromArgb(47, 79, 79) ' Моё сообщение
+    Private ReadOnly _outgoingBubbleColor As Color = AppTheme.BluePrimary ' Моё сообщение
     Private ReadOnly _incomingBubbleColor As Color = Color.FromArgb(230, 230, 230) ' Входящее
 
     Public Event SendMessageRequested As EventHandler(Of SendMessageEventArgs)
@@ -734,7 +734,7 @@ Partial Public Class ChatPanel
     Private Sub UpdateAnnouncementsButtonStyle()
         If btnAnnouncements Is Nothing Then Return
         If _hasUnreadAnnouncements Then
-            btnAnnouncements.BackColor = Color.FromArgb(231, 76, 60) ' Красный
+            btnAnnouncements.BackColor = AppTheme.RedDanger ' Красный
             btnAnnouncements.ForeColor = Color.White
         Else
             btnAnnouncements.BackColor = AppTheme.HoverLight

@@ -70,7 +70,7 @@ Partial Public Class ChatService
         _httpClient = New HttpClient(AppNetworkFallback.CreateHttpHandler())
         ' This 30-second limit applies to every request made through this shared client, including
         ' any large uploads.
-        _httpClient.Timeout = TimeSpan.FromSeconds(30)
+        _httpClient.Timeout = TimeSpan.FromSeconds(AppSettings.HttpTimeoutSeconds)
     End Sub
 
     Public Sub Initialize(serverUrl As String)

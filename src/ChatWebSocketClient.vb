@@ -219,7 +219,7 @@ Public Class ChatWebSocketClient
         ' The login session is passed as the sessionid cookie on the handshake. Keep-alive pings
         ' every 30 seconds hold idle connections open.
         _webSocket.Options.SetRequestHeader("Cookie", $"sessionid={sessionToken}")
-        _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(30)
+        _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(AppSettings.WsKeepAliveSeconds)
 
         _cancellationTokenSource = New CancellationTokenSource()
 

@@ -119,7 +119,7 @@ Public Class ContactEditForm
         _btnSave.Location = New Point(92, 300)
         _btnSave.BackColor = Color.White
         _btnSave.FlatStyle = FlatStyle.Flat
-        _btnSave.FlatAppearance.BorderColor = Color.FromArgb(220, 220, 220)
+        _btnSave.FlatAppearance.BorderColor = AppTheme.BorderLight
         AddHandler _btnSave.Click, AddressOf OnSaveClick
 
         _btnCancel.Text = "Отмена"
@@ -127,7 +127,7 @@ Public Class ContactEditForm
         _btnCancel.Location = New Point(220, 300)
         _btnCancel.BackColor = Color.White
         _btnCancel.FlatStyle = FlatStyle.Flat
-        _btnCancel.FlatAppearance.BorderColor = Color.FromArgb(220, 220, 220)
+        _btnCancel.FlatAppearance.BorderColor = AppTheme.BorderLight
         ' Cancel closes without validation, by click or by Escape through CancelButton.
         _btnCancel.DialogResult = DialogResult.Cancel
 

@@ -42,7 +42,7 @@ Partial Public Class Form1
             .AutoSize = True,
             .Text = "Тема звонка",
             .Font = New Font("Segoe UI", 12, FontStyle.Bold),
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Margin = New Padding(0, 0, 0, 4)
         }
         _callTagHint = New Label With {

@@ -224,7 +224,7 @@ Partial Public Class Form1
             .Cursor = Cursors.Hand
         }
         _contactsAddButton.FlatAppearance.BorderSize = 1
-        _contactsAddButton.FlatAppearance.BorderColor = Color.FromArgb(220, 220, 220)
+        _contactsAddButton.FlatAppearance.BorderColor = AppTheme.BorderLight
         AddHandler _contactsAddButton.Click, AddressOf ContactsAdd_Click
 
         layout.Controls.Add(_contactsSearchPanel, 0, 0)

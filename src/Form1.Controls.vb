@@ -75,7 +75,7 @@ Partial Public Class Form1
                 .Dock = DockStyle.Fill,
                 .FlatStyle = FlatStyle.Flat,
                 .BackColor = Color.White,
-                .ForeColor = Color.FromArgb(47, 79, 79),
+                .ForeColor = AppTheme.BluePrimary,
                 .Font = New Font("Segoe MDL2 Assets", 18, FontStyle.Regular),
                 .TextAlign = ContentAlignment.MiddleCenter,
                 .Text = ChrW(&HE8B7)

@@ -435,12 +435,12 @@ Partial Public Class Form1
 
     Private Function GetHistoryAccentColor(entry As CallLogEntry) As Color
         If IsHistoryIncoming(entry) Then
-            Return If(IsHistoryMissed(entry), Color.FromArgb(231, 76, 60), Color.FromArgb(52, 152, 219))
+            Return If(IsHistoryMissed(entry), AppTheme.RedDanger, Color.FromArgb(52, 152, 219))
         ElseIf IsHistoryOutgoing(entry) Then
             Return If(IsHistoryMissed(entry), Color.FromArgb(230, 126, 34), Color.FromArgb(65, 209, 115))
         End If
 
-        Return If(IsHistoryMissed(entry), Color.FromArgb(231, 76, 60), Color.FromArgb(120, 120, 120))
+        Return If(IsHistoryMissed(entry), AppTheme.RedDanger, Color.FromArgb(120, 120, 120))
     End Function
 
     Private Function GetHistoryStatusLabel(entry As CallLogEntry) As String

@@ -82,7 +82,7 @@ Partial Public Class Form1
     Private _sipServer As String = ""
     Private _sipUser As String = ""
     Private _sipPassword As String = ""
-    Private _sipPort As String = "5060"
+    Private _sipPort As String = AppSettings.DefaultSipPort
     Private _sipTransportType As Integer = 0
 
     ' --- Nav Sizing ---
@@ -327,12 +327,12 @@ Partial Public Class Form1
             End Try
             ' The delay continuation runs on a thread-pool thread, so the flag reset and the Close
             ' call are marshalled back to the UI thread through Invoke.
-            Task.Delay(2000).ContinueWith(Sub(t As Task)
-                                              Me.Invoke(New Action(Sub()
-                                                                       _isRegistered = False
-                                                                       Me.Close()
-                                                                   End Sub))
-                                          End Sub)
+            Task.Delay(AppSettings.FormCloseTimeoutMs).ContinueWith(Sub(t As Task)
+                                                                        Me.Invoke(New Action(Sub()
+                                                                                                 _isRegistered = False
+                                                                                                 Me.Close()
+                                                                                             End Sub))
+                                                                    End Sub)
             Return
         End If
         SaveWindowSizeToRegistry()
@@ -472,7 +472,7 @@ Partial Public Class Form1
         pnlViewHistory.Visible = (view = MainView.History)
         pnlViewMessages.Visible = (view = MainView.Messages)
         pnlViewStats.Visible = (view = MainView.Stats)
-        pnlRightHeader.BackColor = Color.FromArgb(47, 79, 79)
+        pnlRightHeader.BackColor = AppTheme.BluePrimary
         lblRightTitle.Visible = True
         lblRightTitle.AutoSize = True
         lblRightTitle.Dock = DockStyle.None
@@ -523,7 +523,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub UpdateNavSelection()
-        Dim navColor As Color = Color.FromArgb(47, 79, 79)
+        Dim navColor As Color = AppTheme.BluePrimary
         Dim navButtons As New List(Of Button) From {btnNavPhone, btnNavContacts, btnNavHistory, btnNavMessages, btnNavStats}
         If btnNavOutbound IsNot Nothing Then
             ' Inserted at index 1 so the outbound button follows the phone button, matching the

@@ -444,7 +444,7 @@ Partial Public Class Form1
             .AutoSize = True,
             .Text = "Ожидают в очереди",
             .Font = New Font("Segoe UI", 9.5F, FontStyle.Bold),
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Margin = New Padding(0, ScalePx(6), 0, ScalePx(4))
         }
         _queueWaitingList = BuildQueueListView()
@@ -463,8 +463,8 @@ Partial Public Class Form1
             .Text = "Открыть полный список",
             .AutoSize = True,
             .Visible = False,
-            .LinkColor = Color.FromArgb(47, 79, 79),
-            .ActiveLinkColor = Color.FromArgb(47, 79, 79)
+            .LinkColor = AppTheme.BluePrimary,
+            .ActiveLinkColor = AppTheme.BluePrimary
         }
         AddHandler _queueWaitingMoreLink.LinkClicked, AddressOf OnQueueMoreClicked
 

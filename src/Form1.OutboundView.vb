@@ -111,7 +111,7 @@ Partial Class Form1
             .AutoSize = True,
             .Text = "Кампания",
             .Font = New Font("Segoe UI", 9.0F, FontStyle.Bold),
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Margin = New Padding(0, 4, ScalePx(6), 0)
         }
 
@@ -131,7 +131,7 @@ Partial Class Form1
             .Height = ScalePx(24),
             .FlatStyle = FlatStyle.Flat,
             .BackColor = Color.WhiteSmoke,
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Font = New Font("Segoe MDL2 Assets", 10.0F),
             .Cursor = Cursors.Hand
         }
@@ -159,7 +159,7 @@ Partial Class Form1
             .AutoSize = True,
             .Text = "",
             .Font = New Font("Segoe UI", 8.0F, FontStyle.Bold),
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Margin = New Padding(0, 2, ScalePx(6), 0)
         }
 

@@ -284,7 +284,7 @@ Partial Public Class Form1
                      Try
                          ' Cancellation makes Delay throw, and the Catch below absorbs it, so a
                          ' cancelled timer ends quietly.
-                         Await Task.Delay(30000, token)
+                         Await Task.Delay(AppSettings.RingTimeoutMs, token)
                          If token.IsCancellationRequested Then Return
 
                          ' Checked on the pool thread so that nothing is marshalled once the
@@ -353,7 +353,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub UpdateMuteButtonStyle()
-        Dim normalColor As Color = Color.FromArgb(47, 79, 79)
+        Dim normalColor As Color = AppTheme.BlueDark
         ' With no audio service, the button is shown as unmuted.
         Dim muted = If(_audioService IsNot Nothing, _audioService.IsMuted, False)
         btnMute.BackColor = If(muted, Color.Red, normalColor)
@@ -397,7 +397,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub UpdateHoldButtonStyle()
-        Dim normalColor As Color = Color.FromArgb(47, 79, 79)
+        Dim normalColor As Color = AppTheme.BlueDark
         Dim hasHeldCall = _sipService IsNot Nothing AndAlso _sipService.HasHeldCall
         Dim holdActive = If(_sipService IsNot Nothing, _sipService.IsHoldActive, False)
         Dim conferenceActive = _sipService IsNot Nothing AndAlso _sipService.IsConferenceActive

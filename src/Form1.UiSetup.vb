@@ -147,7 +147,7 @@ Partial Public Class Form1
     Private Sub StyleCallLogScrollbars()
         Try
             ' Делаем скроллбары строго в цвет логотипа и белые по фону, чтобы не выделялись
-            Dim scrollbarColor = Color.FromArgb(47, 79, 79)
+            Dim scrollbarColor = AppTheme.BluePrimary
             Dim scrollbarBackColor = Color.White
             ' The grid's scrollbars are its child controls. The color and thickness are reapplied
             ' on every layout pass because the grid may reset them.
@@ -458,7 +458,7 @@ Partial Public Class Form1
                 .TextAlign = ContentAlignment.MiddleLeft,
                 .Padding = New Padding(16, 12, 16, 0),
                 .Font = New Font("Segoe UI", 11, FontStyle.Bold),
-                .ForeColor = Color.FromArgb(47, 79, 79),
+                .ForeColor = AppTheme.BluePrimary,
                 .Text = "Доступна новая версия OmniPhone"
             }
 
@@ -497,7 +497,7 @@ Partial Public Class Form1
                 .Width = 190,
                 .Height = 34,
                 .DialogResult = DialogResult.OK,
-                .BackColor = Color.FromArgb(47, 79, 79),
+                .BackColor = AppTheme.BluePrimary,
                 .ForeColor = Color.White,
                 .FlatStyle = FlatStyle.Flat,
                 .Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -546,7 +546,7 @@ Partial Public Class Form1
             .Height = 64,
             .Padding = New Padding(16, 16, 16, 8),
             .Font = New Font("Segoe UI", 10, FontStyle.Regular),
-            .ForeColor = Color.FromArgb(47, 79, 79),
+            .ForeColor = AppTheme.BluePrimary,
             .Text = "Загрузка обновления..."
         }
 

@@ -19,7 +19,7 @@ Public Class ModernMenuRenderer
         ' Only ToolStripMenuItem exposes Pressed, so any other item type counts as not pressed.
         Dim pressed As Boolean = If(mi IsNot Nothing, mi.Pressed, False)
         If e.Item.Selected OrElse pressed Then
-            Using b As New SolidBrush(Color.FromArgb(47, 79, 79))
+            Using b As New SolidBrush(AppTheme.BluePrimary)
                 e.Graphics.FillRectangle(b, e.Item.ContentRectangle)
             End Using
         Else
@@ -38,86 +38,86 @@ Public Class ModernColorTable
     ' Переопределяем цвета для красивого меню (опционально)
     Public Overrides ReadOnly Property MenuBorder As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemSelected As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemSelectedGradientBegin As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemPressedGradientBegin As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemPressedGradientMiddle As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemPressedGradientEnd As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemSelectedGradientEnd As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuItemBorder As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
 
     Public Overrides ReadOnly Property MenuStripGradientBegin As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property MenuStripGradientEnd As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property ToolStripDropDownBackground As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property ImageMarginGradientBegin As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property ImageMarginGradientMiddle As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 
     Public Overrides ReadOnly Property ImageMarginGradientEnd As Color
         Get
-            Return Color.FromArgb(47, 79, 79)
+            Return AppTheme.BluePrimary
         End Get
     End Property
 

@@ -22,7 +22,7 @@ Public Class NotificationToastForm
         BackColor = Color.White
         Size = New Size(320, 88)
 
-        _accentPanel = New Panel() With {.Dock = DockStyle.Left, .Width = 6, .BackColor = Color.FromArgb(47, 79, 79)}
+        _accentPanel = New Panel() With {.Dock = DockStyle.Left, .Width = 6, .BackColor = AppTheme.BluePrimary}
 
         _titleLabel = New Label() With {
             .AutoSize = False,

@@ -202,13 +202,13 @@ Public Class SettingsForm
     Private Sub SetActiveTab(activeBtn As Button)
         Dim tabs As Button() = {btnTabAudio, btnTabRingtone, btnTabRecording}
         For Each tBtn In tabs
-            tBtn.BackColor = Color.FromArgb(47, 79, 79)
+            tBtn.BackColor = AppTheme.BluePrimary
             tBtn.Font = New Font("Segoe UI", 11, FontStyle.Regular)
             tBtn.ForeColor = Color.WhiteSmoke
         Next
         ' The active tab keeps the same background. Only the bold font and white text set it
         ' apart.
-        activeBtn.BackColor = Color.FromArgb(47, 79, 79)
+        activeBtn.BackColor = AppTheme.BluePrimary
         activeBtn.Font = New Font("Segoe UI", 11, FontStyle.Bold)
         activeBtn.ForeColor = Color.White
     End Sub

@@ -141,7 +141,7 @@ Public Class SupervisorWebSocketClient
 
             _webSocket = New ClientWebSocket()
             _webSocket.Options.SetRequestHeader("Cookie", $"sessionid={sessionToken}")
-            _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(30)
+            _webSocket.Options.KeepAliveInterval = TimeSpan.FromSeconds(AppSettings.WsKeepAliveSeconds)
 
             _cancellationTokenSource = New Threading.CancellationTokenSource()
 

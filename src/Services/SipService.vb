@@ -906,7 +906,7 @@ Public Class SipService
     Private _sipServer As String = ""
     Private _sipUser As String = ""
     Private _sipPassword As String = ""
-    Private _sipPort As String = "5060"
+    Private _sipPort As String = AppSettings.DefaultSipPort
     Private _sipTransportType As Integer = 0
 
     Public Property SipServer As String
