@@ -1094,11 +1094,11 @@ Partial Public Class ChatPanel
         End Using
 
         ' Инициалы на аватаре
-        Using sf2 As New StringFormat() With {
+        Using centerFormat As New StringFormat() With {
             .Alignment = StringAlignment.Center,
             .LineAlignment = StringAlignment.Center
         }, initialsFont As New Font("Segoe UI", 10, FontStyle.Bold), initialsBrush As New SolidBrush(AppTheme.BluePrimary)
-            e.Graphics.DrawString(initials, initialsFont, initialsBrush, avatarRect, sf2)
+            e.Graphics.DrawString(initials, initialsFont, initialsBrush, avatarRect, centerFormat)
         End Using
 
         ' Онлайн-точка статуса
@@ -1141,9 +1141,9 @@ Partial Public Class ChatPanel
         If contact.Id <> 0 AndAlso Not String.IsNullOrWhiteSpace(contact.Extension) Then
             statusLabel &= $" • {contact.Extension}"
         End If
-        Dim statusRect2 = New Rectangle(e.Bounds.X + 54, e.Bounds.Y + 28, textWidth, 18)
+        Dim statusTextRect = New Rectangle(e.Bounds.X + 54, e.Bounds.Y + 28, textWidth, 18)
         Using statusFont As New Font("Segoe UI", 8.5)
-            TextRenderer.DrawText(e.Graphics, statusLabel, statusFont, statusRect2, statusColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.VerticalCenter)
+            TextRenderer.DrawText(e.Graphics, statusLabel, statusFont, statusTextRect, statusColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.VerticalCenter)
         End Using
 
         ' Бейдж непрочитанных сообщений (Telegram-style)
@@ -1400,7 +1400,7 @@ Partial Public Class ChatPanel
         ' Bubbles take 70% of the panel, at least 140 and at most the width inside the 20-pixel
         ' margins. At 500 wide: content 460, 70% is 350, so 350. At 150 wide: content 110, 70% is
         ' 105, raised to 140, then capped at 110.
-        Dim bubbleWidth = Math.Min(Math.Max(140, CInt(totalWidth * 0.7)), contentWidth)
+        Dim maxBubbleWidth = Math.Min(Math.Max(140, CInt(totalWidth * 0.7)), contentWidth)
 
         Dim regularFont = New Font("Segoe UI", 10)
         Dim timeFont = New Font("Segoe UI", 7.5)
@@ -1452,10 +1452,10 @@ Partial Public Class ChatPanel
             ' Measured 20 pixels narrower than the bubble, for 10 pixels of padding on each side.
             ' The text is drawn into the same inner width, so the wrapping matches the
             ' measurement.
-            Dim textSizeInfo = TextRenderer.MeasureText(displayText, regularFont, New Size(bubbleWidth - 20, Integer.MaxValue), TextFormatFlags.WordBreak)
+            Dim textSizeInfo = TextRenderer.MeasureText(displayText, regularFont, New Size(maxBubbleWidth - 20, Integer.MaxValue), TextFormatFlags.WordBreak)
 
             ' Размеры пузыря по тексту
-            Dim bubbleTextWidth = Math.Min(textSizeInfo.Width + 20, bubbleWidth) ' Ширина самого пузыря
+            Dim bubbleTextWidth = Math.Min(textSizeInfo.Width + 20, maxBubbleWidth) ' Ширина самого пузыря
             Dim bubbleHeight = textSizeInfo.Height + 20 ' Высота пузыря
 
             Dim bubbleX As Integer

@@ -76,29 +76,29 @@ Partial Public Class ChatService
                             result.SipConfig.Server = sipValue.ToString()
                         End If
                     Else
-                        Dim usernameValue As JsonElement
-                        If root.TryGetProperty("sip_username", usernameValue) AndAlso usernameValue.ValueKind <> JsonValueKind.Null Then
-                            result.SipConfig.Username = usernameValue.ToString()
+                        Dim sipValue As JsonElement
+                        If root.TryGetProperty("sip_username", sipValue) AndAlso sipValue.ValueKind <> JsonValueKind.Null Then
+                            result.SipConfig.Username = sipValue.ToString()
                         End If
-                        If root.TryGetProperty("sip_password", usernameValue) AndAlso usernameValue.ValueKind <> JsonValueKind.Null Then
-                            result.SipConfig.Password = usernameValue.ToString()
+                        If root.TryGetProperty("sip_password", sipValue) AndAlso sipValue.ValueKind <> JsonValueKind.Null Then
+                            result.SipConfig.Password = sipValue.ToString()
                         End If
-                        If root.TryGetProperty("sip_domain", usernameValue) AndAlso usernameValue.ValueKind <> JsonValueKind.Null Then
-                            result.SipConfig.Domain = usernameValue.ToString()
+                        If root.TryGetProperty("sip_domain", sipValue) AndAlso sipValue.ValueKind <> JsonValueKind.Null Then
+                            result.SipConfig.Domain = sipValue.ToString()
                         End If
-                        If root.TryGetProperty("sip_server", usernameValue) AndAlso usernameValue.ValueKind <> JsonValueKind.Null Then
-                            result.SipConfig.Server = usernameValue.ToString()
+                        If root.TryGetProperty("sip_server", sipValue) AndAlso sipValue.ValueKind <> JsonValueKind.Null Then
+                            result.SipConfig.Server = sipValue.ToString()
                         End If
                     End If
 
-                    Dim uploadUrlElement As String = Nothing
-                    If root.TryGetProperty("recording_upload_url", uploadUrlElement) Then
-                        result.RecordingUploadUrl = uploadUrlElement
+                    Dim uploadUrlValue As String = Nothing
+                    If root.TryGetProperty("recording_upload_url", uploadUrlValue) Then
+                        result.RecordingUploadUrl = uploadUrlValue
                     End If
 
-                    Dim recordingModeElement As String = Nothing
-                    If root.TryGetProperty("recording_mode", recordingModeElement) Then
-                        result.RecordingMode = recordingModeElement
+                    Dim recordingModeValue As String = Nothing
+                    If root.TryGetProperty("recording_mode", recordingModeValue) Then
+                        result.RecordingMode = recordingModeValue
                     End If
 
                     ' Session state is stored only when there is a token. Without one, the result

@@ -510,14 +510,14 @@ Partial Public Class ChatService
     ''' </summary>
     Private Function ParseOutboundFieldValue(element As JsonElement) As OutboundFieldValue
         Try
-            Dim val As New OutboundFieldValue()
+            Dim fieldValue As New OutboundFieldValue()
             Dim str As String = Nothing
             Dim num As Integer
 
-            If element.TryGetProperty("field_id", num) Then val.FieldId = num
-            If element.TryGetProperty("value", str) Then val.Value = str
+            If element.TryGetProperty("field_id", num) Then fieldValue.FieldId = num
+            If element.TryGetProperty("value", str) Then fieldValue.Value = str
 
-            Return val
+            Return fieldValue
         Catch
             Return Nothing
         End Try

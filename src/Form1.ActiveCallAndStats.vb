@@ -87,24 +87,24 @@ Partial Public Class Form1
         Dim recordings As List(Of RecordingInfo) = GetHistoryRecordingsForDate(dateKey)
         If recordings.Count = 0 Then Return ""
 
-        Dim closest As New List(Of RecordingInfo)
+        Dim candidates As New List(Of RecordingInfo)
         For Each item In recordings
             Dim deltaSeconds As Double = Math.Abs((item.StartedAt - approxStart).TotalSeconds)
             ' Candidates must start within 120 seconds of the approximate start.
             If deltaSeconds <= 120 Then
-                closest.Add(item)
+                candidates.Add(item)
             End If
         Next
 
         ' A single candidate within the 120 second window is accepted as it is.
-        If closest.Count = 1 Then
-            Return closest(0).FilePath
+        If candidates.Count = 1 Then
+            Return candidates(0).FilePath
         End If
 
         ' With several candidates, the nearest one is used only if it is within 10 seconds.
         ' Otherwise no path is returned, rather than guessing between calls.
-        If closest.Count > 1 Then
-            Dim best = closest.OrderBy(Function(item) Math.Abs((item.StartedAt - approxStart).TotalSeconds)).FirstOrDefault()
+        If candidates.Count > 1 Then
+            Dim best = candidates.OrderBy(Function(item) Math.Abs((item.StartedAt - approxStart).TotalSeconds)).FirstOrDefault()
             If best IsNot Nothing AndAlso Math.Abs((best.StartedAt - approxStart).TotalSeconds) <= 10 Then
                 Return best.FilePath
             End If

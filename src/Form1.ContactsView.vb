@@ -538,10 +538,10 @@ Partial Public Class Form1
         If c Is Nothing Then Return False
         If String.IsNullOrWhiteSpace(filterLower) Then Return True
         If If(c.Name, "").ToLower().Contains(filterLower) Then Return True
-        Dim m = If(c.Mobile, "").ToLower().Contains(filterLower)
-        Dim w = If(c.Work, "").ToLower().Contains(filterLower)
-        Dim i = If(c.Internal, "").ToLower().Contains(filterLower)
-        Return m OrElse w OrElse i
+        Dim mobileMatch = If(c.Mobile, "").ToLower().Contains(filterLower)
+        Dim workMatch = If(c.Work, "").ToLower().Contains(filterLower)
+        Dim internalMatch = If(c.Internal, "").ToLower().Contains(filterLower)
+        Return mobileMatch OrElse workMatch OrElse internalMatch
     End Function
 
     Private Function GetContactInitials(name As String) As String

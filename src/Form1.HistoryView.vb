@@ -331,7 +331,7 @@ Partial Public Class Form1
                 If searchText = "Найти" Then searchText = ""
             End If
 
-            Dim normalizedFilter As String = searchText.Trim().ToLower()
+            Dim normalizedSearch As String = searchText.Trim().ToLower()
             Dim filtered As BindingList(Of CallLogEntry) = _historyService.GetFiltered(filterText)
 
             _historyListView.BeginUpdate()
@@ -348,7 +348,7 @@ Partial Public Class Form1
             Dim visibleCount As Integer = 0
 
             For Each entry In filtered
-                If Not HistoryMatchesSearch(entry, normalizedFilter) Then Continue For
+                If Not HistoryMatchesSearch(entry, normalizedSearch) Then Continue For
 
                 Dim item As New ListViewItem(entry.Number)
                 item.Tag = entry
@@ -508,21 +508,21 @@ Partial Public Class Form1
         End If
 
         Dim contentX = bounds.X + 48
-        ' contentRight is a width measured from contentX, not an x coordinate, and is never below
+        ' contentWidth is a width measured from contentX, not an x coordinate, and is never below
         ' 10. For a 380 px row with a recording: 380 - 48 - 92 = 240.
-        Dim contentRight = CInt(Math.Max(10, bounds.Width - contentX - rightInset))
+        Dim contentWidth = CInt(Math.Max(10, bounds.Width - contentX - rightInset))
         Dim statusText = GetHistoryStatusLabel(entry)
-        ' The status width is at least 84 and at most half of contentRight, but never below 84
-        ' even when half is smaller. With contentRight 240 and a 70 px label: 76 is raised to 84,
+        ' The status width is at least 84 and at most half of contentWidth, but never below 84
+        ' even when half is smaller. With contentWidth 240 and a 70 px label: 76 is raised to 84,
         ' under the 120 cap.
-        Dim statusWidth = CInt(Math.Min(Math.Max(84, TextRenderer.MeasureText(statusText, _historyMetaFont).Width + 6), Math.Max(84, contentRight \ 2)))
-        Dim statusBounds = New Rectangle(contentX + Math.Max(0, contentRight - statusWidth), bounds.Y + 8, statusWidth, 16)
+        Dim statusWidth = CInt(Math.Min(Math.Max(84, TextRenderer.MeasureText(statusText, _historyMetaFont).Width + 6), Math.Max(84, contentWidth \ 2)))
+        Dim statusBounds = New Rectangle(contentX + Math.Max(0, contentWidth - statusWidth), bounds.Y + 8, statusWidth, 16)
         Dim timeBounds = New Rectangle(contentX, bounds.Y + 8, Math.Max(10, statusBounds.X - contentX - 6), 16)
 
-        ' The duration column is a third of contentRight, clamped to 40..68. With 240 it is 68, so
+        ' The duration column is a third of contentWidth, clamped to 40..68. With 240 it is 68, so
         ' the number gets 240 - 68 - 8 = 164 px.
-        Dim durationMaxWidth = CInt(Math.Min(68, Math.Max(40, contentRight \ 3)))
-        Dim numberWidth = CInt(Math.Max(10, contentRight - durationMaxWidth - 8))
+        Dim durationMaxWidth = CInt(Math.Min(68, Math.Max(40, contentWidth \ 3)))
+        Dim numberWidth = CInt(Math.Max(10, contentWidth - durationMaxWidth - 8))
         Dim primaryRect = New Rectangle(contentX, bounds.Y + 26, numberWidth, 20)
         Dim secondaryRect = New Rectangle(primaryRect.Right + 8, bounds.Y + 26, durationMaxWidth, 20)
 

@@ -108,7 +108,7 @@ Partial Public Class Form1
         _historyService = New CallHistoryService(0)
         AddHandler _audioService.MuteChanged, AddressOf OnAudioMuteChanged
         AddHandler _audioService.ErrorOccurred, AddressOf OnAudioError
-        LoadDevices()
+        LoadLogo()
         LoadRegistrySettings()
         _audioService.ChangeDevices(_micIndex, _spkIndex)
         Try
@@ -253,7 +253,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private Sub LoadDevices()
+    Private Sub LoadLogo()
         Try
             Try
                 Dim asm As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()

@@ -60,8 +60,8 @@ Partial Public Class Form1
             If TypeOf kvp.Value Is TextBox Then
                 value = CType(kvp.Value, TextBox).Text.Trim()
             ElseIf TypeOf kvp.Value Is ComboBox Then
-                Dim cmb = CType(kvp.Value, ComboBox).SelectedItem
-                If cmb IsNot Nothing Then value = cmb.ToString()
+                Dim selectedItem = CType(kvp.Value, ComboBox).SelectedItem
+                If selectedItem IsNot Nothing Then value = selectedItem.ToString()
             End If
             fields.Add(New OutboundFieldValue() With {.FieldId = kvp.Key, .Value = value})
         Next

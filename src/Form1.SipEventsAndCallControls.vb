@@ -262,8 +262,8 @@ Partial Public Class Form1
             End If
 
             CancelIncomingRingTimeout()
-            Dim f2 = Application.OpenForms.OfType(Of IncomingCallForm)().FirstOrDefault()
-            If f2 IsNot Nothing Then f2.ForceCloseFromAnyThread()
+            Dim incomingForm = Application.OpenForms.OfType(Of IncomingCallForm)().FirstOrDefault()
+            If incomingForm IsNot Nothing Then incomingForm.ForceCloseFromAnyThread()
             lblStatus.Text = statusText
             lblStatus.BackColor = Color.Gray
             RefreshActiveCallView()

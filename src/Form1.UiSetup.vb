@@ -540,7 +540,7 @@ Partial Public Class Form1
             .BackColor = Color.White
         }
 
-        Dim lblStatus As New Label() With {
+        Dim statusLabel As New Label() With {
             .AutoSize = False,
             .Dock = DockStyle.Top,
             .Height = 64,
@@ -564,12 +564,12 @@ Partial Public Class Form1
         }
         panel.Controls.Add(pbDownload)
 
-        ' panel is added before lblStatus, so the label docks to the top first and the panel fills
+        ' panel is added before statusLabel, so the label docks to the top first and the panel fills
         ' the space below it.
         dlg.Controls.Add(panel)
-        dlg.Controls.Add(lblStatus)
+        dlg.Controls.Add(statusLabel)
 
-        Return (dlg, lblStatus, pbDownload)
+        Return (dlg, statusLabel, pbDownload)
     End Function
 
     Private Function LaunchInstaller(installerPath As String) As Boolean

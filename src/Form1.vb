@@ -57,8 +57,8 @@ Partial Public Class Form1
         Dim hasNumber = Not String.IsNullOrWhiteSpace(GetDialNumberText())
         ' With no SIP service yet, this check does not block the button. The number, dialing and
         ' tagging checks still apply.
-        Dim canTransfer = _sipService Is Nothing OrElse _sipService.CanStartNewCall
-        Return hasNumber AndAlso Not _isDialing AndAlso Not IsTaggingLocked() AndAlso canTransfer
+        Dim canStartCall = _sipService Is Nothing OrElse _sipService.CanStartNewCall
+        Return hasNumber AndAlso Not _isDialing AndAlso Not IsTaggingLocked() AndAlso canStartCall
     End Function
 
     Private Function HasAnsweredCallForButtonIndicator() As Boolean

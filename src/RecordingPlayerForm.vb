@@ -140,11 +140,11 @@ Public Class RecordingPlayerForm : Inherits Form
 
             Return New AudioFileReader(file)
         Catch
-            Dim media = New MediaFoundationReader.MediaFoundationReaderSettings() With {
+            Dim readerSettings = New MediaFoundationReader.MediaFoundationReaderSettings() With {
                 .SingleReaderObject = True,
                 .RequestFloatOutput = False
             }
-            Return New MediaFoundationReader(file, media)
+            Return New MediaFoundationReader(file, readerSettings)
         End Try
     End Function
 
@@ -235,13 +235,13 @@ Public Class RecordingPlayerForm : Inherits Form
     ''' </summary>
     Private Sub SeekTrack_MouseDown(sender As Object, e As MouseEventArgs)
         _isUserSeeking = True
-        Dim percent As Double = e.X / _seekTrack.Width
-        Dim val As Double = percent * (_seekTrack.Maximum - _seekTrack.Minimum)
+        Dim fraction As Double = e.X / _seekTrack.Width
+        Dim clickedValue As Double = fraction * (_seekTrack.Maximum - _seekTrack.Minimum)
 
-        If val < _seekTrack.Minimum Then val = _seekTrack.Minimum
-        If val > _seekTrack.Maximum Then val = _seekTrack.Maximum
+        If clickedValue < _seekTrack.Minimum Then clickedValue = _seekTrack.Minimum
+        If clickedValue > _seekTrack.Maximum Then clickedValue = _seekTrack.Maximum
 
-        _seekTrack.Value = CInt(val)
+        _seekTrack.Value = CInt(clickedValue)
 
         ' Only previews the time in the label. The real seek happens when mouse capture ends.
         SeekTrack_Scroll(sender, EventArgs.Empty)

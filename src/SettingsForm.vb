@@ -116,9 +116,9 @@ Public Class SettingsForm
             cmbSpeakers.Items.Clear()
 
             ' With no devices this is -1, and the loop does not run.
-            Dim zeroLength = WaveIn.DeviceCount - 1
+            Dim lastDeviceIndex = WaveIn.DeviceCount - 1
             ' Load Microphones (WaveIn)
-            For i As Integer = 0 To zeroLength
+            For i As Integer = 0 To lastDeviceIndex
                 Dim caps = WaveIn.GetCapabilities(i)
                 ' Microphones are wrapped so each entry keeps its WaveIn device number apart from
                 ' its list position. ToString supplies the text the combo box shows.
@@ -130,9 +130,9 @@ Public Class SettingsForm
                 cmbMicrophones.SelectedIndex = 0
             End If
 
-            zeroLength = WaveOut.DeviceCount - 1
+            lastDeviceIndex = WaveOut.DeviceCount - 1
             ' Load Speakers (WaveOut)
-            For i As Integer = 0 To zeroLength
+            For i As Integer = 0 To lastDeviceIndex
                 Dim caps = WaveOut.GetCapabilities(i)
                 cmbSpeakers.Items.Add(caps.ProductName)
             Next

@@ -164,12 +164,12 @@ Namespace Services
             ' Picks the nearest lower source sample, with no filtering. From 16000 Hz, step is 2,
             ' so 320 samples become 160 (every second one). From 4000 Hz, step is 0.5, so each
             ' sample repeats twice.
-            Dim step_ As Double = inputRate / outputRate
+            Dim sourceStep As Double = inputRate / outputRate
             ' Yields at least one sample even when the input is shorter than one step.
-            Dim outputLength = Math.Max(1, CInt(Math.Floor(samples.Length / step_)))
+            Dim outputLength = Math.Max(1, CInt(Math.Floor(samples.Length / sourceStep)))
             Dim resampled(outputLength - 1) As Short
             For i As Integer = 0 To outputLength - 1
-                Dim sourceIndex = CInt(i * step_)
+                Dim sourceIndex = CInt(i * sourceStep)
                 If sourceIndex >= samples.Length Then Exit For
                 resampled(i) = samples(sourceIndex)
             Next

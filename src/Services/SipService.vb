@@ -1195,10 +1195,10 @@ Public Class SipService
             If Not String.IsNullOrWhiteSpace(_incomingCallId) AndAlso _incomingCallId <> request.Header.CallId Then
                 SafeSipLog($"DEBUG: AUTO-REJECT (existing incoming){Environment.NewLine}")
                 Try
-                    Dim existingUas = ua.AcceptCall(request)
+                    Dim secondIncomingUas = ua.AcceptCall(request)
                     _cancelledCallIds.TryAdd(request.Header.CallId, 0)
-                    If existingUas IsNot Nothing Then
-                        existingUas.Reject(SIPResponseStatusCodesEnum.BusyHere, Nothing)
+                    If secondIncomingUas IsNot Nothing Then
+                        secondIncomingUas.Reject(SIPResponseStatusCodesEnum.BusyHere, Nothing)
                     End If
                 Catch
                 End Try
