@@ -361,7 +361,6 @@ Partial Public Class Form1
         End If
 
         For Each tagItem In children
-            Dim hasChildren As Boolean = TagHasChildren(tagItem.Id)
             Dim btn As New Button With {
                 .Text = tagItem.Name,
                 .AutoSize = False,

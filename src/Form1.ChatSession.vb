@@ -107,7 +107,7 @@ Partial Public Class Form1
             _chatPanel.SetContacts(contacts)
             UpdateChatNavBadge()
             UpdateAnnouncementsNavBadge()
-            Dim allHistory = Await _chatService.GetChatHistoryAsync(Nothing)
+            Await _chatService.GetChatHistoryAsync(Nothing)
         Catch ex As Exception
             ' Silently ignore; user can retry by selecting a contact
         End Try

@@ -216,7 +216,7 @@ Partial Public Class Form1
 
         _contactsAddButton = New Button() With {
             .Dock = DockStyle.Fill,
-            .Text = "" & ChrW(&HE710),
+            .Text = ChrW(&HE710),
             .Font = _contactsIconFont,
             .BackColor = Color.White,
             .ForeColor = Color.FromArgb(80, 80, 80),
@@ -555,7 +555,7 @@ Partial Public Class Form1
         End If
         Dim first As Char = parts(0)(0)
         Dim last As Char = parts(parts.Length - 1)(0)
-        Return (first & last).ToString().ToUpperInvariant()
+        Return (first & last).ToUpperInvariant()
     End Function
 
     Private Sub ApplyContactsList(contacts As IEnumerable(Of PhonebookContact), Optional keepFilter As Boolean = True)

@@ -510,19 +510,19 @@ Partial Public Class Form1
         Dim contentX = bounds.X + 48
         ' contentWidth is a width measured from contentX, not an x coordinate, and is never below
         ' 10. For a 380 px row with a recording: 380 - 48 - 92 = 240.
-        Dim contentWidth = CInt(Math.Max(10, bounds.Width - contentX - rightInset))
+        Dim contentWidth = Math.Max(10, bounds.Width - contentX - rightInset)
         Dim statusText = GetHistoryStatusLabel(entry)
         ' The status width is at least 84 and at most half of contentWidth, but never below 84
         ' even when half is smaller. With contentWidth 240 and a 70 px label: 76 is raised to 84,
         ' under the 120 cap.
-        Dim statusWidth = CInt(Math.Min(Math.Max(84, TextRenderer.MeasureText(statusText, _historyMetaFont).Width + 6), Math.Max(84, contentWidth \ 2)))
+        Dim statusWidth = Math.Min(Math.Max(84, TextRenderer.MeasureText(statusText, _historyMetaFont).Width + 6), Math.Max(84, contentWidth \ 2))
         Dim statusBounds = New Rectangle(contentX + Math.Max(0, contentWidth - statusWidth), bounds.Y + 8, statusWidth, 16)
         Dim timeBounds = New Rectangle(contentX, bounds.Y + 8, Math.Max(10, statusBounds.X - contentX - 6), 16)
 
         ' The duration column is a third of contentWidth, clamped to 40..68. With 240 it is 68, so
         ' the number gets 240 - 68 - 8 = 164 px.
-        Dim durationMaxWidth = CInt(Math.Min(68, Math.Max(40, contentWidth \ 3)))
-        Dim numberWidth = CInt(Math.Max(10, contentWidth - durationMaxWidth - 8))
+        Dim durationMaxWidth = Math.Min(68, Math.Max(40, contentWidth \ 3))
+        Dim numberWidth = Math.Max(10, contentWidth - durationMaxWidth - 8)
         Dim primaryRect = New Rectangle(contentX, bounds.Y + 26, numberWidth, 20)
         Dim secondaryRect = New Rectangle(primaryRect.Right + 8, bounds.Y + 26, durationMaxWidth, 20)
 
@@ -675,8 +675,8 @@ Partial Public Class Form1
         Dim btnSize = HistoryButtonSize
         ' The button sits 16 px from the row's right edge and is centred vertically: in a 52 px
         ' row it starts 12 px down.
-        Dim x = CInt(bounds.Right - btnSize - 16)
-        Dim y = CInt(bounds.Y + (bounds.Height - btnSize) \ 2)
+        Dim x = bounds.Right - btnSize - 16
+        Dim y = bounds.Y + (bounds.Height - btnSize) \ 2
         Return New Rectangle(x, y, btnSize, btnSize)
     End Function
 
@@ -688,8 +688,8 @@ Partial Public Class Form1
 
         Dim btnSize = HistoryButtonSize
         ' The play button sits 8 px left of the call button, on the same line.
-        Dim x = CInt(callBounds.X - 8 - btnSize)
-        Dim y = CInt(callBounds.Y)
+        Dim x = callBounds.X - 8 - btnSize
+        Dim y = callBounds.Y
         Return New Rectangle(x, y, btnSize, btnSize)
     End Function
 

@@ -232,11 +232,11 @@ Partial Public Class Form1
             navB.BackColor = System.Drawing.Color.White
             navB.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         Next
-        Me.btnNavPhone.Text = "" & ChrW(&HE717)  ' E717 — Phone Dial
-        Me.btnNavContacts.Text = "" & ChrW(&HE77B)  ' E77B — Contact
-        Me.btnNavHistory.Text = "" & ChrW(&HE823)  ' E823 — Calendar/History
-        Me.btnNavMessages.Text = "" & ChrW(&HE8BD)  ' E8BD — Chat Bubbles
-        Me.btnNavStats.Text = "" & ChrW(&HE9E9)  ' E9E9 — Dashboard/Stats
+        Me.btnNavPhone.Text = ChrW(&HE717)  ' E717 — Phone Dial
+        Me.btnNavContacts.Text = ChrW(&HE77B)  ' E77B — Contact
+        Me.btnNavHistory.Text = ChrW(&HE823)  ' E823 — Calendar/History
+        Me.btnNavMessages.Text = ChrW(&HE8BD)  ' E8BD — Chat Bubbles
+        Me.btnNavStats.Text = ChrW(&HE9E9)  ' E9E9 — Dashboard/Stats
         Me.tlpNav.Controls.Add(Me.btnNavPhone, 0, 0)
         Me.tlpNav.Controls.Add(Me.btnNavContacts, 1, 0)
         Me.tlpNav.Controls.Add(Me.btnNavHistory, 2, 0)
@@ -344,7 +344,7 @@ Partial Public Class Form1
         Me.btnCall.Location = New System.Drawing.Point(330, 75)
         Me.btnCall.Name = "btnCall"
         Me.btnCall.Size = New System.Drawing.Size(50, 50)
-        Me.btnCall.Text = "" & ChrW(&HE717)
+        Me.btnCall.Text = ChrW(&HE717)
         Me.btnCall.UseVisualStyleBackColor = False
 
         ' Left header controls

@@ -279,7 +279,7 @@ Partial Public Class Form1
             Dim durationText = FormatDurationSec(attempt.DurationSec)
             Dim sipStatus = If(String.IsNullOrWhiteSpace(attempt.SipStatus), "-", attempt.SipStatus)
             Dim disposition = If(String.IsNullOrWhiteSpace(attempt.Disposition), "-", attempt.Disposition)
-            Dim parts = New List(Of String) From {timeText, $"{durationText}", sipStatus, disposition}
+            Dim parts = New List(Of String) From {timeText, durationText, sipStatus, disposition}
             If Not String.IsNullOrWhiteSpace(attempt.OperatorName) Then
                 parts.Add(attempt.OperatorName)
             End If
