@@ -1,6 +1,6 @@
 Imports OmniPhone.Contracts
 Imports System.Text.Json
-Imports NAudio.Wasapi.CoreAudioApi
+Imports NAudio.CoreAudioApi
 Imports NAudio.CoreAudioApi.Interfaces
 Imports SIPSorceryMedia.Windows
 Imports SIPSorcery.Media
@@ -12,7 +12,6 @@ Imports System.Text
 Imports System.Net.Http
 Imports System.Net.WebSockets
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
-Imports NAudio.Aac
 Imports System.Drawing.Drawing2D
 Imports System.Security.Principal
 
