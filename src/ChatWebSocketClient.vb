@@ -19,8 +19,6 @@ Public Class ChatWebSocketClient
     Private _serverUrl As String = ""
     Private _sessionToken As String = ""
     Private _reconnectAttempts As Integer = 0
-    Private Const MAX_RECONNECT_ATTEMPTS As Integer = 5
-    Private Const RECONNECT_DELAY_MS As Integer = 3000
 
     ' Events
     Public Event Connected As EventHandler
@@ -290,14 +288,14 @@ Public Class ChatWebSocketClient
     Private Async Function TryReconnectAsync() As Task
         ' Attempts are counted before the delay, so there are at most five tries with 3000 ms
         ' waits, about 15 seconds of waiting in all. A successful ConnectAsync resets the count.
-        If _disposed OrElse _reconnectAttempts >= MAX_RECONNECT_ATTEMPTS Then
+        If _disposed OrElse _reconnectAttempts >= AppSettings.WsMaxReconnectAttempts Then
             Return
         End If
 
         _reconnectAttempts += 1
 
         ' Wait before reconnecting
-        Await Task.Delay(RECONNECT_DELAY_MS)
+        Await Task.Delay(AppSettings.WsReconnectDelayMs)
 
         ' These checks repeat after the delay because Dispose can run while the delay is pending.
         If _disposed OrElse String.IsNullOrEmpty(_serverUrl) OrElse String.IsNullOrEmpty(_sessionToken) Then
@@ -307,7 +305,7 @@ Public Class ChatWebSocketClient
         ' On success, ConnectAsync starts a fresh receive loop, and that loop takes over
         ' reconnecting after any later drop.
         Dim success = Await ConnectAsync(_serverUrl, _sessionToken)
-        If Not success AndAlso _reconnectAttempts < MAX_RECONNECT_ATTEMPTS Then
+        If Not success AndAlso _reconnectAttempts < AppSettings.WsMaxReconnectAttempts Then
             Await TryReconnectAsync()
         End If
     End Function
